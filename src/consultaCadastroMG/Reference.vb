@@ -1,0 +1,176 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.ComponentModel
+Imports System.Diagnostics
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace consultaCadastroMG
+    
+    ''' <summary>
+    ''' Client for the MG taxpayer registration query. Each call carries an nfeCabecMsg header, and
+    ''' the reply comes back as an array of retConsCad items.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9221.0"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="CadConsultaCadastro2SoapBinding", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/CadConsultaCadastro2")>  _
+    Public Class CadConsultaCadastro2
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+        
+        Private nfeCabecMsgValueField As nfeCabecMsg
+        
+        Private consultaCadastro2OperationCompleted As System.Threading.SendOrPostCallback
+        
+        Private useDefaultCredentialsSetExplicitly As Boolean
+        
+        ''' <summary>
+        ''' Every call uses SOAP 1.2, and the endpoint comes from application settings. The
+        ''' credential flag set here decides whether a later Url change may turn default credentials
+        ''' off.
+        ''' </summary>
+        Public Sub New()
+            MyBase.New
+            Me.SoapVersion = System.Web.Services.Protocols.SoapProtocolVersion.Soap12
+            Me.Url = Global.CentralNFe.Net.My.MySettings.Default.CentralDranolix_Net_consultaCadastroMG_CadConsultaCadastro2
+            If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then
+                Me.UseDefaultCredentials = true
+                ' Setting the property above marks the choice as explicit, so the flag is cleared
+                ' again. A later move to a non-local Url can then drop these credentials.
+                Me.useDefaultCredentialsSetExplicitly = false
+            Else
+                ' For a remote endpoint the flag stays set, so later Url changes never touch the
+                ' credentials.
+                Me.useDefaultCredentialsSetExplicitly = true
+            End If
+        End Sub
+        
+        ''' <summary>
+        ''' This is the SOAP header for consultaCadastro2 in both directions. It is read into the
+        ''' request and then replaced by the header from the reply, so read it after the call to get
+        ''' the returned header.
+        ''' </summary>
+        Public Property nfeCabecMsgValue() As nfeCabecMsg
+            Get
+                Return Me.nfeCabecMsgValueField
+            End Get
+            Set
+                Me.nfeCabecMsgValueField = value
+            End Set
+        End Property
+        
+        Public Shadows Property Url() As String
+            Get
+                Return MyBase.Url
+            End Get
+            Set
+                ' Default credentials are turned off only when moving from a local URL to a
+                ' non-local one that no caller has configured. MyBase.Url must be read before the
+                ' assignment below replaces it.
+                If (((Me.IsLocalFileSystemWebService(MyBase.Url) = true)  _
+                            AndAlso (Me.useDefaultCredentialsSetExplicitly = false))  _
+                            AndAlso (Me.IsLocalFileSystemWebService(value) = false)) Then
+                    MyBase.UseDefaultCredentials = false
+                End If
+                MyBase.Url = value
+            End Set
+        End Property
+        
+        Public Shadows Property UseDefaultCredentials() As Boolean
+            Get
+                Return MyBase.UseDefaultCredentials
+            End Get
+            Set
+                MyBase.UseDefaultCredentials = value
+                ' Any caller choice, even False, stops the Url setter from overriding it.
+                Me.useDefaultCredentialsSetExplicitly = true
+            End Set
+        End Property
+        
+        Public Event consultaCadastro2Completed As consultaCadastro2CompletedEventHandler
+        
+        <System.Web.Services.Protocols.SoapHeaderAttribute("nfeCabecMsgValue", Direction:=System.Web.Services.Protocols.SoapHeaderDirection.InOut),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/CadConsultaCadastro2/consultaCadastro2", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
+        Public Function consultaCadastro2(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/CadConsultaCadastro2")> ByVal nfeDadosMsg As nfeDadosMsg) As <System.Xml.Serialization.XmlArrayAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/CadConsultaCadastro2"), System.Xml.Serialization.XmlArrayItemAttribute("retConsCad", IsNullable:=false)> Object()
+            ' The reply is a single array, and each retConsCad item in it comes back as an untyped
+            ' Object.
+            Dim results() As Object = Me.Invoke("consultaCadastro2", New Object() {nfeDadosMsg})
+            Return CType(results(0),Object())
+        End Function
+        
+        Public Overloads Sub consultaCadastro2Async(ByVal nfeDadosMsg As nfeDadosMsg)
+            Me.consultaCadastro2Async(nfeDadosMsg, Nothing)
+        End Sub
+        
+        Public Overloads Sub consultaCadastro2Async(ByVal nfeDadosMsg As nfeDadosMsg, ByVal userState As Object)
+            ' The callback delegate is built once and reused for every async call on this
+            ' instance.
+            If (Me.consultaCadastro2OperationCompleted Is Nothing) Then
+                Me.consultaCadastro2OperationCompleted = AddressOf Me.OnconsultaCadastro2OperationCompleted
+            End If
+            Me.InvokeAsync("consultaCadastro2", New Object() {nfeDadosMsg}, Me.consultaCadastro2OperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnconsultaCadastro2OperationCompleted(ByVal arg As Object)
+            ' With no handler attached, the finished reply is discarded.
+            If (Not (Me.consultaCadastro2CompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent consultaCadastro2Completed(Me, New consultaCadastro2CompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        ''' <summary>
+        ''' Cancels only the pending call that was started with the same userState object.
+        ''' </summary>
+        Public Shadows Sub CancelAsync(ByVal userState As Object)
+            MyBase.CancelAsync(userState)
+        End Sub
+        
+        ''' <summary>
+        ''' A URL counts as local only when its host is localhost in any letter case and its port is
+        ''' 1024 or higher, so localhost:8080 is local but localhost:80 is not. Nothing or empty
+        ''' gives False, and a non-absolute string makes the Uri constructor throw.
+        ''' </summary>
+        Private Function IsLocalFileSystemWebService(ByVal url As String) As Boolean
+            If ((url Is Nothing)  _
+                        OrElse (url Is String.Empty)) Then
+                Return false
+            End If
+            Dim wsUri As System.Uri = New System.Uri(url)
+            If ((wsUri.Port >= 1024)  _
+                        AndAlso (String.Compare(wsUri.Host, "localHost", System.StringComparison.OrdinalIgnoreCase) = 0)) Then
+                Return true
+            End If
+            Return false
+        End Function
+    End Class
+    
+    ''' <summary>
+    ''' Request body wrapper. The message's child elements and text are carried as raw nodes in Any,
+    ''' so the caller supplies the query content itself.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9221.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/CadConsultaCadastro2")>  _
+    Public Class nfeDadosMsg
+        
+        Private anyField() As System.Xml.XmlNode
+        
+        <System.Xml.Serialization.XmlTextAttribute(),  _
+         System.Xml.Serialization.XmlAnyElementAttribute()>  _
+        Public Property Any() As System.Xml.XmlNode()
+            Get
+                Return Me.anyField
+            End Get
+            Set
+                Me.anyField = value
+            End Set
+        End Property
+    End Class
+    
+End Namespace
