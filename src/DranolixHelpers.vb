@@ -58,4 +58,14 @@ Public Module DranolixHelpers
         Return oBarCode.Encode(BarcodeFormat.Code128, chave)
     End Function
 
+    ''' <summary>
+    ''' The PDF library takes images as encoded bytes, so the drawing is encoded in byFormato first.
+    ''' </summary>
+    Public Function ImagemPDF(ByVal byImagem As Drawing.Image, ByVal byFormato As ImageFormat) As iTextSharp.text.Image
+        Using lStream As New IO.MemoryStream
+            byImagem.Save(lStream, byFormato)
+            Return iTextSharp.text.Image.GetInstance(lStream.ToArray)
+        End Using
+    End Function
+
 End Module

@@ -43,7 +43,7 @@ Public Module DranolixPDFGenerator
         Using fs = New System.IO.FileStream(byCaminhoSaida, FileMode.Create, FileAccess.Write, System.IO.FileShare.None)
             Using stamp = New iTextSharp.text.pdf.PdfStamper(pdfReader, fs)
                 For i = 1 To pdfReader.NumberOfPages
-                    iTextSharp.text.FontFactory.GetFont(iTextSharp.text.Font.FontFamily.HELVETICA.ToString(), 7, iTextSharp.text.Font.BOLD)
+                    iTextSharp.text.FontFactory.GetFont(iTextSharp.text.FontFactory.HELVETICA, 7, iTextSharp.text.Font.BOLD)
                 Next
             End Using
         End Using

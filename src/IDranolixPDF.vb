@@ -19,4 +19,8 @@ Public Interface IDranolixPDF
     Sub AddCorpo(body As iTextSharp.text.IElement)
     Sub AddRodape(footer As iTextSharp.text.IElement)
     Property Main As iTextSharp.text.pdf.PdfPTable
+    ReadOnly Property Largura As Single
+    ReadOnly Property Altura As Single
+    ReadOnly Property MargemHorizontal As Single
+    ReadOnly Property MargemVertical As Single
 End Interface

@@ -54,7 +54,7 @@ Friend Module MontaEtiqueta
         }
 
         ' PNG is lossless, so the bar edges are kept exactly as drawn for the scanner.
-        Dim codigoDeBarrasChaveAcesso As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(DranolixHelpers.CriaCodigoDeBarras(chaveAcesso), ImageFormat.Png)
+        Dim codigoDeBarrasChaveAcesso As iTextSharp.text.Image = ImagemPDF(DranolixHelpers.CriaCodigoDeBarras(chaveAcesso), ImageFormat.Png)
         Dim paragrafoChaveAcesso As New iTextSharp.text.Paragraph("Chave de Acesso", mFontArial8Bold)
         paragrafoChaveAcesso.Alignment = Element.ALIGN_CENTER
 
@@ -105,7 +105,7 @@ Friend Module MontaEtiqueta
         tabelaProtocolo.TotalWidth = etiqueta.LarguraMaximaElemento
         ' These widths are relative, not percentages. They sum to 133.2, so the first column gets
         ' 25 / 133.2, about 18.8% of the width.
-        tabelaProtocolo.SetWidths({25, 8.3, 66.6, 33.3})
+        tabelaProtocolo.SetWidths(New Single() {25, 8.3, 66.6, 33.3})
 
 
         Dim paragrafo As New Paragraph
@@ -130,7 +130,7 @@ Friend Module MontaEtiqueta
         paragrafo.Alignment = Element.ALIGN_CENTER
 
         celula = New PdfPCell()
-        celula.BackgroundColor = BaseColor.LIGHT_GRAY
+        celula.BackgroundColor = BaseColor.LightGray
         celula.PaddingTop = 5
         celula.UseAscender = True
         celula.HorizontalAlignment = Element.ALIGN_CENTER
@@ -453,7 +453,7 @@ Friend Module MontaEtiqueta
 
         celula = New PdfPCell
 
-        celula.BackgroundColor = BaseColor.LIGHT_GRAY
+        celula.BackgroundColor = BaseColor.LightGray
         celula.UseAscender = True
         celula.HorizontalAlignment = 1
         celula.AddElement(paragrafoValor)

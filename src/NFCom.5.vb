@@ -8,7 +8,7 @@ Partial Public Class NFCom
     Private ferrControle As Double
     Private t As Long()
 
-    Public Overloads Sub Imprime(ByRef byMSG As String, ByVal byControle As String, ByVal byLote As Long, Optional ByVal byErro As Boolean = True, Optional ByVal byGravar As Boolean = True,
+    Public Overloads Sub Imprime(ByRef byMSG As String, ByVal byControle As String, Optional ByVal byLote As Long = 0, Optional ByVal byErro As Boolean = True, Optional ByVal byGravar As Boolean = True,
                              Optional ByVal byCancelar As Boolean = False, Optional ByVal byStatusErro As Byte = 0)
 
         Dim TblNota As New CentralDranolix.Net.Recordset

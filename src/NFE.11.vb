@@ -94,7 +94,7 @@ Partial Public Class NFE
             tblMovNFEGravacao.Add("retConsSitNFe", XMLResult.OuterXml, CentralDranolix.Net.Recordset.TP.Text)
             tblMovNFEGravacao.Add("consSitNFe", XMLDocment.OuterXml, CentralDranolix.Net.Recordset.TP.Text)
 
-            AtribuirDataOperador(tblMovNFEGravacao)
+            fCommander.AtribuirDataOperador(tblMovNFEGravacao)
             ' The request and reply are stored before cStat is parsed. Every nfe row joined to a
             ' MovimentoNFE with this key is updated, so they are kept even if parsing fails below.
             dbNFE.Execute("update nfe " & tblMovNFEGravacao.Update & " from " & fBaseNFE & ".nfe as nfe inner join " & fBaseCupom & ".MovimentoNFE as MovimentoNFE  on nfe.controle = movimentonfe.controle where movimentonfe.CHAVE = '" & Replace(Convert.ToString(bytblNFE.Fields("Chave")), "'", "''") & "'")
@@ -133,7 +133,7 @@ Partial Public Class NFE
                     tblMovNFEGravacao.Add("Protocolo", dtsXML.Tables("infProt").Rows(0)("nProt"))
                     tblMovNFEGravacao.Add("DataProtocolo", CDate(dtsXML.Tables("infProt").Rows(0)("dhRecbto")), CentralDranolix.Net.Recordset.TP.DateTime)
 
-                    AtribuirDataOperador(tblMovNFEGravacao)
+                    fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                     dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE  " & tblMovNFEGravacao.Update & " where CHAVE = '" & Replace(Convert.ToString(dtsXML.Tables("infProt").Rows(0)("chNFe")), "'", "''") & "'")
 
@@ -161,7 +161,7 @@ Partial Public Class NFE
                         tblMovNFEGravacao.Clear()
                         tblMovNFEGravacao.Add("ECFStatus", 12)
 
-                        AtribuirDataOperador(tblMovNFEGravacao)
+                        fCommander.AtribuirDataOperador(tblMovNFEGravacao)
                         dbNFE.Execute("update " & fBaseCupom & ".Movimento " & tblMovNFEGravacao.Update & " where Controle = " & tblMovNFE.Fields("Controle"))
                     End If
 
@@ -208,7 +208,7 @@ Partial Public Class NFE
                                     tblMovNFEGravacao.Add("ProtocoloCancelar", bytblEventoRetorno.Tables("infEvento").Rows(0)("nProt"))
                                     tblMovNFEGravacao.Add("datareciboCancelar", bytblEventoRetorno.Tables("infEvento").Rows(0)("dhRegEvento"), CentralDranolix.Net.Recordset.TP.DateTime)
 
-                                    AtribuirDataOperador(tblMovNFEGravacao)
+                                    fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                                     dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE " & tblMovNFEGravacao.Update & " where controle = " & bytblNFE.Fields("Controle"))
 
@@ -216,7 +216,7 @@ Partial Public Class NFE
 
                                     tblMovNFEGravacao.Add("XMLDistribuicaoCancelamento", XMLElementEvento.OuterXml, CentralDranolix.Net.Recordset.TP.Text)
 
-                                    AtribuirDataOperador(tblMovNFEGravacao)
+                                    fCommander.AtribuirDataOperador(tblMovNFEGravacao)
                                     'Implementado a gravação em outra base tbém para permitir fazer buscas no relatório de vendas
                                     'para NFEs canceladas. Para fazer buscas no repositório fica muito lento.
                                     dbNFE.Execute("update " & fBaseNFE & ".nfe " & tblMovNFEGravacao.Update & " where controle =" & bytblNFE.Fields("Controle"))
@@ -258,7 +258,7 @@ Partial Public Class NFE
                         tblMovNFEGravacao.Add("ProtocoloCancelar", bytblEventoCancelamento.Tables("infCanc").Rows(0)("nProt"))
                         tblMovNFEGravacao.Add("datareciboCancelar", bytblEventoCancelamento.Tables("infCanc").Rows(0)("dhRecbto"), CentralDranolix.Net.Recordset.TP.Text)
 
-                        AtribuirDataOperador(tblMovNFEGravacao)
+                        fCommander.AtribuirDataOperador(tblMovNFEGravacao)
                         dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE  " & tblMovNFEGravacao.Update & " where controle = " & bytblNFE.Fields("Controle"))
 
                         'Atribui o atingimento da controle ao repositório
@@ -289,7 +289,7 @@ Partial Public Class NFE
                             tblMovNFEGravacao.Add("Status", 0)
                             tblMovNFEGravacao.Add("tentativa", 0)
 
-                            AtribuirDataOperador(tblMovNFEGravacao)
+                            fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                             dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE  " & tblMovNFEGravacao.Update & " where Controle = " & bytblNFE.Fields("Controle") & " and Status <> 3 and Status <> 4 ")
 
@@ -331,7 +331,7 @@ Partial Public Class NFE
                                 blnSetaStatusPedidoErro = True
                             End If
 
-                            AtribuirDataOperador(tblMovNFEGravacao)
+                            fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                             dbNFE.Execute("UPDATE MovimentoNFe " & tblMovNFEGravacao.Update & " WHERE Controle = " & bytblNFE.Fields("Controle"))
 
@@ -343,7 +343,7 @@ Partial Public Class NFE
                             tblMovNFEGravacao.Add("Status", 2)
                             tblMovNFEGravacao.Add("tentativa", 0)
 
-                            AtribuirDataOperador(tblMovNFEGravacao)
+                            fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                             dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE  " & tblMovNFEGravacao.Update & " where Controle = " & bytblNFE.Fields("Controle") & "  and Status <> 3 and Status <> 4 ")
 
@@ -356,7 +356,7 @@ Partial Public Class NFE
                         ' as the text " tentativa - 1" for a Long column. The -30 check reads the
                         ' count loaded before this call.
                         tblMovNFEGravacao.Add("Tentativa", " tentativa - 1", CentralDranolix.Net.Recordset.TP.Long)
-                        AtribuirDataOperador(tblMovNFEGravacao)
+                        fCommander.AtribuirDataOperador(tblMovNFEGravacao)
 
                         dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE " & tblMovNFEGravacao.Update & " where Controle = " & bytblNFE.Fields("Controle"))
 

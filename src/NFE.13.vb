@@ -7,8 +7,6 @@ Imports System.Windows.Forms
 Imports System.Xml
 Imports System.Xml.Linq
 Imports System.IO
-Imports CentralNFe.Net.clNFe
-Imports CentralNFe.Net.NFe_4_00_Layout
 Imports System.Security.Cryptography.X509Certificates
 Imports CentralDranolix.Net
 Imports Newtonsoft.Json

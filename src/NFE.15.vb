@@ -13,7 +13,6 @@ Imports System.Net
 Imports System.Net.Security
 Imports System.Web.Services.Protocols
 Imports CentralDranolix.Net
-Imports CentralNFe.Net.DFe
 
 Partial Public Class NFE
 #Region "Propriedades Privadas"
@@ -276,7 +275,7 @@ Partial Public Class NFE
     ''' Writes byMSG to the daily log and, with byGravar, prepends it to MensagemErro of the
     ''' affected rows. byStatusErro 0 means the default status 2.
     ''' </summary>
-    Sub Imprime(ByRef byMSG As String, byControle As String, byLote As Long, Optional byErro As Boolean = True, Optional byGravar As Boolean = True, Optional byCancelar As Boolean = False, Optional byStatusErro As Byte = 0)
+    Sub Imprime(ByRef byMSG As String, Optional byControle As String = "0", Optional byLote As Long = 0, Optional byErro As Boolean = True, Optional byGravar As Boolean = True, Optional byCancelar As Boolean = False, Optional byStatusErro As Byte = 0)
         Dim tblW As New Recordset
         Dim tblL As New Recordset
         Dim aSQL As String

@@ -9,7 +9,7 @@ Imports System.Security.Cryptography.Xml
 Imports System.Windows.Forms.VisualStyles
 Imports System.Xml
 Imports System.Xml.Serialization
-Imports CentralCompumate.Net
+Imports CentralDranolix.Net
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports MessagingToolkit.Barcode

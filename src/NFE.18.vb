@@ -8,8 +8,6 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.IO
 Imports System.Data
-Imports CCE = CentralNFe.Net.CCeRecepcaoEvento
-Imports CEE = CentralNFe.Net.CCeRecepcaoEvento
 Imports CentralDranolix.Net
 Imports CentralDranolix.Net.Recordset
 

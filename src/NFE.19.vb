@@ -3,7 +3,6 @@ Option Compare Text
 Imports System.Runtime.InteropServices.ComTypes
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Web.Services.Protocols
-Imports CentralNFe.Net.NFE_Extensions
 Imports System.Windows.Forms
 
 Partial Public Class NFE

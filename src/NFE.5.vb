@@ -11,7 +11,6 @@ Imports CentralDranolix.Net.Recordset.TP
 Imports CentralDranolix.Net
 Imports System.Net.Mime.MediaTypeNames
 Imports System.Web.Services.Description
-Imports CentralNFe.Net.Enumeradores
 Imports MimeKit
 Imports System.Runtime.InteropServices
 

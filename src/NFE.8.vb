@@ -30,7 +30,7 @@ Partial Public Class NFE
         Dim tblTerminal As New Recordset
         Dim tblRetorno As New Recordset
         Dim User As X509Certificate2 = New X509Certificate2
-        Dim objXMLAssinado As New Xml.XmlDocument
+        Dim objXMLAssinado As New System.Xml.XmlDocument
 
         Dim byStrXML As String
         ' Only the first 6 characters are used for the e{code} element and the Select below. The
@@ -232,7 +232,7 @@ Partial Public Class NFE
                 Return True
             ElseIf response.StatusCode = 400 Or response.StatusCode = 401 Then
                 ' Each service error is added on its own line to the returned message.
-                For Each Erro As Erros In retornoEvento.erro
+                For Each Erro As MensagemProcessamento In retornoEvento.erro
                     byMessageErro = byMessageErro & String.Format("Erros: {0} - {1} - {2}", Erro.Codigo, Erro.Descricao, Erro.Complemento) & vbNewLine
                 Next
 

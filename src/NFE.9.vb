@@ -15,9 +15,6 @@ Imports System.Xml
 Imports System.Xml.Schema
 Imports System.Xml.Serialization
 
-Imports CentralNFe.Net.br.inf.portalfiscal.www.nfe.wsdl
-Imports CentralNFe.Net.br.inf.portalfiscal.hom.nfce
-Imports CentralNFe.Net.br.inf.portalfiscal.prod.nfce
 
 Partial Public Class NFE
 

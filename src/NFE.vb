@@ -26,8 +26,6 @@ Imports System.Drawing.Imaging
 Imports System.Text.RegularExpressions.Regex
 Imports System.Data.SqlClient
 Imports Newtonsoft.Json
-Imports CentralNFe.Net.Interoperabilidade.CCGAutorizacao
-Imports System.Security.Cryptography.Pkcs.SubjectIdentifierType
 Imports System.Security.Policy
 
 #End Region

@@ -4,6 +4,7 @@ Imports System.Globalization
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports CentralDranolix.Net
+Imports TP = CentralDranolix.Net.Recordset.TP
 Imports RestSharp
 Imports Newtonsoft.Json
 Imports System.Web

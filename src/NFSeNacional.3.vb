@@ -308,8 +308,8 @@ Partial Public Class NFSeNacional
             TblNFE.Clear()
             ' The new entry goes in front of the existing MensagemErro text, so the newest message
             ' comes first.
-            TblNFE.Add("Mensagemerro", FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), DateFormat.GeneralDate) & vbNewLine & "NFSe enviada com sucesso. Id DPS: " & lDTBRetorno.Tables("infDPS").Rows(0).Item("Id") & vbNewLine & vbNewLine & TblMensagem.Fields("mensagemerro"), 2)
-            TblNFE.Add("datarecibo", FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), DateFormat.GeneralDate), 3)
+            TblNFE.Add("Mensagemerro", FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), Microsoft.VisualBasic.DateFormat.GeneralDate) & vbNewLine & "NFSe enviada com sucesso. Id DPS: " & lDTBRetorno.Tables("infDPS").Rows(0).Item("Id") & vbNewLine & vbNewLine & TblMensagem.Fields("mensagemerro"), 2)
+            TblNFE.Add("datarecibo", FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), Microsoft.VisualBasic.DateFormat.GeneralDate), 3)
             TblNFE.Add("Status", 3)
             TblNFE.Add("EmailEnviado", 5, 1)
             TblNFE.Add("DANFE", 1, 1) 'Não imprimi DANFE na saida
@@ -322,7 +322,7 @@ Partial Public Class NFSeNacional
             fCommander.AtribuirDataOperador(TblNFE)
             fDB.Execute("UPDATE MovimentoNFe " & TblNFE.Update(False) & " WHERE Controle = " & CLng(byTblNFe.Fields("Controle")))
 
-            Dim xMsg As String = " Lote enviado com sucesso. " & FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), DateFormat.GeneralDate) & " -  Id DPS: " & lDTBRetorno.Tables("infDPS").Rows(0).Item("Id") & "/Chave: " & lDTBRetorno.Tables("infNFSe").Rows(0).Item("id")
+            Dim xMsg As String = " Lote enviado com sucesso. " & FormatDateTime(lDTBRetorno.Tables("infNFSe").Rows(0).Item("dhProc"), Microsoft.VisualBasic.DateFormat.GeneralDate) & " -  Id DPS: " & lDTBRetorno.Tables("infDPS").Rows(0).Item("Id") & "/Chave: " & lDTBRetorno.Tables("infNFSe").Rows(0).Item("id")
             Imprime(xMsg, 0, Imprime_Modo.Log)
 
             'ATUALIZANDO CONTAS A RECEBER - GERADAS PELO SISTEMA

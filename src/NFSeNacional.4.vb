@@ -6,9 +6,6 @@ Imports System.Xml
 Imports MessagingToolkit.Barcode
 Imports RestSharp
 Imports System.Data.SqlClient
-Imports DFe.Classes.Entidades
-Imports DFe.Classes.Flags
-Imports DFe.Utils
 Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Security.Cryptography.X509Certificates

@@ -107,7 +107,7 @@ Partial Public Class NFSeNacional
         byDB.Execute(xSQL)
     End Sub
 
-    Public Sub Imprime(ByRef byMSG As String, byControle As Double, byModo As Imprime_Modo, Optional ByVal byStatus As Byte = Nothing, Optional ByVal byStatusCancelar As Byte = Nothing)
+    Public Sub Imprime(ByRef byMSG As String, byControle As Double, Optional byModo As Imprime_Modo = Imprime_Modo.LogMensagem, Optional ByVal byStatus As Byte = Nothing, Optional ByVal byStatusCancelar As Byte = Nothing)
         Dim TblT As New Recordset
         Dim TblMovimentoNFE As New Recordset
         Dim bSetaStatusPedidoErro As Boolean = False

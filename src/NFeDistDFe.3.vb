@@ -19,9 +19,7 @@ Imports System.Linq
 Imports System.Drawing.Text
 Imports System.Windows.Forms
 Imports System.Drawing.Drawing2D
-Imports CentralNFe.Net.ConsultaNFe.TEspelhoNFe
 Imports System.Web.Services.Description
-Imports CentralNFe.Net.ConsultaNFe
 
 
 Partial Public Class NFeDistDFe

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Xml
-Imports CentralCompumate.Net
+Imports CentralDranolix.Net
 
 Partial Public Class NFeDistDFe
 

@@ -3,8 +3,6 @@ Option Compare Text
 Imports CentralDranolix.Net
 Imports System.IO
 Imports Newtonsoft.Json
-Imports CentralDranolix.Net.NFeConsultaNFeDest
-Imports CentralNFe.Net.NFeConsultaNFeDest.CompNFeConsNFeDest
 Imports System.Web.Services.Protocols
 Imports RestSharp
 Imports System.Net.Mail

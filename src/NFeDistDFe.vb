@@ -293,7 +293,7 @@ Partial Public Class NFeDistDFe
                    myPasta.Open(FolderAccess.ReadOnly)
 
                    'A consulta é por data de entrega e depois o processo confere a data local da mensagem. Um dia de margem evita problemas com fuso horário.
-                   Dim myUids As IList(Of UniqueId) = myPasta.Search(SearchQuery.DeliveredAfter(byDataInicial.AddDays(-1)))
+                   Dim myUids As IList(Of MailKit.UniqueId) = myPasta.Search(SearchQuery.DeliveredAfter(byDataInicial.AddDays(-1)))
                    Dim myMensagensNoPeriodo As Integer = 0
                    Dim myXmlsGravados As Integer = 0
 

@@ -9,7 +9,7 @@ Public MustInherit Class Etiqueta
 
     Public MustOverride Sub AddCorpo(body As IElement) Implements IDranolixPDF.AddCorpo
 
-    Public Property MargemHorizontal As Single
+    Public Property MargemHorizontal As Single Implements IDranolixPDF.MargemHorizontal
         Get
             Return _margemHorizontal
         End Get
@@ -18,7 +18,7 @@ Public MustInherit Class Etiqueta
         End Set
     End Property
 
-    Public Property MargemVertical As Single
+    Public Property MargemVertical As Single Implements IDranolixPDF.MargemVertical
         Get
             Return _margemVertical
         End Get
@@ -27,8 +27,8 @@ Public MustInherit Class Etiqueta
         End Set
     End Property
 
-    Public Property Largura As Single
-    Public Property Altura As Single
+    Public Property Largura As Single Implements IDranolixPDF.Largura
+    Public Property Altura As Single Implements IDranolixPDF.Altura
     Public Property LarguraMaximaElemento As Single
     ''' <summary>
     ''' Elementos finais

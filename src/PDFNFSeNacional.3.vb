@@ -1,13 +1,10 @@
 Option Compare Text
 
 Imports System.Net.Mail
-Imports CentralDranolix.Common
 Imports CentralDranolix.Net
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports MessagingToolkit.Barcode
-Imports iTextSharp.text.io
-Imports CentralNFe.Net.NFeCst
 
 Partial Public Class PDFNFSeNacional
 

@@ -407,7 +407,7 @@ Partial Public Class PDFNFSeNacional
     Dim cb As iTextSharp.text.pdf.PdfContentByte = Me.fPDFWriter.DirectContent
     Dim lqImagem As iTextSharp.text.Image
 
-    lqImagem = iTextSharp.text.Image.GetInstance(byImagem, ImageFormat.Png)
+    lqImagem = ImagemPDF(byImagem, ImageFormat.Png)
     If byBorda Then
       ' The border rectangle traces the full box given, not the scaled image.
       PDFRetangulo(x, y, byWidth, byHeight, False)

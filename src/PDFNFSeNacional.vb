@@ -6,7 +6,6 @@ Imports System.Xml
 Imports CentralDranolix.Net
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
-Imports iTextSharp.text.pdf.qrcode
 
 Partial Public Class PDFNFSeNacional
 
@@ -275,7 +274,7 @@ Partial Public Class PDFNFSeNacional
     'TABELA PRIMEIRA COLUNA
     PDFNComFuncoes.MontaTabela(lTabelaCabecalhoFirst, fUmaColuna, {fUmaColuna}, 0)
 
-    Dim lLogo As Image = iTextSharp.text.Image.GetInstance(My.Resources.logo_nfs_e_horizontal, ImageFormat.Png)
+    Dim lLogo As Image = ImagemPDF(My.Resources.logo_nfs_e_horizontal, ImageFormat.Png)
 
     ' Absolute scaling fixes the logo at 140 x 75 pt whatever the source aspect ratio.
     lLogo.ScaleAbsolute(140, 75)
@@ -607,7 +606,7 @@ Partial Public Class PDFNFSeNacional
       ' first three characters. It reads the first infNFSe row directly.
       lTexto = String.Format("?tpc=1&chave={0}", Mid(fDS.Tables("infNFSe").Rows(0).Item("Id"), 4))
       ' The 1, 1 size is overridden by the 50 x 50 pt scaling on the next line.
-      Dim lQrCode As Image = New BarcodeQRCode(lTexto, 1, 1, Nothing).GetImage
+      Dim lQrCode As Image = ImagemPDF(New MessagingToolkit.Barcode.BarcodeEncoder().Encode(MessagingToolkit.Barcode.BarcodeFormat.QRCode, lTexto), ImageFormat.Png)
       lQrCode.ScaleAbsolute(50, 50)
       lQrCode.Alignment = Element.ALIGN_CENTER
       lCelulaInternaFirst.AddElement(lQrCode)

@@ -246,7 +246,7 @@ Partial Public Class PDFNFe
         xParagrafo.Leading = 0
         xParagrafo.MultipliedLeading = byEspacoEntreLinhas
 
-        xPDFCol.SetIndent(byIndentar, True)
+        xPDFCol.Indent = byIndentar
         If byMultiline = True Then
             xPDFCol.AddElement(xParagrafo)
         Else
@@ -264,7 +264,7 @@ Partial Public Class PDFNFe
 
         ' The image passes through PNG encoding. x, y is its lower-left corner, and byScala is a
         ' percentage where 100 is natural size.
-        xImagem = iTextSharp.text.Image.GetInstance(byImagem, System.Drawing.Imaging.ImageFormat.Png)
+        xImagem = ImagemPDF(byImagem, System.Drawing.Imaging.ImageFormat.Png)
 
         xImagem.SetAbsolutePosition(x, y)
         xImagem.ScalePercent(byScala)

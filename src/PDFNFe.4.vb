@@ -324,11 +324,11 @@ Partial Public Class PDFNFe
         If fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "NFENormalTexto", fDb) <> "" Then
             ' The setting is read a second time here, so the check and the printed text come from
             ' two separate reads.
-            QuebraLinha(fX + 456.5, fY + 13, iTextSharp.text.Font.FontFamily.COURIER.ToString, 6.0, 1, 1, fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "NFENormalTexto", fDb), 65, 9)
+            QuebraLinha(fX + 456.5, fY + 13, iTextSharp.text.FontFactory.COURIER, 6.0, 1, 1, fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "NFENormalTexto", fDb), 65, 9)
         Else
-            PDFTexto(fX + 456.5, fY + 13, iTextSharp.text.Font.FontFamily.COURIER.ToString, 6.0, 1, 1, "Consulta de autenticidade no portal nacional da NF-e")
+            PDFTexto(fX + 456.5, fY + 13, iTextSharp.text.FontFactory.COURIER, 6.0, 1, 1, "Consulta de autenticidade no portal nacional da NF-e")
             ' The second default line sits 9 points below the first, at fY + 4 against fY + 13.
-            PDFTexto(fX + 456.5, fY + 4, iTextSharp.text.Font.FontFamily.COURIER.ToString, 6.0, 1, 1, "www.fazenda.gov.br/portal ou no site da Sefaz Autorizadora")
+            PDFTexto(fX + 456.5, fY + 4, iTextSharp.text.FontFactory.COURIER, 6.0, 1, 1, "www.fazenda.gov.br/portal ou no site da Sefaz Autorizadora")
         End If
 
     End Sub

@@ -483,7 +483,7 @@ Public Class PDFNFeEtiqueta
                 Dim stamper = New PdfStamper(reader, stream)
 
                 For i As Int32 = 1 To reader.NumberOfPages Step 1
-                    Dim font As Font = FontFactory.GetFont(iTextSharp.text.Font.FontFamily.HELVETICA.ToString(), 7, Font.BOLD)
+                    Dim font As Font = FontFactory.GetFont(iTextSharp.text.FontFactory.HELVETICA, 7, Font.BOLD)
 
                 Next
 
@@ -625,7 +625,7 @@ Public Class PDFNFeEtiqueta
             Dim stamper = New PdfStamper(reader, stream)
 
             For i As Int32 = 1 To reader.NumberOfPages Step 1
-                Dim font As Font = FontFactory.GetFont(iTextSharp.text.Font.FontFamily.HELVETICA.ToString(), 7, Font.BOLD)
+                Dim font As Font = FontFactory.GetFont(iTextSharp.text.FontFactory.HELVETICA, 7, Font.BOLD)
 
             Next
 
@@ -783,7 +783,7 @@ Public Class PDFNFeEtiqueta
         table.LockedWidth = True
 
         'Imagem Chave de Acesso
-        img = Image.GetInstance(fBarra, Imaging.ImageFormat.Png)
+        img = ImagemPDF(fBarra, Imaging.ImageFormat.Png)
 
         'Coluna Título
         p = New Paragraph("Chave de Acesso", mFontArial8Bold)
@@ -834,7 +834,7 @@ Public Class PDFNFeEtiqueta
 
         ' These are relative widths summing to 133.2. On A6 (263 pt) they give about 49, 16,
         ' 131 and 66 points.
-        table.SetWidths({25, 8.3, 66.6, 33.3})
+        table.SetWidths(New Single() {25, 8.3, 66.6, 33.3})
 
         'Coluna Entrada NF
         p = New Paragraph
@@ -854,7 +854,7 @@ Public Class PDFNFeEtiqueta
         p.Add(New Chunk(fTipoNF, mFontTimesNewRoman10Bold))
         p.Alignment = 1
         cell = New PdfPCell()
-        cell.BackgroundColor = BaseColor.LIGHT_GRAY
+        cell.BackgroundColor = BaseColor.LightGray
         cell.PaddingTop = 5
         cell.UseAscender = True
         cell.HorizontalAlignment = 1
@@ -1132,7 +1132,7 @@ Public Class PDFNFeEtiqueta
         'Separa quantidade do Valor Total
         p2 = New Paragraph(" ")
         cell = New PdfPCell()
-        cell.BackgroundColor = BaseColor.LIGHT_GRAY
+        cell.BackgroundColor = BaseColor.LightGray
         cell.UseAscender = True
         cell.HorizontalAlignment = 1
         cell.AddElement(p2)

@@ -103,7 +103,7 @@ Class PilhaADD
             Dim ph As Integer = fPDF.PageSize.Height
             If Not Pilha(posLinha).Image Is Nothing Then
                 Dim cb As PdfContentByte = fPDFWriter.DirectContent
-                Dim img As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(Pilha(posLinha).Image, System.Drawing.Imaging.ImageFormat.Png)
+                Dim img As iTextSharp.text.Image = ImagemPDF(Pilha(posLinha).Image, System.Drawing.Imaging.ImageFormat.Png)
                 ' PDF y grows upward from the bottom edge, and an image is anchored at its
                 ' lower-left corner, so its scaled height is subtracted.
                 img.SetAbsolutePosition(x1, ph - Pilha(posLinha).Height / v - y1)

@@ -8,6 +8,6 @@ Public Class RetornoDPS
     ''' <summary>
     ''' Stays Nothing when the reply has no matching field, so check before iterating.
     ''' </summary>
-    Property erros As List(Of Erros)
+    Property erros As List(Of MensagemProcessamento)
 
 End Class

@@ -6,6 +6,6 @@ Public Class RetornoEvento
     ''' <summary>
     ''' Binds by name to a field named erro, not erros as in RetornoDPS.
     ''' </summary>
-    Property erro As List(Of Erros)
+    Property erro As List(Of MensagemProcessamento)
 
 End Class

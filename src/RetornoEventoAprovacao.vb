@@ -9,6 +9,6 @@ Public Class RetornoEventoAprovacao
 
     Public Property dataHoraProcessamento As String
 
-    Public Property erro As Erros
+    Public Property erro As MensagemProcessamento
 
 End Class

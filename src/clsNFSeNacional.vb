@@ -285,6 +285,7 @@ Partial Public Class NFSeNacional
         LogMensagemStatus = 2
         LogMensagemStatusCancelar = 3
         LogMensagemDanfe = 4
+        LogNaoGravaMensagem = 5
     End Enum
 
     Public Enum TagTipo As Byte

@@ -1,0 +1,63 @@
+Namespace MGNFeConsultaProtocolo4
+
+    ''' <summary>
+    ''' SOAP 1.2 client of the NF-e 4.00 protocol query (MG, typed messages) service. The message goes in nfeDadosMsg and the
+    ''' answer comes back in nfeResultMsg, both placed straight in the SOAP body.
+    ''' </summary>
+    <System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="NFeConsultaProtocolo4Soap12", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")>  _
+    Public Class NFeConsultaProtocolo4
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+
+        Public Sub New()
+            MyBase.New
+            Me.SoapVersion = System.Web.Services.Protocols.SoapProtocolVersion.Soap12
+        End Sub
+
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4/nfeConsultaNF", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
+        Public Function nfeConsultaNF(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")> ByVal nfeDadosMsg As nfeDadosMsg) As <System.Xml.Serialization.XmlElementAttribute("nfeResultMsg", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")> nfeResultMsg
+            Dim results() As Object = Me.Invoke("nfeConsultaNF", New Object() {nfeDadosMsg})
+            Return CType(results(0),nfeResultMsg)
+        End Function
+    End Class
+
+    <System.SerializableAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")>  _
+    Public Class nfeDadosMsg
+
+        <System.Xml.Serialization.XmlTextAttribute(),  _
+         System.Xml.Serialization.XmlAnyElementAttribute()>  _
+        Public Property Any() As System.Xml.XmlNode()
+    End Class
+
+    <System.SerializableAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeConsultaProtocolo4")>  _
+    Public Class nfeResultMsg
+
+        <System.Xml.Serialization.XmlTextAttribute(),  _
+         System.Xml.Serialization.XmlAnyElementAttribute()>  _
+        Public Property Any() As System.Xml.XmlNode()
+    End Class
+
+    <System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class nfeConsultaNFCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+
+        Private results() As Object
+
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+
+        Public ReadOnly Property Result() As nfeResultMsg
+            Get
+                Me.RaiseExceptionIfNecessary
+                Return CType(Me.results(0),nfeResultMsg)
+            End Get
+        End Property
+    End Class
+
+End Namespace
