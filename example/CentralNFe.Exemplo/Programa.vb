@@ -13,6 +13,9 @@ Public Module Programa
             If byArgumentos(i) = "--passes" Then lPassagens = CInt(byArgumentos(i + 1))
         Next
 
+        ' With CENTRALNFE_SEFAZ set, the authorities' hosts go to the local stand-in.
+        If Environment.GetEnvironmentVariable("CENTRALNFE_SEFAZ") <> "" Then SefazLocal.Redirecionamento.Ativar(Environment.GetEnvironmentVariable("CENTRALNFE_SEFAZ"))
+
         Dim lConexao As New Connection(Environment.GetEnvironmentVariable("CENTRALNFE_BANCO"))
         Dim lCommander As New Commander
         If Environment.GetEnvironmentVariable("CENTRALNFE_CAMINHO") <> "" Then lCommander.Caminho = Environment.GetEnvironmentVariable("CENTRALNFE_CAMINHO")
