@@ -230,7 +230,7 @@ Partial Public Class NFE
                 dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE " & tblNFePendencia.Update & " where controle = " & bytblNfe.Fields("Controle") & " and Status <> 3 and Status <> 4 ")
 
                 Dim Msg As String = " Nota: [" & bytblNfe.Fields("NotaNFe") & "] OK. " & FormatDateTime(ds.Tables("retEnviNFe").Rows(0)("dhRecbto")) & " - " & ds.Tables("retEnviNFe").Rows(0)("cStat") & " - " & ds.Tables("retEnviNFe").Rows(0)("xMotivo")
-                Imprime(Msg, bytblNfe.Fields("Controle"))
+                Imprime(Msg, bytblNfe.Fields("Controle"), 0, False)
 
             ElseIf ds.Tables("retEnviNFe").Rows(0).Item("cStat") = 402 Then
                 Dim Msg As String = "Erro Nota: [" & bytblNfe.Fields("Notanfe") & "]. NECESSÁRIO REMOVER ACENTUAÇÃO - " & ds.Tables("retEnviNFe").Rows(0).Item("cStat") & " - " & ds.Tables("retEnviNFe").Rows(0).Item("xMotivo")

@@ -247,7 +247,6 @@ Partial Public Class NFE
 
                 'Grupo gDif (Diferimento)
                 If fCommander.ValNull(rsGetData.Fields("IBSUFind_gDif"), "**") = 1 Then   'SE IBSUF_Ind_gDif = 1
-                    l_xmlTexto = l_xmlTexto & "<gDif>"
                     l_Sql = "SELECT IBSUF_pDif.CampoValor IBSpDif, IBSUF_vDif.CampoValor IBS_vDif"
                     l_Sql = l_Sql & " FROM MovimentoItem"
                     l_Sql = l_Sql & " OUTER APPLY (SELECT CampoValor FROM MovimentoItemTributo WHERE ControleDoItem = MovimentoItem.Controle AND CampoNome = 'pDif' AND Tributo = 'IBSUF') AS IBSUF_pDif"
@@ -257,6 +256,7 @@ Partial Public Class NFE
                     rsGetTrib.Open(l_Sql, dbNFE, True, 0, 10, 0, "")
 
                     If Not rsGetTrib.EOF Then
+                        l_xmlTexto = l_xmlTexto & "<gDif>"
                         TagAdiciona(l_xmlTexto, "pDif", fCommander.ValNull(rsGetTrib.Fields("IBSpDif"), 0), TagTipo.Decimal_0, "", 4)
                         TagAdiciona(l_xmlTexto, "vDif", fCommander.ValNull(rsGetTrib.Fields("IBS_vDif"), 0), TagTipo.Decimal_0, "", 2)
                         l_xmlTexto = l_xmlTexto & "</gDif>"

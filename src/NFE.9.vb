@@ -137,7 +137,7 @@ Partial Public Class NFE
                             ' For any model other than 55, the sale movement is also closed.
                             If bytblNFE.Fields("modelonfe") <> 55 Then
                                 tblNfe2.Clear()
-                                tblNfe2.Add("ECFStatus", ECFStatus.Fechada)
+                                tblNfe2.Add("ECFStatus", CInt(ECFStatus.Fechada))
                                 fCommander.AtribuirDataOperador(tblNfe2)
                                 Call dbNFE.Execute("update " & fBaseCupom & ".Movimento " & tblNfe2.Update & " where Controle = " & tblRetorno.Fields("Controle"))
 

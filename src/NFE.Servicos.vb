@@ -181,10 +181,6 @@ Partial Public Class NFE
         dbNFE.Execute("UPDATE " & fBaseCupom & ".NFeStatusServico " & lRegistro.Update(False) & " WHERE Controle = " & byControle)
     End Sub
 
-    Private Sub ProcessarNFEModoSincrono(byControle As Double)
-        Throw New NotImplementedException("ProcessarNFEModoSincrono: issue 5")
-    End Sub
-
     Private Sub CancelarWEBNFEEvento4(bytblFilial As Recordset, bytblNFE As Recordset)
         Throw New NotImplementedException("CancelarWEBNFEEvento4: issue 6")
     End Sub

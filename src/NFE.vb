@@ -181,16 +181,7 @@ Partial Public Class NFE
         tblFilial.Open(sSql, dbNFE)
         While Not tblFilial.EOF
 
-            sSql = "SELECT Filial.VersaoNfe,Filial.TipoDocumento, Filial.TagIPINFe, Filial.NFCeTokenID, Filial.NFCeToken, Filial.Certificado,Filial.CertificadoBase64, Filial.CertificadoSenha, filial.CertificadoA3, Filial.CertificadoA3Senha,"
-            sSql = sSql & " UFRegiao.CodigoIBGE AS cUF, Filial.Codigo, Filial.UsarNFE, Filial.Enquadramento, Filial.Horarioverao, Filial.FusoHorario,  Filial.Pis, Filial.Cofins, Filial.CNAE, Filial.IM, Filial.CodigoServico,"
-            sSql = sSql & " Filial.Nome, Filial.RazaoSocial, Filial.Endereco, Filial.NumeroEndereco, Filial.Bairro, Filial.CEP, Filial.Documento, Filial.UF, Cidade.CodigoMunicipioFOL AS CidadeIBGE,"
-            sSql = sSql & " Cidade.Nome AS NomeCidade, Filial.UF, Filial.CodPais, Filial.Fone, Filial.IE, Filial.CodigoRegimeTributario, NaoCalculaIPI, Filial.TipoEmpresa, Filial.TpEmissao, Filial.NFCeQRCodeVersao, Filial.EnderecoComplemento"
-            sSql = sSql & " FROM " & fBaseCRP & ".Filial AS Filial"
-            sSql = sSql & " LEFT JOIN Cidade ON Filial.CodigoCidade = Cidade.Codigo"
-            sSql = sSql & " LEFT JOIN UFRegiao ON Filial.UF = UFRegiao.Estado"
-            sSql = sSql & " where Filial.Codigo = " & tblFilial.Fields("FilialNFe")
-
-            tblRegistros.Open(sSql, dbNFE)
+            tblRegistros.Open(SQLFilialNFE(tblFilial.Fields("FilialNFe")), dbNFE)
 
             ' Every step gets the same branch row, which carries the branch's certificate, version
             ' and address fields.
@@ -223,6 +214,22 @@ Partial Public Class NFE
         '************************** FUNÇÕES **************************
 
     End Sub
+
+    ''' <summary>
+    ''' The branch row every NF-e step gets: certificate, version, address fields and the state code.
+    ''' </summary>
+    Private Function SQLFilialNFE(ByVal byFilial As Long) As String
+        Dim sSql As String = "SELECT Filial.VersaoNfe,Filial.TipoDocumento, Filial.TagIPINFe, Filial.NFCeTokenID, Filial.NFCeToken, Filial.Certificado,Filial.CertificadoBase64, Filial.CertificadoSenha, filial.CertificadoA3, Filial.CertificadoA3Senha,"
+        sSql = sSql & " UFRegiao.CodigoIBGE AS cUF, Filial.Codigo, Filial.UsarNFE, Filial.Enquadramento, Filial.Horarioverao, Filial.FusoHorario,  Filial.Pis, Filial.Cofins, Filial.CNAE, Filial.IM, Filial.CodigoServico,"
+        sSql = sSql & " Filial.Nome, Filial.RazaoSocial, Filial.Endereco, Filial.NumeroEndereco, Filial.Bairro, Filial.CEP, Filial.Documento, Filial.UF, Cidade.CodigoMunicipioFOL AS CidadeIBGE,"
+        sSql = sSql & " Cidade.Nome AS NomeCidade, Filial.UF, Filial.CodPais, Filial.Fone, Filial.IE, Filial.CodigoRegimeTributario, NaoCalculaIPI, Filial.TipoEmpresa, Filial.TpEmissao, Filial.NFCeQRCodeVersao, Filial.EnderecoComplemento"
+        sSql = sSql & " FROM " & fBaseCRP & ".Filial AS Filial"
+        sSql = sSql & " LEFT JOIN Cidade ON Filial.CodigoCidade = Cidade.Codigo"
+        sSql = sSql & " LEFT JOIN UFRegiao ON Filial.UF = UFRegiao.Estado"
+        sSql = sSql & " where Filial.Codigo = " & byFilial
+
+        Return sSql
+    End Function
 
     Public Sub SalvarPDF(ByVal byTblFilial As Recordset)
 

@@ -13,7 +13,7 @@ Public Class Ambiente
     Public ReadOnly Caminho As String = Path.Combine(Pasta, "instalacao")
 
     Public Sub New()
-        For Each lPasta In {"nfe", "Schema"}
+        For Each lPasta In {"nfe", "Schema", "schema"}
             Dim lOrigem = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, lPasta)
             If Not Directory.Exists(lOrigem) Then Continue For
             Directory.CreateDirectory(Path.Combine(Caminho, lPasta))

@@ -1,0 +1,88 @@
+Imports CentralDranolix.Net
+Imports CentralNFe.Net
+
+' J1 with J6 and J10: a pending NF-e and NFC-e are built, signed, sent and authorised by one pass.
+Public Class EmissaoTests
+
+    Private Shared Function Nota(byDb As Connection, byControle As Long) As Recordset
+        Dim lNota As New Recordset
+        lNota.Open("SELECT Status, Chave, Protocolo, MensagemErro, DataNFE FROM MovimentoNFE WHERE Controle = " & byControle, byDb)
+        Return lNota
+    End Function
+
+    <Fact>
+    Public Sub PassagemAutorizaNFeENFCeGravaRepositorioEFilaGNRE()
+        Sefaz.Ativa()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            Dim lCommander As New Commander
+            Cenario.Filial(lDb, Cenario.CertificadoValido)
+            lCommander.GravaEntradaPadrao("NFEImpressaoGNREAutomatica", "1", lDb)
+            lCommander.GravaEntradaPadrao("NFEImpressaoVerNotasST", "1", lDb)
+            Cenario.Venda(lDb, 100, 55, 123)
+            Cenario.Venda(lDb, 200, 65, 124, False)
+
+            Dim lNFe As New NFE(lCommander, lDb)
+            lNFe.Processa()
+            lNFe.Processa()
+
+            For Each lControle In {100L, 200L}
+                Dim lNota = Nota(lDb, lControle)
+                Assert.True(3L.Equals(lNota("Status")), CStr(lNota("MensagemErro")))
+                Assert.Equal(15, CStr(lNota("Protocolo")).Length)
+                Dim lPasta = Path.Combine(lAmbiente.Caminho, "Repositorio", "12345678000195", Format(lNota("DataNFE"), "yyyy-MM"), If(lControle = 100, "NF-e", "NFC-e"))
+                Dim lXML = File.ReadAllText(Path.Combine(lPasta, lNota("Chave") & ".xml"))
+                Assert.Contains("<nfeProc", lXML)
+                Assert.Contains("<nProt>" & lNota("Protocolo") & "</nProt>", lXML)
+            Next
+
+            Dim lGNRE As New Recordset
+            lGNRE.Open("SELECT ControleOrigem FROM DOCE..GNRE", lDb)
+            Assert.Equal(100L, lGNRE("ControleOrigem"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FilialComCertificadoVencidoDeixaAMensagemNaNota()
+        Sefaz.Ativa()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            Cenario.Filial(lDb, Cenario.CertificadoVencido)
+            Cenario.Venda(lDb, 100, 55, 125)
+
+            Call New NFE(New Commander, lDb).Processa()
+
+            Dim lNota = Nota(lDb, 100)
+            Assert.Equal(2L, lNota("Status"))
+            Assert.Contains("CERTIFICADO VENCEU EM", lNota("MensagemErro"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotaAlteradaDepoisDeAssinadaERejeitadaPeloServico()
+        Sefaz.Ativa()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            Cenario.Filial(lDb, Cenario.CertificadoValido)
+            Cenario.Venda(lDb, 100, 55, 126)
+            Dim lNFe As New NFE(New Commander, lDb)
+            lNFe.Processa()
+
+            ' The signed note of the first sale, with a value changed, sent for a second sale.
+            Dim lXML As New Recordset
+            lXML.Open("SELECT XML FROM NFE..NFE WHERE Controle = 100", lDb)
+            Dim lEnvio As New Xml.XmlDocument
+            lEnvio.LoadXml("<enviNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00""><idLote>300</idLote><indSinc>1</indSinc>" & Replace(lXML("XML"), "<vProd>20.00</vProd>", "<vProd>21.00</vProd>") & "</enviNFe>")
+            Cenario.Insere(lDb, "MovimentoNFE", "Controle", 300, "Servico", 0, "Status", 0, "FilialNFE", 1, "ModeloNFe", 55, "Versao", "4.00", "Ambiente", 2, "tpEmis", 1, "NotaNFE", 127)
+            Dim lFilial As New Recordset, lNota As New Recordset
+            lFilial.Open("SELECT * FROM CRP0001..Filial WHERE Codigo = 1", lDb)
+            lNota.Open("SELECT * FROM MovimentoNFE WHERE Controle = 300", lDb)
+            lNFe.NFeAutorizacaoSincrono4(lFilial, lEnvio, lNota)
+
+            lNota.Requery()
+            Assert.Equal(2L, lNota("Status"))
+            Assert.Contains("297", lNota("MensagemErro"))
+        End Using
+    End Sub
+
+End Class
