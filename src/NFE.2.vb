@@ -84,7 +84,7 @@ Partial Public Class NFE
 
 							TblMovCCe.Add("XMLResposta", xmlRetorno.OuterXml, Recordset.TP.Texto)
 
-							XMLRet = GerarXMLDistribuicaoCCE(byXML.OuterXml, xmlRetorno.OuterXml, byTblCCe.Fields("Sequenciaevento"))
+							XMLRet = GerarXMLDistribuicaoCCE(byXML.OuterXml, xmlRetorno.OuterXml, byTblCCe.Fields("versaoevento"))
 
 							TblMovCCe.Add("XMLDistribuicao", XMLRet, Recordset.TP.Texto)
 

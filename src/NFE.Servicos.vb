@@ -181,8 +181,5 @@ Partial Public Class NFE
         dbNFE.Execute("UPDATE " & fBaseCupom & ".NFeStatusServico " & lRegistro.Update(False) & " WHERE Controle = " & byControle)
     End Sub
 
-    Private Sub CancelarWEBNFEEvento4(bytblFilial As Recordset, bytblNFE As Recordset)
-        Throw New NotImplementedException("CancelarWEBNFEEvento4: issue 6")
-    End Sub
 
 End Class

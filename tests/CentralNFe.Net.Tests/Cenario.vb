@@ -9,6 +9,14 @@ Public Module Cenario
     Public ReadOnly CertificadoValido As String = Convert.ToBase64String(File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dados", "certificado.pfx")))
     Public ReadOnly CertificadoVencido As String = Convert.ToBase64String(File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dados", "certificado-vencido.pfx")))
 
+    Private fNota As Long = 1000
+
+    ' The stand-in keeps every note it authorised for the whole run, so each test sale takes a new number.
+    Public Function ProximaNota() As Long
+        fNota += 1
+        Return fNota
+    End Function
+
     Public Sub Insere(byDb As Connection, byTabela As String, ParamArray byCampos As Object())
         Dim lRegistro As New Recordset
         For i = 0 To byCampos.Length - 1 Step 2

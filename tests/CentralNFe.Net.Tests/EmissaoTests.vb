@@ -19,8 +19,8 @@ Public Class EmissaoTests
             Cenario.Filial(lDb, Cenario.CertificadoValido)
             lCommander.GravaEntradaPadrao("NFEImpressaoGNREAutomatica", "1", lDb)
             lCommander.GravaEntradaPadrao("NFEImpressaoVerNotasST", "1", lDb)
-            Cenario.Venda(lDb, 100, 55, 123)
-            Cenario.Venda(lDb, 200, 65, 124, False)
+            Cenario.Venda(lDb, 100, 55, Cenario.ProximaNota())
+            Cenario.Venda(lDb, 200, 65, Cenario.ProximaNota(), False)
 
             Dim lNFe As New NFE(lCommander, lDb)
             lNFe.Processa()
@@ -48,7 +48,7 @@ Public Class EmissaoTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             Cenario.Filial(lDb, Cenario.CertificadoVencido)
-            Cenario.Venda(lDb, 100, 55, 125)
+            Cenario.Venda(lDb, 100, 55, Cenario.ProximaNota())
 
             Call New NFE(New Commander, lDb).Processa()
 
@@ -64,7 +64,7 @@ Public Class EmissaoTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             Cenario.Filial(lDb, Cenario.CertificadoValido)
-            Cenario.Venda(lDb, 100, 55, 126)
+            Cenario.Venda(lDb, 100, 55, Cenario.ProximaNota())
             Dim lNFe As New NFE(New Commander, lDb)
             lNFe.Processa()
 
@@ -73,7 +73,7 @@ Public Class EmissaoTests
             lXML.Open("SELECT XML FROM NFE..NFE WHERE Controle = 100", lDb)
             Dim lEnvio As New Xml.XmlDocument
             lEnvio.LoadXml("<enviNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00""><idLote>300</idLote><indSinc>1</indSinc>" & Replace(lXML("XML"), "<vProd>20.00</vProd>", "<vProd>21.00</vProd>") & "</enviNFe>")
-            Cenario.Insere(lDb, "MovimentoNFE", "Controle", 300, "Servico", 0, "Status", 0, "FilialNFE", 1, "ModeloNFe", 55, "Versao", "4.00", "Ambiente", 2, "tpEmis", 1, "NotaNFE", 127)
+            Cenario.Insere(lDb, "MovimentoNFE", "Controle", 300, "Servico", 0, "Status", 0, "FilialNFE", 1, "ModeloNFe", 55, "Versao", "4.00", "Ambiente", 2, "tpEmis", 1, "NotaNFE", Cenario.ProximaNota())
             Dim lFilial As New Recordset, lNota As New Recordset
             lFilial.Open("SELECT * FROM CRP0001..Filial WHERE Codigo = 1", lDb)
             lNota.Open("SELECT * FROM MovimentoNFE WHERE Controle = 300", lDb)
