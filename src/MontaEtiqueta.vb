@@ -110,7 +110,7 @@ Friend Module MontaEtiqueta
 
         Dim paragrafo As New Paragraph
         paragrafo.Add(New Chunk("0 - Entrada", mFontArial8))
-        paragrafo.Add(vbCrLf)
+        paragrafo.Add(New Chunk(vbCrLf, paragrafo.Font))
         paragrafo.Add(New Chunk("1 - Saída", mFontArial8))
         paragrafo.Alignment = Element.ALIGN_CENTER
         ' A leading of 10 gives the two 8 pt lines a little extra spacing while keeping the cell
@@ -139,7 +139,7 @@ Friend Module MontaEtiqueta
 
         paragrafo = New Paragraph
         paragrafo.Add(New Chunk(protocolo, mFontArial8))
-        paragrafo.Add(vbCrLf)
+        paragrafo.Add(New Chunk(vbCrLf, paragrafo.Font))
         paragrafo.Add(New Chunk(protDataHora, mFontArial8))
 
         paragrafo.Alignment = Element.ALIGN_CENTER
@@ -153,7 +153,7 @@ Friend Module MontaEtiqueta
 
         paragrafo = New Paragraph
         paragrafo.Add(New Chunk("N° " & numeroNF, mFontArial8))
-        paragrafo.Add(vbCrLf)
+        paragrafo.Add(New Chunk(vbCrLf, paragrafo.Font))
         paragrafo.Add(New Chunk("Série: " & serieNF, mFontArial8))
 
         paragrafo.Alignment = Element.ALIGN_CENTER
@@ -249,7 +249,7 @@ Friend Module MontaEtiqueta
         Dim paragrafoNome As New Paragraph
         paragrafoNome.Leading = 10
         paragrafoNome.Add(New Chunk(emitente.Nome, mFontTimesNewRoman10Bold))
-        paragrafoNome.Add(vbCrLf)
+        paragrafoNome.Add(New Chunk(vbCrLf, paragrafoNome.Font))
         paragrafoNome.ExtraParagraphSpace = 0
 
         Dim paragrafoEnderecoInscricoesEstaduais As New Paragraph
@@ -279,6 +279,9 @@ Friend Module MontaEtiqueta
         Dim celula As New PdfPCell() With {
             .Border = 12
         }
+        ' The header with logo has two columns; the details row spans them, or it is incomplete and
+        ' not drawn.
+        celula.Colspan = tabelaEmitente.NumberOfColumns
         celula.AddElement(paragrafoNome)
         celula.AddElement(paragrafoEnderecoInscricoesEstaduais)
         tabelaEmitente.AddCell(celula)
@@ -328,7 +331,7 @@ Friend Module MontaEtiqueta
 
         paragrafo.ExtraParagraphSpace = 0
         paragrafo.Add(New Chunk(destinatario.Nome, mFontTimesNewRoman10Bold))
-        paragrafo.Add(vbCrLf)
+        paragrafo.Add(New Chunk(vbCrLf, paragrafo.Font))
         paragrafo.Leading = 10
 
         Dim paragrafoValor As New Paragraph
@@ -399,7 +402,7 @@ Friend Module MontaEtiqueta
 
         paragrafo.ExtraParagraphSpace = 0
         paragrafo.Add(New Chunk(destinatario.Nome, mFontTimesNewRoman10Bold))
-        paragrafo.Add(vbCrLf)
+        paragrafo.Add(New Chunk(vbCrLf, paragrafo.Font))
         paragrafo.Leading = 10
 
         Dim paragrafoValor As New Paragraph

@@ -14,12 +14,14 @@ Public Class MontaEtiquetaMeiaFolhaA4
 
         _etiqueta = New EtiquetaMeiaFolhaRetratoA4()
 
-        ' MargemVertical / 2 is evaluated before the subtraction. For example, Altura 400 and
-        ' MargemVertical 20 give 390.
+        ' As wide as the sections (LarguraMaximaElemento), so the content stays inside its half of
+        ' the sheet; the rows hold the framed sections without frames of their own.
         _halfPageContent = New PdfPTable(1) With {
-                .TotalWidth = _etiqueta.Altura - _etiqueta.MargemVertical / 2,
+                .TotalWidth = _etiqueta.LarguraMaximaElemento,
                 .LockedWidth = True
             }
+        _halfPageContent.DefaultCell.Border = 0
+        _halfPageContent.DefaultCell.Padding = 0
 
     End Sub
 

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 
-' Members the NF-e jobs call that the first commit does not hold. Each is written by the issue it
-' names; until then it stops its job with that name.
+' The 4.00 service addresses, the certificate and the service-status job (J8), which the NF-e jobs
+' call and the first commit does not hold.
 Partial Public Class NFE
 
     ' The 4.00 services in the order of the path and class lists below.

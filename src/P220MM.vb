@@ -64,8 +64,20 @@ Public Class EtiquetaA6
         Me.LarguraMaximaElemento = Largura - MargemHorizontal * 2
     End Sub
 
+    ''' <summary>
+    ''' One label per sheet: the body fills the single cell, as wide as the area inside the margins.
+    ''' </summary>
     Public Overrides Sub AddCorpo(body As IElement)
+        Main = New PdfPTable(1)
+        Main.TotalWidth = LarguraMaximaElemento
+        Main.DefaultCell.Border = 0
+        Main.LockedWidth = True
 
+        Dim oCelulaEtiqueta As New PdfPCell()
+        oCelulaEtiqueta.Border = Rectangle.NO_BORDER
+        oCelulaEtiqueta.Padding = 0
+        oCelulaEtiqueta.AddElement(body)
+        Main.AddCell(oCelulaEtiqueta)
     End Sub
 End Class
 Public Class EtiquetaMeiaFolhaRetratoA4
@@ -80,7 +92,8 @@ Public Class EtiquetaMeiaFolhaRetratoA4
 
     Public Overrides Sub AddCorpo(body As IElement)
         Main = New PdfPTable(2)
-        Main.TotalWidth = Largura
+        ' The area inside the margins; the whole sheet width would run past the right margin.
+        Main.TotalWidth = Largura - MargemHorizontal * 2
         Main.DefaultCell.Border = 0
         ' Locking the width keeps the two equal columns at exactly half the sheet.
         Main.LockedWidth = True

@@ -133,7 +133,7 @@ Partial Public Class PDFNFe
             ' for the branch, adds vIPIDevol.
             Rst.Open("SELECT NaoCalculaIPI FROM CRP0001..Filial WHERE Codigo = " & fFilial, fDb, True, 0, 10, 0, "")
             If Not Rst.EOF Then
-                If Rst.Fields("NaoCalculaIPI") = 1 Then
+                If fCommander.ValNull(Rst.Fields("NaoCalculaIPI"), "**") = 1 Then
                     PDFTexto(fX + fCampoComprimento - 2, fY + 4, FontFactory.HELVETICA, 8, 2, 1, Format(CDbl(Replace(fDS.Tables("ICMSTot").Rows(0)("vIPI"), ".", ",")), "###,###,##0.00"))
                 Else
                     PDFTexto(fX + fCampoComprimento - 2, fY + 4, FontFactory.HELVETICA, 8, 2, 1, Format(CDbl(Replace(fDS.Tables("ICMSTot").Rows(0)("vIPI"), ".", ",")) + CDbl(Replace(fDS.Tables("ICMSTot").Rows(0)("vIPIDevol"), ".", ",")), "###,###,##0.00"))

@@ -512,6 +512,8 @@ Public Class PDFNFeEtiqueta
         configManager.UsarLogo = Not (ValNull(fCommander.BuscaEntradaPadrao("NFEImpressaoRemoveLogotipo", fDb), "**") = 1)
         If configManager.UsarLogo Then
             configManager.Logo = BuscaEtiquetaConfig.BuscaLogo(byFilial, pastaLogo, fDb)
+            ' Without a stored or saved logo the header goes without it, as semLogo does in Processar.
+            configManager.UsarLogo = configManager.Logo IsNot Nothing
         End If
 
         configManager.ImprimirDestinatarioReduzido = (ValNull(fCommander.BuscaEntradaPadrao("NFEImpressaoReduzirDestinatario", fDb), "**") = 1)
@@ -525,6 +527,8 @@ Public Class PDFNFeEtiqueta
         ' The protocol is matched by the key from the NF-e result, so the NF-e XML must be
         ' read first.
         dadosNota.Protocolo = XmlNFE.RetornaDadosProtocoloNfeXml(byXMLProt, dadosNota.NFE.Chave)
+        ' An unreadable protocol gives Nothing; the label then prints without it, as Processar does.
+        If dadosNota.Protocolo Is Nothing Then dadosNota.Protocolo = New DadosProtocoloNFE
         dadosNota.Identificacao = XmlNFE.RetornaDadosIdentificacaoNfeXml(byVisualizacaoDanfeTerceiros)
         dadosNota.Emitente = XmlNFE.RetornaDadosEmitenteNfe(configManager.ImprimirNomeFantasia)
         dadosNota.Destinatario = XmlNFE.RetornaDadosDestinatario(dadosNota.NFE.Versao)
@@ -537,6 +541,8 @@ Public Class PDFNFeEtiqueta
         Dim etiquetaContainer As IDanfeEtiquetaBuilder
         If (configManager.ImprimirMeiaFolha) Then
             etiquetaContainer = New MontaEtiquetaMeiaFolhaA4()
+        Else
+            etiquetaContainer = New MontaEtiquetaA6()
         End If
 
         etiquetaContainer.AddTitulo()
@@ -839,7 +845,7 @@ Public Class PDFNFeEtiqueta
         'Coluna Entrada NF
         p = New Paragraph
         p.Add(New Chunk("0 - Entrada", mFontArial8))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.Add(New Chunk("1 - Saída", mFontArial8))
         p.Alignment = 1
         p.Leading = 10
@@ -864,7 +870,7 @@ Public Class PDFNFeEtiqueta
         'Coluna Protocolo, Data
         p = New Paragraph
         p.Add(New Chunk(fProtocolo, mFontArial8))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.Add(New Chunk(fdhProtocolo, mFontArial8))
         p.Alignment = 1
         p.Leading = 10
@@ -877,7 +883,7 @@ Public Class PDFNFeEtiqueta
         'Coluna Série
         p = New Paragraph
         p.Add(New Chunk("N° " & fNumNF, mFontArial8))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.Add(New Chunk("Série: " & fSerie, mFontArial8))
         p.Alignment = 1
         p.Leading = 10
@@ -964,7 +970,7 @@ Public Class PDFNFeEtiqueta
         p = New Paragraph
         p.Leading = 10
         p.Add(New Chunk(fNomeEmit, mFontTimesNewRoman10Bold))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.ExtraParagraphSpace = 0
 
         Dim p2 As New Paragraph
@@ -1070,7 +1076,7 @@ Public Class PDFNFeEtiqueta
         p = New Paragraph
         p.ExtraParagraphSpace = 0
         p.Add(New Chunk(fNomeDest, mFontTimesNewRoman10Bold))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.Leading = 10
 
         Dim p2 As New Paragraph
@@ -1215,7 +1221,7 @@ Public Class PDFNFeEtiqueta
         p = New Paragraph
         p.ExtraParagraphSpace = 0
         p.Add(New Chunk(fNomeDest, mFontTimesNewRoman10Bold))
-        p.Add(vbNewLine)
+        p.Add(New Chunk(vbNewLine, p.Font))
         p.Leading = 10
         Dim p2 As New Paragraph
         p2.Leading = 10

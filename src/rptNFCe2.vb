@@ -184,6 +184,8 @@ Public Class rptNFCe2
         fPDF.Close()
         Arquivo.Close()
 
+        ' Reached only when the PDF was written; a note that cannot be read throws instead.
+        Return True
     End Function
 
 
@@ -215,6 +217,8 @@ Public Class rptNFCe2
         fPDF.Close()
         Arquivo.Close()
 
+        ' Reached only when the PDF was written; a note that cannot be read throws instead.
+        Return True
     End Function
 
 
@@ -393,7 +397,7 @@ Public Class rptNFCe2
 
             ' More than 10 digits gets the five-digit prefix mask, e.g. 12345678901 → (12)
             ' 34567-8901. Ten digits give (12) 3456-7890.
-            If fDadosXML.Tables("enderEmit").Rows(0).Item("Fone") <> "" Then
+            If fCommander.ValNull(fDadosXML.Tables("enderEmit").Rows(0).Item("Fone"), "") <> "" Then
                 If Len(fCommander.SoNumeros(fDadosXML.Tables("enderEmit").Rows(0).Item("Fone"), "")) > 10 Then
                     TMPStringNFEDOC = "Fone: " & Format(CDbl(fCommander.SoNumeros(fDadosXML.Tables("enderEmit").Rows(0).Item("Fone"), "")), "\(00\) 00000\-0000")
                 Else

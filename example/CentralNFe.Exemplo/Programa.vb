@@ -23,6 +23,9 @@ Public Module Programa
         ' The library writes its daily logs here and expects the folder to exist.
         Directory.CreateDirectory(Path.Combine(lCommander.Caminho, "log"))
 
+        ' The on-demand calls for receipts run alone, instead of the passes.
+        If byArgumentos.Length > 0 AndAlso {"--nfce-pdf", "--texto", "--carne", "--montarpdf"}.Contains(byArgumentos(0)) Then Return Recibo(byArgumentos, lCommander, lConexao)
+
         Dim lProcessos As New Dictionary(Of String, Action)
         lProcessos.Add("NFE", AddressOf New NFE(lCommander, lConexao).Processa)
         lProcessos.Add("NFeDistDFe", AddressOf New NFeDistDFe(lCommander, lConexao).Processa)
@@ -41,6 +44,56 @@ Public Module Programa
             If lPassagens > 0 AndAlso lPassagem >= lPassagens Then Exit Do
             Threading.Thread.Sleep(5000)
         Loop
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The calls a host makes on demand for its receipts: the NFC-e DANFE (--nfce-pdf), a text slip
+    ''' (--texto), a carnê (--carne, printed: each page is drawn to a PNG) and a receipt text as
+    ''' ESC/POS or PDF (--montarpdf). Returns the exit code.
+    ''' </summary>
+    Private Function Recibo(byArgumentos As String(), byCommander As Commander, byConexao As Connection) As Integer
+        Dim lOpcao = Function(byNome As String) If(Array.IndexOf(byArgumentos, byNome) >= 0 AndAlso Array.IndexOf(byArgumentos, byNome) < byArgumentos.Length - 1, byArgumentos(Array.IndexOf(byArgumentos, byNome) + 1), "")
+        Select Case byArgumentos(0)
+            Case "--nfce-pdf"
+                ' --nfce-pdf <controle> <saida.pdf>
+                Dim lRelatorio As New rptNFCe2(byCommander, byConexao, "GERAL.DBO", "", CDbl(byArgumentos(1)))
+                lRelatorio.GerarPDF(byArgumentos(2), CDbl(byArgumentos(1)))
+                lRelatorio.Dispose()
+            Case "--texto"
+                ' --texto <filial> <arquivo de texto> <saida.pdf> [título]
+                Dim lRelatorio As New rptNFCe2(byCommander, byConexao, "GERAL.DBO", "", 0)
+                lRelatorio.GerarPDFTexto(byArgumentos(3), CLng(byArgumentos(1)), File.ReadAllText(byArgumentos(2)), If(byArgumentos.Length > 4, byArgumentos(4), ""), False, 0, "", byCommander.IDTerminal)
+                lRelatorio.Dispose()
+            Case "--carne"
+                ' --carne <controle do título> <saida.png>; further pages go to <saida>-2.png, …
+                Dim lRelatorio As New rptNFCe2(byCommander, byConexao, "GERAL.DBO", "", 0)
+                If Not lRelatorio.ImprimirCarne(285, CDbl(byArgumentos(1)), 0, 0, "", byCommander.IDTerminal, 1100) Then
+                    Console.WriteLine("Título sem parcelas para o carnê: " & byArgumentos(1))
+                    Return 1
+                End If
+                ' A host hands rptNFCe to PrintDocument.PrintPage; here each page is drawn on an image.
+                Dim lPagina As Integer = 0
+                Dim lMaisPaginas As Boolean
+                Do
+                    lPagina += 1
+                    Using lImagem As New Drawing.Bitmap(300, 1100), lGrafico = Drawing.Graphics.FromImage(lImagem)
+                        lGrafico.Clear(Drawing.Color.White)
+                        Dim lEvento As New Drawing.Printing.PrintPageEventArgs(lGrafico, New Drawing.Rectangle(0, 0, 300, 1100), New Drawing.Rectangle(0, 0, 300, 1100), Nothing)
+                        lRelatorio.rptNFCe(Nothing, lEvento)
+                        lMaisPaginas = lEvento.HasMorePages
+                        lImagem.Save(If(lPagina = 1, byArgumentos(2), Path.ChangeExtension(byArgumentos(2), Nothing) & "-" & lPagina & ".png"), Drawing.Imaging.ImageFormat.Png)
+                    End Using
+                Loop While lMaisPaginas
+            Case "--montarpdf"
+                ' --montarpdf <arquivo base64> <impressora> [saida.pdf | --visualizar] [--qrcode <texto>] [--chave <chave>]:
+                ' ESC/POS to the printer's queue, or the PDF saved (with a file) or previewed.
+                Dim lSaida As String = If(byArgumentos.Length > 3 AndAlso Not byArgumentos(3).StartsWith("--"), byArgumentos(3), "")
+                Dim lRecibo As New NFCePDF
+                lRecibo.MontarPDF(File.ReadAllText(byArgumentos(1)).Trim(), lSaida <> "" Or byArgumentos.Contains("--visualizar"), byArgumentos(2),
+                                  byQRCode:=lOpcao("--qrcode"), byCaminhoNomeArquivo:=lSaida, byChaveNFE:=lOpcao("--chave"))
+                lRecibo.Dispose()
+        End Select
         Return 0
     End Function
 

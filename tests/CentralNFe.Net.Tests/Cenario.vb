@@ -62,7 +62,7 @@ Public Module Cenario
                    "NaturezaItem", lCFOP, "Quantidade", 1, "ValorUnitario", 5.5, "TotalItem", 5.5, "TributacaoICMS", 10, "baseICM", 5.5, "aliqicm", 12, "ValorICM", 0.66,
                    "baseicmssubst", 7.7, "PercICMSST", 20, "PercMVA", 40, "ValorICMSSubst", 0.88, "CSTpis", "07", "CSTCofins", "07")
         End If
-        Insere(byDb, "MovimentoNFE", "Controle", byControle, "Servico", 0, "Status", 0, "StatusCancelar", 0, "FilialNFE", 1, "ModeloNFe", byModelo)
+        Insere(byDb, "MovimentoNFE", "Controle", byControle, "Servico", 0, "Status", 0, "StatusCancelar", 0, "FilialNFE", 1, "ModeloNFe", byModelo, "Terminal", 1)
         Return byControle
     End Function
 
