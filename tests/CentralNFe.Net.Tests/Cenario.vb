@@ -17,6 +17,13 @@ Public Module Cenario
         Return fNota
     End Function
 
+    ''' <summary>The MovimentoNFE row of a sale, as the library left it.</summary>
+    Public Function Nota(byDb As Connection, byControle As Long) As Recordset
+        Dim lNota As New Recordset
+        lNota.Open("SELECT * FROM MovimentoNFE WHERE Controle = " & byControle, byDb)
+        Return lNota
+    End Function
+
     Public Sub Insere(byDb As Connection, byTabela As String, ParamArray byCampos As Object())
         Dim lRegistro As New Recordset
         For i = 0 To byCampos.Length - 1 Step 2

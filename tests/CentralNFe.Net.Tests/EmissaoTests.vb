@@ -4,12 +4,6 @@ Imports CentralNFe.Net
 ' J1 with J6 and J10: a pending NF-e and NFC-e are built, signed, sent and authorised by one pass.
 Public Class EmissaoTests
 
-    Private Shared Function Nota(byDb As Connection, byControle As Long) As Recordset
-        Dim lNota As New Recordset
-        lNota.Open("SELECT Status, Chave, Protocolo, MensagemErro, DataNFE FROM MovimentoNFE WHERE Controle = " & byControle, byDb)
-        Return lNota
-    End Function
-
     <Fact>
     Public Sub PassagemAutorizaNFeENFCeGravaRepositorioEFilaGNRE()
         Sefaz.Ativa()
@@ -27,7 +21,7 @@ Public Class EmissaoTests
             lNFe.Processa()
 
             For Each lControle In {100L, 200L}
-                Dim lNota = Nota(lDb, lControle)
+                Dim lNota = Cenario.Nota(lDb, lControle)
                 Assert.True(3L.Equals(lNota("Status")), CStr(lNota("MensagemErro")))
                 Assert.Equal(15, CStr(lNota("Protocolo")).Length)
                 Dim lPasta = Path.Combine(lAmbiente.Caminho, "Repositorio", "12345678000195", Format(lNota("DataNFE"), "yyyy-MM"), If(lControle = 100, "NF-e", "NFC-e"))
@@ -52,7 +46,7 @@ Public Class EmissaoTests
 
             Call New NFE(New Commander, lDb).Processa()
 
-            Dim lNota = Nota(lDb, 100)
+            Dim lNota = Cenario.Nota(lDb, 100)
             Assert.Equal(2L, lNota("Status"))
             Assert.Contains("CERTIFICADO VENCEU EM", lNota("MensagemErro"))
         End Using

@@ -5,12 +5,6 @@ Imports CentralNFe.Net
 ' selects it to the one the code records.
 Public Class EventosTests
 
-    Private Shared Function Nota(byDb As Connection, byControle As Long) As Recordset
-        Dim lNota As New Recordset
-        lNota.Open("SELECT * FROM MovimentoNFE WHERE Controle = " & byControle, byDb)
-        Return lNota
-    End Function
-
     Private Shared Sub Altera(byDb As Connection, byTabela As String, byOnde As String, ParamArray byCampos As Object())
         Dim lRegistro As New Recordset
         For i = 0 To byCampos.Length - 1 Step 2
@@ -25,7 +19,7 @@ Public Class EventosTests
         Cenario.Venda(byDb, 100, 55, Cenario.ProximaNota())
         Dim lNFe As New NFE(New Commander, byDb)
         lNFe.Processa()
-        Assert.Equal(3L, Nota(byDb, 100)("Status"))
+        Assert.Equal(3L, Cenario.Nota(byDb, 100)("Status"))
         Return lNFe
     End Function
 
@@ -39,7 +33,7 @@ Public Class EventosTests
 
             lNFe.Processa()
 
-            Dim lNota = Nota(lDb, 100)
+            Dim lNota = Cenario.Nota(lDb, 100)
             Assert.Equal(4L, lNota("StatusCancelar"))
             Assert.Equal(15, CStr(lNota("ProtocoloCancelar")).Length)
             Dim lXML As New Recordset
@@ -61,7 +55,7 @@ Public Class EventosTests
 
             Call New NFE(New Commander, lDb).Processa()
 
-            Dim lNota = Nota(lDb, 300)
+            Dim lNota = Cenario.Nota(lDb, 300)
             Assert.Equal(2L, lNota("StatusCancelar"))
             Assert.Contains("Erro cancelando NF-e", lNota("MensagemErro"))
         End Using
@@ -77,7 +71,7 @@ Public Class EventosTests
             Dim lNFe As New NFE(New Commander, lDb)
             ' The note is built and stored, but the service does not answer the synchronous send.
             Sefaz.ForaDoAr(AddressOf lNFe.Processa)
-            Assert.Equal(5L, Nota(lDb, 100)("Status"))
+            Assert.Equal(5L, Cenario.Nota(lDb, 100)("Status"))
 
             ' A host sends the stored note again in an asynchronous lot, then a pass reads the receipt.
             Dim lXML As New Recordset, lFilial As New Recordset
@@ -86,11 +80,11 @@ Public Class EventosTests
             Dim lEnvio As New Xml.XmlDocument
             lEnvio.LoadXml("<enviNFe xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00""><idLote>100</idLote><indSinc>0</indSinc>" & lXML("XML") & "</enviNFe>")
             lNFe.NFeAutorizacao4(lFilial, lEnvio, 100, "4.00", 2, "55", 1, 100)
-            Assert.Equal(1L, Nota(lDb, 100)("Status"))
-            Assert.Equal(15, CStr(Nota(lDb, 100)("Recibo")).Length)
+            Assert.Equal(1L, Cenario.Nota(lDb, 100)("Status"))
+            Assert.Equal(15, CStr(Cenario.Nota(lDb, 100)("Recibo")).Length)
 
             lNFe.Processa()
-            Dim lNota = Nota(lDb, 100)
+            Dim lNota = Cenario.Nota(lDb, 100)
             Assert.Equal(3L, lNota("Status"))
             Assert.Equal(15, CStr(lNota("Protocolo")).Length)
         End Using
@@ -102,7 +96,7 @@ Public Class EventosTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             NotaAutorizada(lDb)
-            Dim lNumeros = {Cenario.ProximaNota(), CLng(Nota(lDb, 100)("NotaNFE"))}
+            Dim lNumeros = {Cenario.ProximaNota(), CLng(Cenario.Nota(lDb, 100)("NotaNFE"))}
             For i = 0 To 1
                 Dim lNumero = lNumeros(i)
                 Cenario.Insere(lDb, "MovimentoNFE", "Controle", 1000 + i, "Servico", 0, "Status", 7, "StatusCancelar", 0, "FilialNFE", 1, "ModeloNFe", 55, "Versao", "4.00",
@@ -111,11 +105,11 @@ Public Class EventosTests
 
             Call New NFE(New Commander, lDb).Processa()
 
-            Dim lLivre = Nota(lDb, 1000)
+            Dim lLivre = Cenario.Nota(lDb, 1000)
             Assert.Equal(7L, lLivre("StatusCancelar"))
             Assert.Equal(15, CStr(lLivre("ProtocoloInutilizar")).Length)
             Assert.Single(Directory.GetFiles(lAmbiente.Caminho, "*-Inut.xml", SearchOption.AllDirectories))
-            Dim lUsado = Nota(lDb, 1001)
+            Dim lUsado = Cenario.Nota(lDb, 1001)
             Assert.Equal(2L, lUsado("StatusCancelar"))
             Assert.Contains("241", lUsado("MensagemErro"))
         End Using
@@ -127,7 +121,7 @@ Public Class EventosTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             Dim lNFe = NotaAutorizada(lDb)
-            Dim lChave As String = Nota(lDb, 100)("Chave")
+            Dim lChave As String = Cenario.Nota(lDb, 100)("Chave")
             Cenario.Insere(lDb, "MovimentoCCe", "ChaveEvento", lChave, "SequenciaEvento", 1, "TipoEvento", "110110", "VersaoEvento", "1.00",
                            "DescricaoEvento", "Carta de Correcao", "xCorrecao", "Corrige a especie dos volumes para caixa",
                            "xCondUso", "A Carta de Correcao e disciplinada pelo paragrafo 1o-A do art. 7o do Convenio S/N", "DataEvento", Now, "StatusEvento", 1)
