@@ -11,8 +11,15 @@ Public Class MontaEtiquetaMeiaFolhaA4
     Private _halfPageContent As PdfPTable
 
     Public Sub New()
+        Me.New(New EtiquetaMeiaFolhaRetratoA4())
+    End Sub
 
-        _etiqueta = New EtiquetaMeiaFolhaRetratoA4()
+    ''' <summary>
+    ''' The same rows on another label (MontaEtiquetaA6).
+    ''' </summary>
+    Protected Sub New(etiqueta As Etiqueta)
+
+        _etiqueta = etiqueta
 
         ' As wide as the sections (LarguraMaximaElemento), so the content stays inside its half of
         ' the sheet; the rows hold the framed sections without frames of their own.
