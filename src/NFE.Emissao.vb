@@ -181,11 +181,7 @@ Partial Public Class NFE
             rowXML = ds.Tables("emit").Rows.Add()
             rowXML("infNFe_Id") = lInfNFe_Id
             Dim lEmit_Id As Long = rowXML("emit_Id")
-            If bytblFilial.Fields("TipoDocumento") = 2 Then
-                rowXML("CPF") = fCommander.SoNumeros(bytblFilial.Fields("Documento"))
-            Else
-                rowXML("CNPJ") = Regex.Replace(bytblFilial.Fields("Documento").ToString(), "[^a-zA-Z0-9]", "")
-            End If
+            Documento(rowXML, bytblFilial.Fields("TipoDocumento"), bytblFilial.Fields("Documento"))
             rowXML("xNome") = Left(bytblFilial.Fields("RazaoSocial"), 60)
             If fCommander.ValNull(bytblFilial.Fields("Nome"), "") <> "" Then rowXML("xFant") = Left(bytblFilial.Fields("Nome"), 60)
             rowXML("IE") = fCommander.SoNumeros(bytblFilial.Fields("IE"))
@@ -232,11 +228,7 @@ Partial Public Class NFE
             If fCommander.ValNull(tblMovimento.Fields("EntregaEndereco"), "") <> "" Then
                 rowXML = ds.Tables("entrega").Rows.Add()
                 rowXML("infNFe_Id") = lInfNFe_Id
-                If tblMovimento.Fields("EntregaTipoDocumento") = 2 Then
-                    rowXML("CPF") = fCommander.SoNumeros(tblMovimento.Fields("EntregaDocumento"))
-                Else
-                    rowXML("CNPJ") = Regex.Replace(fCommander.ValNull(tblMovimento.Fields("EntregaDocumento"), ""), "[^a-zA-Z0-9]", "")
-                End If
+                Documento(rowXML, tblMovimento.Fields("EntregaTipoDocumento"), tblMovimento.Fields("EntregaDocumento"))
                 rowXML("xNome") = Left(fCommander.ValNull(tblMovimento.Fields("EntregaNome"), ""), 60)
                 Endereco(rowXML, tblMovimento.Fields("EntregaEndereco"), tblMovimento.Fields("EntregaNumeroEndereco"), tblMovimento.Fields("EntregaEnderecoComplemento"), tblMovimento.Fields("EntregaBairro"),
                          tblMovimento.Fields("EntregaCidadeIBGE"), tblMovimento.Fields("EntregaCidadeNome"), tblMovimento.Fields("EntregaUF"), tblMovimento.Fields("EntregaCEP"), DBNull.Value)
@@ -505,6 +497,15 @@ Partial Public Class NFE
         Return CPonto(Format(CDec(fCommander.ValNull(byValor, "**")), "0." & StrDup(byCasas, "0")))
     End Function
 
+    ''' <summary>CPF (TipoDocumento 2) in digits; otherwise the CNPJ, which may also hold letters.</summary>
+    Private Sub Documento(byLinha As DataRow, byTipo As Object, byDocumento As Object)
+        If byTipo = 2 Then
+            byLinha("CPF") = fCommander.SoNumeros(byDocumento)
+        Else
+            byLinha("CNPJ") = Regex.Replace(fCommander.ValNull(byDocumento, ""), "[^a-zA-Z0-9]", "")
+        End If
+    End Sub
+
     Private Sub Endereco(byLinha As DataRow, byLogradouro As Object, byNumero As Object, byComplemento As Object, byBairro As Object, byCidadeIBGE As Object, byCidade As Object, byUF As Object, byCEP As Object, byFone As Object,
                          Optional byPais As Object = Nothing, Optional byNomePais As Object = Nothing)
         byLinha("xLgr") = Left(fCommander.ValNull(byLogradouro, ""), 60)
@@ -620,11 +621,7 @@ Partial Public Class NFE
             If Not tblTransportadora.EOF Then
                 rowXML = ds.Tables("transporta").Rows.Add()
                 rowXML("transp_Id") = byTransp_Id
-                If tblTransportadora.Fields("TipoDocumento") = 2 Then
-                    rowXML("CPF") = fCommander.SoNumeros(tblTransportadora.Fields("Documento"))
-                Else
-                    rowXML("CNPJ") = Regex.Replace(fCommander.ValNull(tblTransportadora.Fields("Documento"), ""), "[^a-zA-Z0-9]", "")
-                End If
+                Documento(rowXML, tblTransportadora.Fields("TipoDocumento"), tblTransportadora.Fields("Documento"))
                 rowXML("xNome") = Left(fCommander.ValNull(tblTransportadora.Fields("RazaoSocial"), tblTransportadora.Fields("Nome")), 60)
                 If fCommander.SoNumeros(fCommander.ValNull(tblTransportadora.Fields("IE"), "")) <> "" Then rowXML("IE") = fCommander.SoNumeros(tblTransportadora.Fields("IE"))
                 If fCommander.ValNull(tblTransportadora.Fields("Endereco"), "") <> "" Then rowXML("xEnder") = Left(tblTransportadora.Fields("Endereco") & ", " & fCommander.ValNull(tblTransportadora.Fields("NumeroEndereco"), "S/N"), 60)
