@@ -153,7 +153,7 @@ Public Class ConsultaCadastro
             Exit Sub
         Else
             ' This is a LEFT JOIN, so a UF missing from UFRegiao still returns the row, with
-            ' CodigoIBGE null. That code is only sent in the header for MS, PE and AM.
+            ' CodigoIBGE null; the 4.00 services need no such code.
             xConsulta.Open("SELECT ForcliConsultaCadastro.*, UFRegiao.CodigoIBGE FROM ForcliConsultaCadastro LEFT JOIN UFRegiao ON ForcliConsultaCadastro.UF = UFRegiao.Estado WHERE ForcliConsultaCadastro.Controle = " & byControle, dbNFE)
             If xConsulta.EOF Then
                 ImprimeConsultaCadastro(byControle, "ForcliConsultaCadastro [" & byControle & "] não encontrado...", 2)
@@ -211,31 +211,9 @@ Public Class ConsultaCadastro
                 o_NFeRecepcao.ClientCertificates.Add(xCertificado)
 
                 Try
-                    ' MS, PE and AM need the nfeCabecMsg SOAP header, with versaoDados and the
-                    ' state's IBGE code from UFRegiao.
-                    If fServidorSefaz = "MS" Or fServidorSefaz = "PE" Then
-                        o_NFeCabecMsg.versaoDados = fVersao
-                        o_NFeCabecMsg.cUF = xConsulta.Fields("CodigoIBGE")
-                        o_NFeRecepcao.nfeCabecMsgValue = o_NFeCabecMsg
-                        fRetorno = o_NFeRecepcao.consultaCadastro2(fDocumento)
-                    ElseIf fServidorSefaz = "AM" Then
-                        o_NFeCabecMsg.versaoDados = fVersao
-                        o_NFeCabecMsg.cUF = xConsulta.Fields("CodigoIBGE")
-                        o_NFeRecepcao.nfeCabecMsgValue = o_NFeCabecMsg
-                        fRetorno = o_NFeRecepcao.nfeRecepcaoEvento(fDocumento)
-                    ElseIf xConsulta.Fields("UF") = "MG" Then
-                        'entra aqui só para o seguinte caso:
-                        '"versao="2.00" está sendo rejeitado nos tipos padrões 3, 4 e 5 no cabeçalho SOAP. É obrigatório utilizar "versao="4.00" neste tipo padrão. Documento não validado."
-                        Dim fdadosMsg As New MGCadConsultaCadastro4.nfeDadosMsg
-                        ' The document is wrapped as a child node of nfeDadosMsg.Any, and an
-                        ' XML declaration cannot sit inside another element, so it is stripped
-                        ' here.
-                        fDocumento.LoadXml(fDocumento.OuterXml.Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", ""))
-                        fdadosMsg.Any = New XmlNode() {fDocumento}
-                        fRetorno = o_NFeRecepcao.consultaCadastro(fdadosMsg)(0)(2)
-                    Else
-                        fRetorno = o_NFeRecepcao.consultaCadastro(fDocumento)
-                    End If
+                    ' Every state, AM, MG, MS and PE included, gets a client of the 4.00
+                    ' consultaCadastro operation from BuscarURL; it takes the document as is.
+                    fRetorno = o_NFeRecepcao.consultaCadastro(fDocumento)
 
                     ' ReadXml builds one DataTable per element name, such as infCons,
                     ' retConsCad and infCad. fDocumento is reloaded with the response so
@@ -593,28 +571,20 @@ Public Class ConsultaCadastro
         End Select
 
         Try
-            If fServidorSefaz = "MS" Or fServidorSefaz = "PE" Then
+            If fServidorSefaz = "AM" Or fServidorSefaz = "MG" Or fServidorSefaz = "MS" Or fServidorSefaz = "PE" Then
+                ' The addresses above are these states' 4.00 service, whose SOAP 1.2 binding is the
+                ' same in every state; none of them has a proxy of its own, so SP's serves.
+                o_NFeRecepcao = New consultaCadastroSP.CadConsultaCadastro4
+            Else
                 ' The proxy is found by name in this assembly. For example SP builds
                 ' "CentralNFe.Net.consultaCadastroSP.CadConsultaCadastro4". A generated
                 ' proxy's namespace must follow this pattern, or creation fails, is logged,
                 ' and execution continues.
-                o_NFeRecepcao = Activator.CreateInstance(Type.GetType("CentralNFe.Net." & byClasse & fServidorSefaz & ".CadConsultaCadastro2"))
-            ElseIf fServidorSefaz = "AM" Then
-                o_NFeRecepcao = Activator.CreateInstance(Type.GetType("CentralNFe.Net." & byClasse & fServidorSefaz & ".RecepcaoEvento"))
-            ElseIf fServidorSefaz = "MG" Then
-                o_NFeRecepcao = Activator.CreateInstance(Type.GetType("CentralNFe.Net.MGCadConsultaCadastro4.CadConsultaCadastro4"))
-            Else
                 o_NFeRecepcao = Activator.CreateInstance(Type.GetType("CentralNFe.Net." & byClasse & fServidorSefaz & ".CadConsultaCadastro4"))
             End If
         Catch ex As Exception
             ImprimeConsultaCadastro(fControle, "Erro carregando CLASSE: " & byClasse & " UF: " & byUF & " URL: " & fURL & " Erro: " & ex.Message, 2)
         End Try
-
-        ' MG gets its header type from the consultaCadastroMG namespace, although its proxy
-        ' comes from MGCadConsultaCadastro4.
-        If fServidorSefaz = "AM" Or fServidorSefaz = "MG" Or fServidorSefaz = "MS" Or fServidorSefaz = "PE" Then
-            o_NFeCabecMsg = Activator.CreateInstance(Type.GetType("CentralNFe.Net." & byClasse & fServidorSefaz & ".nfeCabecMsg"))
-        End If
 
         o_NFeRecepcao.url = fURL
 

@@ -34,10 +34,11 @@ Public Class Commander
         Return CStr(xValor)
     End Function
 
+    ' The value is kept verbatim: a date-like text (ClassTribDownloadJSON's yyyy-MM-dd) is compared as written.
     Public Sub GravaEntradaPadrao(byEntrada As String, byValor As String, byConnection As Connection, Optional byOperador As Integer = 0)
         byConnection.Executar("INSERT INTO GERAL.EntradaPadrao (Nome, Operador, Valor, DataAlt) VALUES (" &
                               Recordset.Formatar(byEntrada, Recordset.TP.Texto) & ", " & byOperador & ", " &
-                              Recordset.Formatar(If(byValor, ""), Recordset.TP.Texto) & ", GETDATE())" &
+                              "'" & If(byValor, "").Replace("'", "''") & "', GETDATE())" &
                               " ON CONFLICT (Nome, Operador) DO UPDATE SET Valor = excluded.Valor, DataAlt = excluded.DataAlt")
     End Sub
 

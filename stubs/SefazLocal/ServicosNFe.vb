@@ -18,6 +18,7 @@ Partial Public Class ServicosNFe
                 Case "consSitNFe" : Return ConsultaSituacao(byMensagem)
                 Case "inutNFe" : Return Inutilizacao(byMensagem)
                 Case "envEvento" : Return RecepcaoEvento(byMensagem)
+                Case "ConsCad" : Return ConsultaCadastro(byMensagem)
             End Select
         End SyncLock
         Return Nothing

@@ -54,6 +54,11 @@ Public Class Servidor
         Dim lCaminho = lPedido.Url.AbsolutePath.TrimStart("/"c)
         Dim lSoap12 = If(lPedido.ContentType, "").StartsWith("application/soap+xml", StringComparison.OrdinalIgnoreCase)
         Try
+            If lPedido.HttpMethod = "GET" AndAlso lCaminho.StartsWith(ConsultaClassTrib.Host & "/") Then
+                Dim lJson = ConsultaClassTrib.Consultar(lCaminho)
+                Responder(byContexto, If(lJson Is Nothing, 404, 200), "application/json; charset=utf-8", If(lJson, "{}"))
+                Return
+            End If
             If lPedido.HttpMethod <> "POST" Then
                 Responder(byContexto, 404, "text/plain; charset=utf-8", "SefazLocal: caminho nao atendido: " & lCaminho)
                 Return
@@ -88,7 +93,8 @@ Public Class Servidor
 
             Dim lResultado As New XElement(XName.Get(NomeResultado(lParametro.LocalName, lOperacao), lParametro.NamespaceURI), lResposta)
             If lOperacao IsNot Nothing Then
-                lResultado = New XElement(XName.Get(lOperacao.LocalName & "Response", lOperacao.NamespaceURI), lResultado)
+                ' MT's wrapped registry client names its response element nfeResultMsg.
+                lResultado = New XElement(XName.Get(If(lOperacao.LocalName = "consultaCadastro", "nfeResultMsg", lOperacao.LocalName & "Response"), lOperacao.NamespaceURI), lResultado)
             End If
             Responder(byContexto, 200, TipoConteudo(lSoap12), Envelope(lSoap12, lResultado.ToString(SaveOptions.DisableFormatting)))
         Catch ex As Exception
@@ -108,7 +114,7 @@ Public Class Servidor
     Private Shared Function NomeResultado(byParametro As String, byOperacao As XmlElement) As String
         If byOperacao IsNot Nothing Then
             Select Case byOperacao.LocalName
-                Case "nfeDistDFeInteresse", "nfeIntegracaoContab", "nfeIntegracaoSEAPA", "nfeIntegracaoOrgao", "cteIntegracaoContab"
+                Case "consultaCadastro", "nfeDistDFeInteresse", "nfeIntegracaoContab", "nfeIntegracaoSEAPA", "nfeIntegracaoOrgao", "cteIntegracaoContab"
                     Return byOperacao.LocalName & "Result"
             End Select
         End If
