@@ -30,7 +30,6 @@ Public Class ConsultaCadastro
     ''' ClientCertificates and consultaCadastro are resolved by name at run time.
     ''' </summary>
     Dim o_NFeRecepcao As Object
-    Dim o_NFeCabecMsg As Object
     Private fBaseCRP As String
     Private fRodando As Boolean = False
 
@@ -184,8 +183,8 @@ Public Class ConsultaCadastro
 
                 Try
                     ' This must run before the certificate is attached, because it creates a
-                    ' fresh proxy in o_NFeRecepcao and sets fServidorSefaz, which picks the
-                    ' call branch below.
+                    ' fresh proxy in o_NFeRecepcao and sets fServidorSefaz, which picks how
+                    ' the dates below are stored.
                     Call BuscarURL(xConsulta.Fields("UF"), "consultaCadastro", "", "", 1, False)
                 Catch ex As Exception
                     ImprimeConsultaCadastro(byControle, "Erro carregando URL: " & ex.Message, 2)

@@ -4,7 +4,8 @@
 ''' <summary>
 ''' Listens on http://127.0.0.1:port/. The first path segment is the authority's host name (see
 ''' Redirecionamento). Finds the fiscal message inside the SOAP body, lets ServicosNFe answer it
-''' and wraps the answer the way the caller's proxy reads it back.
+''' and wraps the answer the way the caller's proxy reads it back. GETs of the ClassTrib host go to
+''' ConsultaClassTrib.
 ''' </summary>
 Public Class Servidor
 
