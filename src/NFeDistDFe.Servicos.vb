@@ -4,8 +4,9 @@ Imports CentralDranolix.Net
 ' issue. Until then each stops its job with that name.
 Partial Public Class NFeDistDFe
 
+    ' The ADN and SEFIN answers carry their XML as Base64 of gzip, which Unzip reads.
     Public Function DescomprimirXML(byConteudo As String) As String
-        Throw New NotImplementedException("DescomprimirXML: DF-e issue (J12-J16)")
+        Return Unzip(byConteudo)
     End Function
 
     Private Sub BaixarNotaAutomaticamente(byChave As String, byFilial As Integer)

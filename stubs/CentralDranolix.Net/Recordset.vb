@@ -157,6 +157,8 @@ Public Class Recordset
     ' dates as 'yyyy-MM-dd HH:mm:ss' local time, text quote-doubled.
     Friend Shared Function Formatar(byValor As Object, byTipo As TP) As String
         If byValor Is Nothing OrElse IsDBNull(byValor) Then Return "NULL"
+        ' An enum (an HTTP status code) goes in as its number, as ADO passes it.
+        If TypeOf byValor Is [Enum] Then byValor = Convert.ToInt64(byValor)
         If TypeOf byValor Is Boolean Then Return If(CBool(byValor), "1", "0")
         If TypeOf byValor Is Byte() Then Return "X'" & BitConverter.ToString(CType(byValor, Byte())).Replace("-", "") & "'"
         If byTipo = TP.Nenhum Then

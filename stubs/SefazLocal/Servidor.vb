@@ -54,6 +54,7 @@ Public Class Servidor
         Dim lCaminho = lPedido.Url.AbsolutePath.TrimStart("/"c)
         Dim lSoap12 = If(lPedido.ContentType, "").StartsWith("application/soap+xml", StringComparison.OrdinalIgnoreCase)
         Try
+            If ServicosNFSe.Atender(byContexto, lCaminho) Then Return
             If lPedido.HttpMethod <> "POST" Then
                 Responder(byContexto, 404, "text/plain; charset=utf-8", "SefazLocal: caminho nao atendido: " & lCaminho)
                 Return
