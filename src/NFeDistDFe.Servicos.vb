@@ -4,7 +4,7 @@ Imports CentralDranolix.Net
 ' issue. Until then each stops its job with that name.
 Partial Public Class NFeDistDFe
 
-    ' The ADN and SEFIN answers carry their XML as Base64 of gzip, which Unzip reads.
+    ''' <summary>Base64 of a gzip stream back to its text, which is what Unzip does.</summary>
     Public Function DescomprimirXML(byConteudo As String) As String
         Return Unzip(byConteudo)
     End Function
