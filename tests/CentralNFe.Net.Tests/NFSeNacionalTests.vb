@@ -20,7 +20,7 @@ Public Class NFSeNacionalTests
     Private Shared Function Prestador(byDb As Connection) As String
         Cenario.Filial(byDb, Cenario.CertificadoValido)
         Altera(byDb, "CRP0001..Filial", "Codigo = 1", "UsarNFSe", 1, "NFSeLayout", 8, "VersaoNFSe", "1.00", "AmbienteNFSe", 2, "IM", "1234567",
-               "NFSECodigoTributacaoNacional", "010701", "CodigoServico", "01.07", "Email", "nfse@empresateste.com.br")
+               "NFSECodigoTributacaoNacional", "010701", "CodigoServico", "001", "Email", "nfse@empresateste.com.br")
         fTomador += 1
         Dim lCNPJ = fTomador.ToString("00000000") & "000100"
         Cenario.Insere(byDb, "UFRegiao", "Estado", "RJ", "CodigoIBGE", 33)
