@@ -60,6 +60,7 @@ Public Class Servidor
                 Responder(byContexto, If(lJson Is Nothing, 404, 200), "application/json; charset=utf-8", If(lJson, "{}"))
                 Return
             End If
+            If ServicosNFSe.Atender(byContexto, lCaminho) Then Return
             If lPedido.HttpMethod <> "POST" Then
                 Responder(byContexto, 404, "text/plain; charset=utf-8", "SefazLocal: caminho nao atendido: " & lCaminho)
                 Return
