@@ -32,6 +32,7 @@ Public Module Programa
         lProcessos.Add("NFSeNacional", AddressOf New NFSeNacional(lConexao, lCommander).Processa)
         lProcessos.Add("ConsultaCadastro", AddressOf New ConsultaCadastro(lCommander, lConexao).Processa)
         lProcessos.Add("ClassTrib", AddressOf New ClassTrib(lConexao, lCommander).Processa)
+        lProcessos.Add("NFCom", AddressOf New NFCom(lCommander, lConexao).Processa)
 
         Dim lPassagem As Integer = 0
         Do
