@@ -78,6 +78,7 @@ Public Class Servidor
             If lParametro Is Nothing Then Throw New ArgumentException("Corpo SOAP vazio.")
 
             Dim lResposta = ServicosNFe.Processar(lMensagem)
+            If lResposta Is Nothing Then lResposta = ServicosNFCom.Processar(lParametro, lMensagem)
             If lResposta Is Nothing Then
                 Dim lNome = If(lMensagem Is Nothing, lParametro.LocalName, lMensagem.LocalName)
                 Console.WriteLine("SefazLocal: {0} {1}: mensagem nao reconhecida", lCaminho, lNome)
