@@ -308,14 +308,14 @@ Partial Public Class NFCom
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "1", .ID = "NFComConsulta", .URL = "https://nfcom.svrs.rs.gov.br/WS/NFComConsulta/NFComConsulta.asmx", .Classe = "NFComConsulta.NFComConsulta"})
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "1", .ID = "NFComRecepcao", .URL = "https://nfcom.svrs.rs.gov.br/WS/NFComRecepcao/NFComRecepcao.asmx", .Classe = "NFComRecepcao.NFComRecepcao"})
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "1", .ID = "NFComRecepcaoEvento", .URL = "https://nfcom.svrs.rs.gov.br/WS/NFComRecepcaoEvento/NFComRecepcaoEvento.asmx", .Classe = "NFComRecepcaoEvento.NFComRecepcaoEvento"})
-        lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "1", .ID = "NFComStatusServico", .URL = "https://nfcom.svrs.rs.gov.br/WS/NFComStatusServico/NFComStatusServico.asmx", .Classe = "NFComStatusServico.nfcomStatusServicoNF"})
+        lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "1", .ID = "NFComStatusServico", .URL = "https://nfcom.svrs.rs.gov.br/WS/NFComStatusServico/NFComStatusServico.asmx", .Classe = "NFComStatusServico.NFComStatusServico"})
 
         ' Ambiente "2" entries point to the homologation hosts, and Ambiente "1" entries point
         ' to production.
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "2", .ID = "NFComConsulta", .URL = "https://nfcom-homologacao.svrs.rs.gov.br/WS/NFComConsulta/NFComConsulta.asmx", .Classe = "NFComConsulta.NFComConsulta"})
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "2", .ID = "NFComRecepcao", .URL = "https://nfcom-homologacao.svrs.rs.gov.br/WS/NFComRecepcao/NFComRecepcao.asmx", .Classe = "NFComRecepcao.NFComRecepcao"})
         lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "2", .ID = "NFComRecepcaoEvento", .URL = "https://nfcom-homologacao.svrs.rs.gov.br/WS/NFComRecepcaoEvento/NFComRecepcaoEvento.asmx", .Classe = "NFComRecepcaoEvento.NFComRecepcaoEvento"})
-        lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "2", .ID = "NFComStatusServico", .URL = "https://nfcom-homologacao.svrs.rs.gov.br/WS/NFComStatusServico/NFComStatusServico.asmx", .Classe = "NFComStatusServico.nfcomStatusServicoNF"})
+        lsNFeServer.Add(New NFeServer With {.UF = "SVRS", .Versao = "1.00", .Modelo = "62", .Ambiente = "2", .ID = "NFComStatusServico", .URL = "https://nfcom-homologacao.svrs.rs.gov.br/WS/NFComStatusServico/NFComStatusServico.asmx", .Classe = "NFComStatusServico.NFComStatusServico"})
 
 
         ' ID is matched ignoring case. The other fields use "=", which Option Compare Text
