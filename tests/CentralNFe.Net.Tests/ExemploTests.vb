@@ -10,7 +10,7 @@ Public Class ExemploTests
 
             Assert.True(File.Exists(Path.Combine(lAmbiente.Banco, "GERAL.db")))
             Dim lLog = lAmbiente.Logs()
-            For Each lProcessador In {"NFE", "NFeDistDFe", "NFSeNacional", "ConsultaCadastro", "ClassTrib"}
+            For Each lProcessador In {"NFE", "NFeDistDFe", "NFSeNacional", "ConsultaCadastro", "ClassTrib", "NFCom"}
                 Assert.Contains(lProcessador & ".Processa executado na passagem 1", lLog)
             Next
             Assert.DoesNotContain("Erro", lLog, StringComparison.OrdinalIgnoreCase)
