@@ -122,6 +122,27 @@ Public Class NFComTests
     End Sub
 
     <Fact>
+    Public Sub NotaComBoletoAindaNaoGeradoNaoETransmitidaQuandoAConfiguracaoPedeOMovimentoBancario()
+        Sefaz.Ativa()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            Dim lCommander As New Commander
+            NFComPendente(lDb)
+            lCommander.GravaEntradaPadrao("AguardarMovtoBancoParaGerarNFCom", "1", lDb)
+            Cenario.Insere(lDb, "TipoContasGeral", "Codigo", 1, "ImprimeBoleto", 1)
+            Cenario.Insere(lDb, "CondicoesPgto", "Codigo", 1, "Nome", "BOLETO 30 DIAS", "TipoContas", 1)
+            Altera(lDb, "Movimento", "Controle = 400", "FormaPgto", 1)
+
+            Call New NFCom(lCommander, lDb).Processa()
+
+            Dim lNota = Cenario.Nota(lDb, 400)
+            Assert.Equal(2L, lNota("Status"))
+            Assert.Contains("Não foi possível localizar boleto gerado para NFCom.", lNota("MensagemErro"))
+            Assert.True(IsDBNull(lNota("Protocolo")) OrElse CStr(lNota("Protocolo")) = "")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NFComAlteradaDepoisDeAssinadaERejeitadaPeloServico()
         Sefaz.Ativa()
         Using lAmbiente As New Ambiente
