@@ -86,7 +86,7 @@ Public Class NFComTests
             lNFCom.Processa()
             Dim lProtocolo = Cenario.Nota(lDb, 400)("Protocolo")
             ' As if the answer had been lost: the note waits for the re-query with no protocol.
-            Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Protocolo", "", "Tentativa", 0)
+            Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Protocolo", "")
 
             For lPassagem = 2 To 14
                 lNFCom.Processa()
