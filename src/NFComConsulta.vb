@@ -260,7 +260,7 @@ Partial Public Class NFCom
 
 
                 Case Else
-                    strMotivo = "SITUAÇÃO ATUAL. Chave : [" & dsXMLNfe.Tables("infProt").Rows(0)("chNFCom") & "]. " & dsXMLNfe.Tables("retConsSitNFCom").Rows(0)("cStat") & " - " & dsXMLNfe.Tables("retConsSitNFCom").Rows(0)("xMotivo")
+                    strMotivo = "SITUAÇÃO ATUAL. Chave : [" & bytblNFE.Fields("Chave") & "]. " & dsXMLNfe.Tables("retConsSitNFCom").Rows(0)("cStat") & " - " & dsXMLNfe.Tables("retConsSitNFCom").Rows(0)("xMotivo")
                     Imprime(strMotivo, bytblNFE.Fields("Controle"), 0, False, True, False, 0)
 
                     tblNFE.Open("SELECT Controle, Tentativa FROM " & fBaseCupom & ".MovimentoNFe AS MovimentoNFe WHERE Controle = " & bytblNFE.Fields("Controle"), dbNFCom)

@@ -101,6 +101,27 @@ Public Class NFComTests
     End Sub
 
     <Fact>
+    Public Sub NotaPendenteQueOServicoNaoConheceVoltaParaEnvio()
+        Sefaz.Ativa()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            NFComPendente(lDb)
+            ' Left waiting with a key the service never received (217 on the query).
+            Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Chave", "35261212345678000195620010000009991000009993")
+            Dim lNFCom As New NFCom(New Commander, lDb)
+
+            For lPassagem = 1 To 15
+                lNFCom.Processa()
+            Next
+
+            Dim lNota = Cenario.Nota(lDb, 400)
+            Assert.Contains("217 - Rejeicao: NFCom nao consta na base de dados da SEFAZ", lNota("MensagemErro"))
+            Assert.True(3L.Equals(lNota("Status")), CStr(lNota("MensagemErro")))
+            Assert.Equal(15, CStr(lNota("Protocolo")).Length)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelamentoRegistradoCancelaAVenda()
         Sefaz.Ativa()
         Using lAmbiente As New Ambiente
