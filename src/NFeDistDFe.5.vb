@@ -87,7 +87,7 @@ Partial Public Class NFeDistDFe
 
                 ' Once the stored history passes 2000 characters it is replaced by the new entry
                 ' alone instead of growing further.
-                If Len(tblConsulta.Fields("mensagemConsulta")) > 2000 Then
+                If Len(tblConsulta.Fields("mensagemConsulta") & "") > 2000 Then
                     tblRet.Add("mensagemConsulta", FormatDateTime(Now) + vbCrLf + Replace(byMSG, "'", "''") + vbCrLf + vbCrLf, Recordset.TP.tpString)
                 Else
                     tblRet.Add("mensagemConsulta", tblConsulta.Fields("mensagemConsulta") & FormatDateTime(Now) & vbCrLf & Replace(byMSG, "'", "''") & vbCrLf & vbCrLf, Recordset.TP.tpString)
