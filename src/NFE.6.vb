@@ -51,7 +51,7 @@ Partial Public Class NFE
 
                         If tbDownload.Fields("Versaonfe") = "4.00" Then
 
-                            sFuncionou = TransmitirEvento4(tbDownload.Fields("Chave"), tbDownload.Fields("Filial"), tbDownload.Fields("UF"), tbDownload.Fields("tpEvento"), tbDownload.Fields("dhEvento"), tbDownload.Fields("descEvento"), Mensagem, tbDownload.Fields("HorarioVerao"), tbDownload.Fields("cstat"), tbDownload.Fields("xJust"), tbDownload.Fields("Sequencial"))
+                            sFuncionou = TransmitirEvento4(tbDownload.Fields("Chave"), tbDownload.Fields("Filial"), tbDownload.Fields("FilialUF"), tbDownload.Fields("tpEvento"), tbDownload.Fields("dhEvento"), tbDownload.Fields("descEvento"), Mensagem, ValNull(tbDownload.Fields("HorarioVerao"), 0), ValNull(tbDownload.Fields("cstat"), 0), tbDownload.Fields("xJust") & "", tbDownload.Fields("Sequencial"), True)
 
                         End If
 

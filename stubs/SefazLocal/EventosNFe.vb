@@ -73,7 +73,7 @@ Partial Public Class ServicosNFe
         If lStat = 0 AndAlso lId <> "ID" & lTipo & lChave & lSeq.ToString("00") Then lStat = 572
         If lStat = 0 AndAlso Not ChaveValida(lChave) Then lStat = 236
         If lStat = 0 AndAlso Not {"110110", "110111", "210200", "210210", "210220", "210240"}.Contains(lTipo) Then lStat = 491
-        If lStat = 0 AndAlso Not Notas.TryGetValue(lChave, lNota) Then lStat = 494
+        If lStat = 0 AndAlso Not Notas.TryGetValue(lChave, lNota) Then lStat = If(lTipo.StartsWith("2102"), 217, 494)
         If lStat = 0 AndAlso EventosRegistrados.Contains(lRegistro) Then lStat = 573
         If lStat = 0 Then
             Select Case lTipo
@@ -99,8 +99,8 @@ Partial Public Class ServicosNFe
                         lStat = 135
                     End If
                 Case Else
-                    ' Recipient manifestation: only the note's recipient may register it.
-                    lStat = If(lAutor <> lNota.Destinatario.PadLeft(14, "0"c), 575, 135)
+                    ' Recipient manifestation: only the note's recipient may register it, and not against its earlier one.
+                    lStat = If(lAutor <> lNota.Destinatario.PadLeft(14, "0"c), 575, If(ManifestacaoConflitante(lNota, lTipo), 650, 135))
             End Select
         End If
 

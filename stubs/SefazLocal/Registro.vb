@@ -161,6 +161,7 @@ Friend Module Registro
             Case 574 : Return "Rejeicao: O autor do evento diverge do emissor da NF-e"
             Case 575 : Return "Rejeicao: O autor do evento diverge do destinatario da NF-e"
             Case 594 : Return "Rejeicao: O numero de sequencia do evento informado e maior que o permitido"
+            Case 650 : Return "Rejeicao: Manifestacao do destinatario conflitante com manifestacao ja registrada"
         End Select
         Return "Rejeicao"
     End Function

@@ -9,6 +9,7 @@
 Partial Public Class ServicosNFe
 
     Public Shared Function Processar(byMensagem As XmlElement) As XElement
+        If byMensagem IsNot Nothing AndAlso byMensagem.LocalName = "consSitCTe" Then Return ConsultaSituacaoCTe(byMensagem)
         If byMensagem Is Nothing OrElse byMensagem.NamespaceURI <> NsNFe Then Return Nothing
         SyncLock Trava
             Select Case byMensagem.LocalName
@@ -18,6 +19,8 @@ Partial Public Class ServicosNFe
                 Case "consSitNFe" : Return ConsultaSituacao(byMensagem)
                 Case "inutNFe" : Return Inutilizacao(byMensagem)
                 Case "envEvento" : Return RecepcaoEvento(byMensagem)
+                Case "distDFeInt" : Return DistribuicaoDFe(byMensagem)
+                Case "consGTIN" : Return ConsultaGTIN(byMensagem)
             End Select
         End SyncLock
         Return Nothing
