@@ -64,8 +64,8 @@ Partial Public Class ServicosNFe
     ''' <summary>
     ''' Adds to the feeds what happened since the last query: the data file once, then for each
     ''' note with a recipient its summary, its events and, once the recipient acknowledged it
-    ''' (210200 or 210210), the full note. The issuer's events reach the recipient as a summary
-    ''' (resEvento) until then.
+    ''' (210200 or 210210), the full note. The issuer's events other than the cancellation reach
+    ''' the recipient as a summary (resEvento) until then.
     ''' </summary>
     Private Shared Sub AtualizarFeeds()
         If Not fArquivoLido Then
@@ -90,7 +90,8 @@ Partial Public Class ServicosNFe
             For Each lEvento In lNota.Eventos
                 Dim lInf = lEvento.Descendants(XName.Get("infEvento", NsNFe)).First()
                 Dim lQual = lInf.@Id
-                If lCiencia OrElse lInf.Element(XName.Get("tpEvento", NsNFe)).Value.StartsWith("2102") Then
+                Dim lTipo = lInf.Element(XName.Get("tpEvento", NsNFe)).Value
+                If lCiencia OrElse lTipo.StartsWith("2102") OrElse lTipo = "110111" Then
                     Publicar(lParte, "ev|" & lQual, "procEventoNFe_v1.00.xsd", lNota.Chave, lEvento)
                 ElseIf Not Publicados.Contains(lParte & "|ev|" & lQual) Then
                     Publicar(lParte, "resev|" & lQual, "resEvento_v1.01.xsd", lNota.Chave, ResumoEvento(lEvento))
