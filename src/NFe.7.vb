@@ -23,8 +23,8 @@ Partial Public Class NFE
         Dim bnRetornoNFE As XmlElement
         Dim byDataSetRetorno As New DataSet
         Dim bxNFe As New XmlDocument
-        ' cOrgao always takes the national code here, whatever byUF is; byUF only selects the
-        ' service URL.
+        ' cOrgao always takes the national code here, whatever byUF is; with byNacional False byUF
+        ' selects the service URL, with True (LerDownload) the national one is used.
         Dim byCodigoUFNacional As Long = BuscarcUF("NACIONAL")
         Dim rsDadosFilial As New Recordset
         Dim rsWork As New Recordset
