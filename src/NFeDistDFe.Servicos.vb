@@ -16,7 +16,10 @@ Partial Public Class NFeDistDFe
     ''' </summary>
     Private Sub BaixarNotaAutomaticamente(byChave As String, byFilial As Integer)
         Dim lDownload As New Recordset, lFilial As New Recordset, lRegistro As New Recordset
-        Dim lOnde As String = " WHERE Chave = '" & Replace(byChave, "'", "''") & "' AND Filial = " & byFilial
+        ' The key goes into the condition the way the data layer renders the values it writes.
+        lRegistro.Add("Chave", byChave, Recordset.TP.Texto)
+        Dim lOnde As String = " WHERE" & Mid(lRegistro.Update(False), 5) & "AND Filial = " & CLng(byFilial)
+        lRegistro.Clear()
 
         lDownload.Open("SELECT Status FROM DownloadNFE" & lOnde, dbNFE)
         If Not lDownload.EOF AndAlso fCommander.ValNull(lDownload.Fields("Status"), 0) = 1 Then Exit Sub
