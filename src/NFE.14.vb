@@ -7,7 +7,17 @@ Imports System.IO
 
 Partial Public Class NFE
 
-
+    ''' <summary>
+    ''' For the on-demand mail of another processor (NFSeNacional.EnviarEmail): the connection and
+    ''' database names that EnviarEmailOld and Imprime use, without the status queue and the
+    ''' processors that the full constructor starts.
+    ''' </summary>
+    Friend Sub New(ByVal byCommander As Commander, ByVal byDB As Connection, ByVal bySomenteEmail As Boolean)
+        dbNFE = byDB
+        fCommander = byCommander
+        fBaseCRP = "CRP0001.DBO"
+        fBaseCupom = "GERAL.DBO"
+    End Sub
 
     ''' <summary>
     ''' Emails an issued NF-e (model 55) or NFC-e (any other model) located by access key to the
@@ -185,7 +195,11 @@ Partial Public Class NFE
                     vgEmail_Mensagem = vgEmail_Mensagem & "</html>"
                     ''--------------------------------FIM MENSAGEM
 
-                    If byModelo <> "55" Then
+                    If byModelo = "NFS-e" Then
+                        ' NFSeNacional.EnviarEmail: the same message for a service invoice.
+                        vgEmail_Assunto = Replace(vgEmail_Assunto, "NF-e", "NFS-e")
+                        vgEmail_Mensagem = Replace(Replace(Replace(vgEmail_Mensagem, "NF-e ", "NFS-e "), "NF-e..", "NFS-e."), "Nota Fiscal Eletrônica", "Nota Fiscal de Serviço Eletrônica")
+                    ElseIf byModelo <> "55" Then
                         vgEmail_Assunto = Replace(vgEmail_Assunto, "NF-e", "NFC-e")
                         ' The longer "NFC-e" would push the dotted labels out of line. "NF-e.."
                         ' becomes "NFC-e." so the columns stay aligned, for example "NF-e.....:"

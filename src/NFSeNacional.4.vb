@@ -363,8 +363,17 @@ Partial Public Class NFSeNacional
 
         Return True
     End Function
+    ''' <summary>
+    ''' Mails the NFS-e of byControle, byArquivo plus ".xml" and ".pdf" (its XML and DANFSE in the
+    ''' repository), to the taker through NFE.EnviarEmailOld: the branch's account, message and
+    ''' history as for a note.
+    ''' </summary>
     Public Sub EnviarEmail(ByVal byControle As Double, ByVal byArquivo As String)
-
+        Dim xTBL As New Recordset
+        xTBL.Open("SELECT Chave FROM MovimentoNFE WHERE Controle = " & byControle, fDB)
+        If Not xTBL.EOF Then
+            Call New NFE(fCommander, fDB, True).EnviarEmailOld(xTBL.Fields("Chave"), byArquivo, "NFS-e", "")
+        End If
     End Sub
     ''' <summary>
     ''' Templates carry {chaveAcesso}, {UltimoNSU} or {NSU} placeholders that the caller must

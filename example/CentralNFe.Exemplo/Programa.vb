@@ -25,6 +25,7 @@ Public Module Programa
 
         ' The on-demand calls for receipts run alone, instead of the passes.
         If byArgumentos.Length > 0 AndAlso {"--nfce-pdf", "--texto", "--carne", "--montarpdf"}.Contains(byArgumentos(0)) Then Return Recibo(byArgumentos, lCommander, lConexao)
+        If byArgumentos.Length > 0 AndAlso {"--email", "--teste-email", "--email-nfse"}.Contains(byArgumentos(0)) Then Return Email(byArgumentos, lCommander, lConexao)
 
         Dim lProcessos As New Dictionary(Of String, Action)
         lProcessos.Add("NFE", AddressOf New NFE(lCommander, lConexao).Processa)
@@ -93,6 +94,27 @@ Public Module Programa
                 lRecibo.MontarPDF(File.ReadAllText(byArgumentos(1)).Trim(), lSaida <> "" Or byArgumentos.Contains("--visualizar"), byArgumentos(2),
                                   byQRCode:=lOpcao("--qrcode"), byCaminhoNomeArquivo:=lSaida, byChaveNFE:=lOpcao("--chave"))
                 lRecibo.Dispose()
+        End Select
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The mail calls a host makes on demand: a note's XML and PDF to its recipient (--email), the
+    ''' branch account's test message (--teste-email, printing the outcome the library records) and
+    ''' an NFS-e's XML and DANFSE to its taker (--email-nfse). Returns the exit code.
+    ''' </summary>
+    Private Function Email(byArgumentos As String(), byCommander As Commander, byConexao As Connection) As Integer
+        Select Case byArgumentos(0)
+            Case "--email"
+                ' --email <chave> <arquivo sem extensão> [modelo: 55 (default) or 65]
+                Call New NFE(byCommander, byConexao).EnviarEmailOld(byArgumentos(1), byArgumentos(2), If(byArgumentos.Length > 3, byArgumentos(3), "55"), "")
+            Case "--teste-email"
+                ' --teste-email <filial> <endereço>
+                Call New NFE(byCommander, byConexao).TesteEmailAutomatico("Enviar: " & byArgumentos(1) & "-" & byArgumentos(2))
+                Console.WriteLine(byCommander.BuscaEntradaPadrao("FilialTesteEnvioEmailAutomatico", byConexao))
+            Case "--email-nfse"
+                ' --email-nfse <controle> <arquivo sem extensão>
+                Call New NFSeNacional(byConexao, byCommander).EnviarEmail(CDbl(byArgumentos(1)), byArgumentos(2))
         End Select
         Return 0
     End Function
