@@ -20,9 +20,9 @@ Partial Public Class NFE
     End Sub
 
     ''' <summary>
-    ''' Emails an issued NF-e (model 55) or NFC-e (any other model) located by access key to the
-    ''' customer and, optionally, to the carrier. It ends silently when the key is not found or the
-    ''' branch has no e-mail account (ControleEmailConta = 0).
+    ''' Emails an issued NF-e (model 55), NFS-e (model "NFS-e") or NFC-e (any other model) located
+    ''' by access key to the customer and, optionally, to the carrier. It ends silently when the key
+    ''' is not found or the branch has no e-mail account (ControleEmailConta = 0).
     ''' </summary>
     Public Sub EnviarEmailOld(ByVal byChave As String, ByVal byArquivo As String, ByVal byModelo As String, ByVal byQRCode As String)
 
