@@ -32,6 +32,14 @@ Public Module Cenario
         byDb.Execute(byTabela, lRegistro, 1)
     End Sub
 
+    Public Sub Altera(byDb As Connection, byTabela As String, byOnde As String, ParamArray byCampos As Object())
+        Dim lRegistro As New Recordset
+        For i = 0 To byCampos.Length - 1 Step 2
+            lRegistro.Add(byCampos(i), byCampos(i + 1))
+        Next
+        byDb.Execute("UPDATE " & byTabela & " " & lRegistro.Update & " WHERE " & byOnde)
+    End Sub
+
     ''' <summary>A São Paulo branch on NF-e 4.00, homologation, with the given certificate.</summary>
     Public Sub Filial(byDb As Connection, Optional byCertificado As String = Nothing)
         Insere(byDb, "Empresa", "Codigo", 1)

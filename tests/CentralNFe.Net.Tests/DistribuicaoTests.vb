@@ -12,18 +12,12 @@ Public Class DistribuicaoTests
     Private Shared Function NotaRecebida(byDb As Connection, byDestinatario As String) As String
         Cenario.Filial(byDb, Cenario.CertificadoValido)
         Cenario.Venda(byDb, 100, 55, Cenario.ProximaNota())
-        Altera(byDb, "Forcli", "Documento", byDestinatario)
+        Cenario.Altera(byDb, "Forcli", "1 = 1", "Documento", byDestinatario)
         Cenario.Insere(byDb, "CRP0001..Filial", "Codigo", 2, "Nome", "CLIENTE", "RazaoSocial", "CLIENTE DE TESTE LTDA", "TipoDocumento", 1, "Documento", byDestinatario,
                        "UF", "RJ", "Inativo", 0, "UsarNFe", 0, "VersaoNfe", "4.00", "AmbienteNFE", 2, "CertificadoBase64", Cenario.CertificadoValido, "CertificadoSenha", "1234")
         Call New NFE(New Commander, byDb).Processa()
         Return Cenario.Nota(byDb, 100)("Chave")
     End Function
-
-    Private Shared Sub Altera(byDb As Connection, byTabela As String, byCampo As String, byValor As Object)
-        Dim lRegistro As New Recordset
-        lRegistro.Add(byCampo, byValor)
-        byDb.Execute("UPDATE " & byTabela & " " & lRegistro.Update)
-    End Sub
 
     Private Shared Sub Manifesta(byDb As Connection, byChave As String, byFilial As Integer, byEvento As Integer, byDescricao As String)
         Cenario.Insere(byDb, "ManifestoNFE", "Chave", byChave, "tpEvento", byEvento, "Sequencial", 0, "Filial", byFilial, "dhEvento", Now, "descEvento", byDescricao, "Status", 0)
@@ -153,7 +147,7 @@ Public Class DistribuicaoTests
             Distribuicao(lDb)
             Assert.Equal(1L, Linha(lDb, "SELECT cSitNFe FROM ConsultaNFeRetorno WHERE Filial = 2 AND chNFe = '" & lChave & "'")("cSitNFe"))
             ' An hour later the next automatic query manifests what the feed brought.
-            Altera(lDb, "ConsultaNFE", "DataAlt", Now.AddHours(-2))
+            Cenario.Altera(lDb, "ConsultaNFE", "1 = 1", "DataAlt", Now.AddHours(-2))
 
             Call New NFeDistDFe(New Commander, lDb).Processa()
             Dim lManifesto = Linha(lDb, "SELECT * FROM ManifestoNFE WHERE Chave = '" & lChave & "'")

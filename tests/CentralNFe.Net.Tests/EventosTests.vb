@@ -5,14 +5,6 @@ Imports CentralNFe.Net
 ' selects it to the one the code records.
 Public Class EventosTests
 
-    Private Shared Sub Altera(byDb As Connection, byTabela As String, byOnde As String, ParamArray byCampos As Object())
-        Dim lRegistro As New Recordset
-        For i = 0 To byCampos.Length - 1 Step 2
-            lRegistro.Add(byCampos(i), byCampos(i + 1))
-        Next
-        byDb.Execute("UPDATE " & byTabela & " " & lRegistro.Update & " WHERE " & byOnde)
-    End Sub
-
     ''' <summary>A branch and one NF-e (Controle 100) authorised by a pass.</summary>
     Private Shared Function NotaAutorizada(byDb As Connection) As NFE
         Cenario.Filial(byDb, Cenario.CertificadoValido)
@@ -29,7 +21,7 @@ Public Class EventosTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             Dim lNFe = NotaAutorizada(lDb)
-            Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1, "MotivoCancelar", "Cancelamento por erro na digitacao do pedido")
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1, "MotivoCancelar", "Cancelamento por erro na digitacao do pedido")
 
             lNFe.Processa()
 

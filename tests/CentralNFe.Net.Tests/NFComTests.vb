@@ -5,22 +5,14 @@ Imports CentralNFe.Net
 ' XML and DANFE-COM in the repository; a note the service rejects keeps the service's message.
 Public Class NFComTests
 
-    Private Shared Sub Altera(byDb As Connection, byTabela As String, byOnde As String, ParamArray byCampos As Object())
-        Dim lRegistro As New Recordset
-        For i = 0 To byCampos.Length - 1 Step 2
-            lRegistro.Add(byCampos(i), byCampos(i + 1))
-        Next
-        byDb.Execute("UPDATE " & byTabela & " " & lRegistro.Update & " WHERE " & byOnde)
-    End Sub
-
     ''' <summary>
     ''' The test branch (normal ICMS regime) and a pending NFCom, Controle 400, of two communication
     ''' services with ICMS CST 90 to a subscriber in Rio de Janeiro.
     ''' </summary>
     Private Shared Sub NFComPendente(byDb As Connection)
         Cenario.Filial(byDb, Cenario.CertificadoValido)
-        Altera(byDb, "CRP0001..Filial", "Codigo = 1", "Enquadramento", 1)
-        Altera(byDb, "UFRegiao", "Estado = 'SP'", "Regiao", 3)
+        Cenario.Altera(byDb, "CRP0001..Filial", "Codigo = 1", "Enquadramento", 1)
+        Cenario.Altera(byDb, "UFRegiao", "Estado = 'SP'", "Regiao", 3)
         Cenario.Insere(byDb, "UFRegiao", "Estado", "RJ", "CodigoIBGE", 33, "Regiao", 3)
         Cenario.Insere(byDb, "Cidade", "Codigo", 2, "Nome", "RIO DE JANEIRO", "UF", "RJ", "CodigoMunicipioFOL", 3304557)
         Cenario.Insere(byDb, "Forcli", "Codigo", 7, "Nome", "CLIENTE", "RazaoSocial", "CLIENTE DE TESTE LTDA", "TipoDocumento", 1, "Documento", "11.222.333/0001-81",
@@ -86,7 +78,7 @@ Public Class NFComTests
             lNFCom.Processa()
             Dim lProtocolo = Cenario.Nota(lDb, 400)("Protocolo")
             ' As if the answer had been lost: the note waits for the re-query with no protocol.
-            Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Protocolo", "")
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Protocolo", "")
 
             For lPassagem = 2 To 14
                 lNFCom.Processa()
@@ -107,7 +99,7 @@ Public Class NFComTests
             Dim lDb As New Connection
             NFComPendente(lDb)
             ' Left waiting with a key the service never received (217 on the query).
-            Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Chave", "35261212345678000195620010000009991000009993")
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 400", "Status", 5, "Chave", "35261212345678000195620010000009991000009993")
             Dim lNFCom As New NFCom(New Commander, lDb)
 
             For lPassagem = 1 To 15
@@ -129,7 +121,7 @@ Public Class NFComTests
             NFComPendente(lDb)
             Dim lNFCom As New NFCom(New Commander, lDb)
             lNFCom.Processa()
-            Altera(lDb, "MovimentoNFE", "Controle = 400", "StatusCancelar", 1, "MotivoCancelar", "Cancelamento por erro na digitacao do contrato", "DataHoraCancelar", Now)
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 400", "StatusCancelar", 1, "MotivoCancelar", "Cancelamento por erro na digitacao do contrato", "DataHoraCancelar", Now)
 
             lNFCom.Processa()
 
@@ -152,7 +144,7 @@ Public Class NFComTests
             lCommander.GravaEntradaPadrao("AguardarMovtoBancoParaGerarNFCom", "1", lDb)
             Cenario.Insere(lDb, "TipoContasGeral", "Codigo", 1, "ImprimeBoleto", 1)
             Cenario.Insere(lDb, "CondicoesPgto", "Codigo", 1, "Nome", "BOLETO 30 DIAS", "TipoContas", 1)
-            Altera(lDb, "Movimento", "Controle = 400", "FormaPgto", 1)
+            Cenario.Altera(lDb, "Movimento", "Controle = 400", "FormaPgto", 1)
 
             Call New NFCom(lCommander, lDb).Processa()
 

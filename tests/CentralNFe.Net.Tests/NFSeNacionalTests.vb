@@ -8,18 +8,10 @@ Public Class NFSeNacionalTests
     ' The stand-in keeps what it issued for the whole run, so each taker gets its own CNPJ.
     Private Shared fTomador As Long = 55000000
 
-    Private Shared Sub Altera(byDb As Connection, byTabela As String, byOnde As String, ParamArray byCampos As Object())
-        Dim lRegistro As New Recordset
-        For i = 0 To byCampos.Length - 1 Step 2
-            lRegistro.Add(byCampos(i), byCampos(i + 1))
-        Next
-        byDb.Execute("UPDATE " & byTabela & " " & lRegistro.Update & " WHERE " & byOnde)
-    End Sub
-
     ''' <summary>Branch 1 on the national NFS-e and a new taker; returns the taker's CNPJ.</summary>
     Private Shared Function Prestador(byDb As Connection) As String
         Cenario.Filial(byDb, Cenario.CertificadoValido)
-        Altera(byDb, "CRP0001..Filial", "Codigo = 1", "UsarNFSe", 1, "NFSeLayout", 8, "VersaoNFSe", "1.00", "AmbienteNFSe", 2, "IM", "1234567",
+        Cenario.Altera(byDb, "CRP0001..Filial", "Codigo = 1", "UsarNFSe", 1, "NFSeLayout", 8, "VersaoNFSe", "1.00", "AmbienteNFSe", 2, "IM", "1234567",
                "NFSECodigoTributacaoNacional", "010701", "CodigoServico", "001", "Email", "nfse@empresateste.com.br")
         fTomador += 1
         Dim lCNPJ = fTomador.ToString("00000000") & "000100"
@@ -70,13 +62,13 @@ Public Class NFSeNacionalTests
             Next
 
             ' A row left in processing is re-queried on the 15th pass and found authorised.
-            Altera(lDb, "MovimentoNFE", "Controle = 100", "Status", 5)
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 100", "Status", 5)
             For i = 1 To 15
                 lNFSe.Processa()
             Next
             Assert.Equal(3L, Cenario.Nota(lDb, 100)("Status"))
 
-            Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1, "MotivoCancelar", "Servico cobrado em duplicidade")
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1, "MotivoCancelar", "Servico cobrado em duplicidade")
             lNFSe.Processa()
             lNota = Cenario.Nota(lDb, 100)
             Assert.True(3L.Equals(lNota("StatusCancelar")), CStr(lNota("MensagemErro")))
@@ -87,7 +79,7 @@ Public Class NFSeNacionalTests
             lLeitor.Close()
 
             ' A second cancellation of the same NFS-e is refused by the service.
-            Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1)
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 100", "StatusCancelar", 1)
             lNFSe.Processa()
             lNota = Cenario.Nota(lDb, 100)
             Assert.Equal(2L, lNota("StatusCancelar"))
