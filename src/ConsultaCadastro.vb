@@ -571,8 +571,8 @@ Public Class ConsultaCadastro
 
         Try
             If fServidorSefaz = "AM" Or fServidorSefaz = "MG" Or fServidorSefaz = "MS" Or fServidorSefaz = "PE" Then
-                ' The addresses above are these states' 4.00 service, whose SOAP 1.2 binding is the
-                ' same in every state; none of them has a proxy of its own, so SP's serves.
+                ' None of these states has a working proxy of its own in the build; SP's 4.00
+                ' client, whose SOAP 1.2 binding the states share, calls the address listed above.
                 o_NFeRecepcao = New consultaCadastroSP.CadConsultaCadastro4
             Else
                 ' The proxy is found by name in this assembly. For example SP builds

@@ -12,30 +12,26 @@ Partial Public Class NFeDistDFe
     ''' <summary>
     ''' NFEManifestoBaixarNotasAutomaticamente: queues the download of a key the feed brought, the
     ''' way NFE.LerDownload does after a manifestation (DownloadNFE at Status 0 and a ConsultaNFE
-    ''' request by key), unless its XML is already downloaded.
+    ''' request by key), unless the key is already there.
     ''' </summary>
     Private Sub BaixarNotaAutomaticamente(byChave As String, byFilial As Integer)
         Dim lDownload As New Recordset, lFilial As New Recordset, lRegistro As New Recordset
-        ' The key goes into the condition the way the data layer renders the values it writes.
-        lRegistro.Add("Chave", byChave, Recordset.TP.Texto)
-        Dim lOnde As String = " WHERE" & Mid(lRegistro.Update(False), 5) & "AND Filial = " & CLng(byFilial)
-        lRegistro.Clear()
 
-        lDownload.Open("SELECT Status FROM DownloadNFE" & lOnde, dbNFE)
-        If Not lDownload.EOF AndAlso fCommander.ValNull(lDownload.Fields("Status"), 0) = 1 Then Exit Sub
+        ' A key already in DownloadNFE for the branch is downloaded or queued.
+        lDownload.Open("SELECT Chave FROM DownloadNFE WHERE Filial = " & CLng(byFilial), dbNFE)
+        Do Until lDownload.EOF
+            If lDownload.Fields("Chave") & "" = byChave Then Exit Sub
+            lDownload.MoveNext()
+        Loop
         lFilial.Open("SELECT UF, Documento, AmbienteNFE FROM CRP0001..Filial WHERE Codigo = " & byFilial, dbNFE)
         If lFilial.EOF Then Exit Sub
 
+        lRegistro.Add("Chave", byChave, Recordset.TP.Texto)
+        lRegistro.Add("Filial", byFilial, Recordset.TP.Numerico)
+        lRegistro.Add("UF", lFilial.Fields("UF"), Recordset.TP.Texto)
         lRegistro.Add("Status", 0, Recordset.TP.Numerico)
         fCommander.AtribuirDataOperador(lRegistro)
-        If lDownload.EOF Then
-            lRegistro.Add("Chave", byChave, Recordset.TP.Texto)
-            lRegistro.Add("Filial", byFilial, Recordset.TP.Numerico)
-            lRegistro.Add("UF", lFilial.Fields("UF"), Recordset.TP.Texto)
-            dbNFE.Execute("INSERT INTO DownloadNFE " & lRegistro.Insert())
-        Else
-            dbNFE.Execute("UPDATE DownloadNFE " & lRegistro.Update() & lOnde)
-        End If
+        dbNFE.Execute("INSERT INTO DownloadNFE " & lRegistro.Insert())
 
         ' A 50-character key is an NFS-e, answered by the national NFS-e distribution.
         lRegistro.Clear()

@@ -1,5 +1,5 @@
 ' Stand-in for the tax authorities' web services (written for tests and runs on this machine):
-' the taxpayer registry query (consultaCadastro, ConsCad 2.00), answered from Cadastro.xml beside
+' the taxpayer registry query (consultaCadastro, ConsCad 2.00), answered from Dados/Cadastro.xml beside
 ' the program as the public manual describes.
 
 Partial Public Class ServicosNFe
@@ -26,7 +26,7 @@ Partial Public Class ServicosNFe
             lStat = 263
         Else
             Dim lNome = XName.Get(lChaves(0), NsNFe), lValor = Campo(lInf, lChaves(0))
-            Dim lDados = XDocument.Load(Path.Combine(Path.GetDirectoryName(GetType(ServicosNFe).Assembly.Location), "Cadastro.xml"))
+            Dim lDados = XDocument.Load(Path.Combine(Path.GetDirectoryName(GetType(ServicosNFe).Assembly.Location), "Dados", "Cadastro.xml"))
             lAchados = lDados.Root.Elements(XName.Get("infCad", NsNFe)).Where(Function(c) c.Element(XName.Get("UF", NsNFe))?.Value = lUF AndAlso c.Element(lNome)?.Value = lValor).ToList()
             lStat = If(lAchados.Count = 0, If(lChaves(0) = "IE", 261, If(lChaves(0) = "CNPJ", 259, 264)), If(lAchados.Count = 1, 111, 112))
         End If

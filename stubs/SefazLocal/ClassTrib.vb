@@ -1,5 +1,5 @@
 ' Stand-in for the tax authorities' web services (written for tests and runs on this machine):
-' the SVRS tax-classification API (cClassTrib of the IBS/CBS reform), served from ClassTrib.json
+' the SVRS tax-classification API (cClassTrib of the IBS/CBS reform), served from Dados/ClassTrib.json
 ' beside the program.
 
 Public Class ConsultaClassTrib
@@ -14,7 +14,7 @@ Public Class ConsultaClassTrib
     ''' </summary>
     Public Shared Function Consultar(byCaminho As String) As String
         If Not String.Equals(byCaminho, Host & "/api/v1/consultas/classTrib", StringComparison.OrdinalIgnoreCase) Then Return Nothing
-        Return File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(ConsultaClassTrib).Assembly.Location), "ClassTrib.json"), Encoding.UTF8)
+        Return File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(ConsultaClassTrib).Assembly.Location), "Dados", "ClassTrib.json"), Encoding.UTF8)
     End Function
 
 End Class
