@@ -96,7 +96,8 @@ Public Class PDFNFCom
                     Dim lStatusCancelar = fCommander.ValNull(ftblNFe.Fields("StatusCancelar"), "**")
                     If lStatusCancelar = 3 Or lStatusCancelar = 4 Then
                         lsErro = "Aplicando Marca D'Agua"
-                        AplicarMarcaDAgua(lStamper)
+                        ' The NFS-e's watermark; with no return data it draws "CANCELADA" for these statuses.
+                        Call New PDFNFSeNacional(fCommander, fdbNFCom, "", "", lStatusCancelar).AplicarMarcaDAgua(lStamper, lStatusCancelar)
                     End If
                 End Using
             End Using
@@ -245,23 +246,6 @@ Public Class PDFNFCom
         lTabela.AddCell(PDFNComFuncoes.AdicionarPhrase(New Phrase("Consulte pela chave de acesso em https://dfe-portal.svrs.rs.gov.br/NFCom/Consulta - Chave: " & ChaveFormatada(), fFontArial6), Element.ALIGN_CENTER, 12, 0, Rectangle.TOP_BORDER))
         Return lTabela
     End Function
-
-    ''' <summary>Grey "CANCELADA" across every page.</summary>
-    Private Sub AplicarMarcaDAgua(ByVal byStamper As PdfStamper)
-        Dim lFonte = BaseFont.CreateFont(BaseFont.HELVETICA_BOLD, BaseFont.CP1252, BaseFont.NOT_EMBEDDED)
-        Dim lEstado As New PdfGState With {.FillOpacity = 0.4F}
-        For i = 1 To byStamper.Reader.NumberOfPages
-            Dim lConteudo = byStamper.GetOverContent(i)
-            lConteudo.SaveState()
-            lConteudo.SetGState(lEstado)
-            lConteudo.BeginText()
-            lConteudo.SetColorFill(New BaseColor(165, 165, 165))
-            lConteudo.SetFontAndSize(lFonte, 90)
-            lConteudo.ShowTextAligned(Element.ALIGN_CENTER, "CANCELADA", byStamper.Reader.GetPageSize(i).Width / 2, byStamper.Reader.GetPageSize(i).Height / 2, 45)
-            lConteudo.EndText()
-            lConteudo.RestoreState()
-        Next
-    End Sub
 
     ' A title row across byColunas columns.
     Private Sub Secao(byTabela As PdfPTable, byTitulo As String, byColunas As Integer)

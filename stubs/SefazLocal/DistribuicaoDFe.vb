@@ -56,7 +56,7 @@ Partial Public Class ServicosNFe
                    <maxNSU><%= lMaximo.ToString("000000000000000") %></maxNSU>
                    <%= If(lDocumentos.Count = 0, Nothing,
                        <loteDistDFeInt>
-                           <%= lDocumentos.Select(Function(d) <docZip NSU=<%= d.NSU.ToString("000000000000000") %> schema=<%= d.Schema %>><%= Compactar(d.Conteudo) %></docZip>) %>
+                           <%= lDocumentos.Select(Function(d) <docZip NSU=<%= d.NSU.ToString("000000000000000") %> schema=<%= d.Schema %>><%= Compactar(d.Conteudo.ToString(SaveOptions.DisableFormatting)) %></docZip>) %>
                        </loteDistDFeInt>) %>
                </retDistDFeInt>
     End Function
@@ -145,17 +145,6 @@ Partial Public Class ServicosNFe
                </resEvento>
     End Function
 
-    ''' <summary>docZip content: the document gzipped, in Base64.</summary>
-    Private Shared Function Compactar(byConteudo As XElement) As String
-        Dim lBytes = New UTF8Encoding(False).GetBytes(byConteudo.ToString(SaveOptions.DisableFormatting))
-        Using lSaida As New MemoryStream
-            Using lGzip As New Compression.GZipStream(lSaida, Compression.CompressionMode.Compress)
-                lGzip.Write(lBytes, 0, lBytes.Length)
-            End Using
-            Return Convert.ToBase64String(lSaida.ToArray())
-        End Using
-    End Function
-
     ''' <summary>
     ''' 650 when a recipient's manifestation conflicts with one it registered before: a second
     ''' conclusive one (210200, 210220, 210240) of another kind, or a 210210 after one.
@@ -166,15 +155,16 @@ Partial Public Class ServicosNFe
         Return lAnteriores.Any(Function(t) t <> byTipo)
     End Function
 
-    ''' <summary>consSitCTe (the accountants' CT-e query): this stand-in authorises no CT-e, so 217.</summary>
+    ''' <summary>consSitCTe (the accountants' CT-e query): 236 for a key with a wrong check digit, else 217, as this stand-in authorises no CT-e.</summary>
     Private Shared Function ConsultaSituacaoCTe(byPedido As XmlElement) As XElement
-        Dim lCampo = Function(byNome As String) byPedido.GetElementsByTagName(byNome, byPedido.NamespaceURI).OfType(Of XmlElement).FirstOrDefault()?.InnerText
+        Dim lChave = Campo(byPedido, "chCTe", byPedido.NamespaceURI)
+        Dim lStat = If(ChaveValida(lChave), 217, 236)
         Return <retConsSitCTe xmlns="http://www.portalfiscal.inf.br/cte" versao="4.00">
-                   <tpAmb><%= lCampo("tpAmb") %></tpAmb>
+                   <tpAmb><%= Campo(byPedido, "tpAmb", byPedido.NamespaceURI) %></tpAmb>
                    <verAplic><%= VerAplic %></verAplic>
-                   <cStat>217</cStat>
-                   <xMotivo>Rejeicao: CT-e nao consta na base de dados da SEFAZ</xMotivo>
-                   <cUF><%= Left(lCampo("chCTe"), 2) %></cUF>
+                   <cStat><%= lStat %></cStat>
+                   <xMotivo><%= Motivo(lStat).Replace("NF-e", "CT-e") %></xMotivo>
+                   <cUF><%= Left(lChave, 2) %></cUF>
                </retConsSitCTe>
     End Function
 

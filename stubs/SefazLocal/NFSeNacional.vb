@@ -93,28 +93,27 @@ Public Class ServicosNFSe
     ''' used, a service value) and becomes the NFS-e (201), or is refused with its errors (400).
     ''' </summary>
     Private Shared Function Emitir(byCorpo As String, ByRef byResposta As JObject) As Integer
-        Dim lDoc As New XmlDocument With {.PreserveWhitespace = True}
-        lDoc.LoadXml(Descompactar(JObject.Parse(byCorpo).Value(Of String)("dpsXmlGZipB64")))
-        Dim lInf = Filho(lDoc.DocumentElement, "infDPS")
+        Dim lDoc = Descompactar(JObject.Parse(byCorpo).Value(Of String)("dpsXmlGZipB64"))
+        Dim lInf = Filho(lDoc.DocumentElement, "infDPS", NsNFSe)
         Dim lId = lInf.GetAttribute("Id")
         Dim lErros As New JArray
         Dim lDigest As String = ""
         Dim lAssinatura = ConferirAssinatura(lDoc.DocumentElement, lId, lDigest)
         If lAssinatura <> 0 Then lErros.Add(Erro("E" & lAssinatura, Motivo(lAssinatura), "Assinatura da DPS"))
 
-        Dim lPrest = Filho(lInf, "prest")
-        Dim lCPF = Valor(lPrest, "CPF") <> ""
-        Dim lEmitente = If(lCPF, Valor(lPrest, "CPF"), Valor(lPrest, "CNPJ"))
-        Dim lCLocEmi = Valor(lInf, "cLocEmi")
-        Dim lEsperado = "DPS" & lCLocEmi & If(lCPF, "1", "2") & lEmitente.PadLeft(14, "0"c) & Valor(lInf, "serie").PadLeft(5, "0"c) & Valor(lInf, "nDPS").PadLeft(15, "0"c)
+        Dim lPrest = Filho(lInf, "prest", NsNFSe)
+        Dim lCPF = Campo(lPrest, "CPF", NsNFSe) <> ""
+        Dim lEmitente = If(lCPF, Campo(lPrest, "CPF", NsNFSe), Campo(lPrest, "CNPJ", NsNFSe))
+        Dim lCLocEmi = Campo(lInf, "cLocEmi", NsNFSe)
+        Dim lEsperado = "DPS" & lCLocEmi & If(lCPF, "1", "2") & lEmitente.PadLeft(14, "0"c) & Campo(lInf, "serie", NsNFSe).PadLeft(5, "0"c) & Campo(lInf, "nDPS", NsNFSe).PadLeft(15, "0"c)
         If lId <> lEsperado Then lErros.Add(Erro("E0004", "Identificador da DPS invalido", "Esperado " & lEsperado))
         If fDPS.Contains(lId) Then lErros.Add(Erro("E0014", "Conjunto de serie e numero da DPS ja utilizado em NFS-e gerada", lId))
-        Dim lValores = Filho(lInf, "valores")
+        Dim lValores = Filho(lInf, "valores", NsNFSe)
         Dim lServico = Numero(lValores, "vServ")
         If lServico <= 0 Then lErros.Add(Erro("E0424", "Valor do servico deve ser maior que zero", ""))
         Dim lCadastro = Cadastro(lEmitente)
         If lCadastro Is Nothing Then lErros.Add(Erro("E0120", "Prestador nao encontrado no Cadastro Nacional de Contribuintes", lEmitente))
-        Dim lTpAmb = Valor(lInf, "tpAmb")
+        Dim lTpAmb = Campo(lInf, "tpAmb", NsNFSe)
         If lErros.Count > 0 Then
             byResposta = New JObject From {{"tipoAmbiente", CInt(Val(lTpAmb))}, {"versaoAplicativo", VerAplic}, {"dataHoraProcessamento", Agora()}, {"idDps", lId}, {"erros", lErros}}
             Return 400
@@ -129,15 +128,15 @@ Public Class ServicosNFSe
         lChave &= DigitoChave(lChave)
 
         ' ISSQN on the value less the unconditional discount; the net value less the retentions.
-        Dim lTrib = Filho(lValores, "trib")
+        Dim lTrib = Filho(lValores, "trib", NsNFSe)
         Dim lDesconto = Numero(lValores, "vDescIncond") + Numero(lValores, "vDescCond")
         Dim lBase = lServico - Numero(lValores, "vDescIncond") - Numero(lValores, "vDR")
         Dim lAliquota = Numero(lTrib, "pAliq")
         Dim lISSQN = Math.Round(lBase * lAliquota / 100, 2, MidpointRounding.AwayFromZero)
-        Dim lRetPisCofins = Valor(lTrib, "tpRetPisCofins")
-        Dim lRetido = If(Valor(lTrib, "tpRetISSQN") = "2" OrElse Valor(lTrib, "tpRetISSQN") = "3", lISSQN, 0D) + Numero(lTrib, "vRetCP") + Numero(lTrib, "vRetIRRF") + Numero(lTrib, "vRetCSLL") +
+        Dim lRetPisCofins = Campo(lTrib, "tpRetPisCofins", NsNFSe)
+        Dim lRetido = If(Campo(lTrib, "tpRetISSQN", NsNFSe) = "2" OrElse Campo(lTrib, "tpRetISSQN", NsNFSe) = "3", lISSQN, 0D) + Numero(lTrib, "vRetCP") + Numero(lTrib, "vRetIRRF") + Numero(lTrib, "vRetCSLL") +
                       If("13459".Contains(lRetPisCofins) AndAlso lRetPisCofins <> "", Numero(lTrib, "vPis"), 0D) + If("13467".Contains(lRetPisCofins) AndAlso lRetPisCofins <> "", Numero(lTrib, "vCofins"), 0D)
-        Dim lPrestacao = Valor(Filho(lInf, "locPrest"), "cLocPrestacao")
+        Dim lPrestacao = Campo(Filho(lInf, "locPrest", NsNFSe), "cLocPrestacao", NsNFSe)
         Dim lNFSe = <NFSe versao=<%= lDoc.DocumentElement.GetAttribute("versao") %>>
                         <infNFSe Id=<%= "NFS" & lChave %>>
                             <xLocEmi><%= NomeMunicipio(lCLocEmi) %></xLocEmi>
@@ -145,7 +144,7 @@ Public Class ServicosNFSe
                             <nNFSe><%= lNumero %></nNFSe>
                             <cLocIncid><%= lPrestacao %></cLocIncid>
                             <xLocIncid><%= NomeMunicipio(lPrestacao) %></xLocIncid>
-                            <xTribNac><%= "Servico de codigo de tributacao nacional " & Valor(lInf, "cTribNac") %></xTribNac>
+                            <xTribNac><%= "Servico de codigo de tributacao nacional " & Campo(lInf, "cTribNac", NsNFSe) %></xTribNac>
                             <verAplic><%= VerAplic %></verAplic>
                             <ambGer>2</ambGer>
                             <tpEmis>1</tpEmis>
@@ -155,7 +154,7 @@ Public Class ServicosNFSe
                             <nDFSe><%= fNDFSe %></nDFSe>
                             <emit>
                                 <%= New XElement(XName.Get(If(lCPF, "CPF", "CNPJ"), NsNFSe), lEmitente) %>
-                                <%= If(Valor(lPrest, "IM") = "", Nothing, <IM><%= Valor(lPrest, "IM") %></IM>) %>
+                                <%= If(Campo(lPrest, "IM", NsNFSe) = "", Nothing, <IM><%= Campo(lPrest, "IM", NsNFSe) %></IM>) %>
                                 <xNome><%= lCadastro(0) %></xNome>
                                 <enderNac>
                                     <xLgr><%= lCadastro(1) %></xLgr>
@@ -165,8 +164,8 @@ Public Class ServicosNFSe
                                     <UF><%= lCadastro(5) %></UF>
                                     <CEP><%= lCadastro(6) %></CEP>
                                 </enderNac>
-                                <%= If(Valor(lPrest, "fone") = "", Nothing, <fone><%= Valor(lPrest, "fone") %></fone>) %>
-                                <%= If(Valor(lPrest, "email") = "", Nothing, <email><%= Valor(lPrest, "email") %></email>) %>
+                                <%= If(Campo(lPrest, "fone", NsNFSe) = "", Nothing, <fone><%= Campo(lPrest, "fone", NsNFSe) %></fone>) %>
+                                <%= If(Campo(lPrest, "email", NsNFSe) = "", Nothing, <email><%= Campo(lPrest, "email", NsNFSe) %></email>) %>
                             </emit>
                             <valores>
                                 <vBC><%= Decimal2(lBase) %></vBC>
@@ -181,7 +180,7 @@ Public Class ServicosNFSe
         ' The DPS goes in verbatim, its signature with it.
         lXml = lXml.Replace("</infNFSe>", lDoc.DocumentElement.OuterXml & "</infNFSe>")
         Dim lNota As New NFSeEmitida With {.Chave = lChave, .TpAmb = lTpAmb, .Emitente = lEmitente, .Xml = lXml,
-                                           .Tomador = Documento(Filho(lInf, "toma")), .Intermediario = Documento(Filho(lInf, "interm"))}
+                                           .Tomador = Documento(Filho(lInf, "toma", NsNFSe)), .Intermediario = Documento(Filho(lInf, "interm", NsNFSe))}
         fNotas(lChave) = lNota
         fDPS.Add(lId)
         Publicar(lChave, "NFSE", Nothing, lXml, {lNota.Emitente, lNota.Tomador, lNota.Intermediario})
@@ -207,19 +206,18 @@ Public Class ServicosNFSe
     ''' once per type. Registered: 201 with the event; otherwise 400 with the errors under "erro".
     ''' </summary>
     Private Shared Function RegistrarEvento(byChave As String, byCorpo As String, ByRef byResposta As JObject) As Integer
-        Dim lDoc As New XmlDocument With {.PreserveWhitespace = True}
-        lDoc.LoadXml(Descompactar(JObject.Parse(byCorpo).Value(Of String)("pedidoRegistroEventoXmlGZipB64")))
-        Dim lInf = Filho(lDoc.DocumentElement, "infPedReg")
+        Dim lDoc = Descompactar(JObject.Parse(byCorpo).Value(Of String)("pedidoRegistroEventoXmlGZipB64"))
+        Dim lInf = Filho(lDoc.DocumentElement, "infPedReg", NsNFSe)
         Dim lId = lInf.GetAttribute("Id")
         Dim lDetalhe = lInf.ChildNodes.OfType(Of XmlElement).FirstOrDefault(Function(e) e.LocalName.Length = 7 AndAlso e.LocalName.StartsWith("e"))
         Dim lTipo = If(lDetalhe Is Nothing, "", lDetalhe.LocalName.Substring(1))
-        Dim lAutor = Valor(lInf, "CNPJAutor") & Valor(lInf, "CPFAutor")
+        Dim lAutor = Campo(lInf, "CNPJAutor", NsNFSe) & Campo(lInf, "CPFAutor", NsNFSe)
         Dim lNota As NFSeEmitida = Nothing
         Dim lErros As New JArray
         Dim lDigest As String = ""
         Dim lAssinatura = ConferirAssinatura(lDoc.DocumentElement, lId, lDigest)
         If lAssinatura <> 0 Then lErros.Add(Erro("E" & lAssinatura, Motivo(lAssinatura), "Assinatura do pedido de registro de evento"))
-        If Valor(lInf, "chNFSe") <> byChave OrElse Not fNotas.TryGetValue(byChave, lNota) Then
+        If Campo(lInf, "chNFSe", NsNFSe) <> byChave OrElse Not fNotas.TryGetValue(byChave, lNota) Then
             lErros.Add(Erro("E1800", "Chave de acesso da NFS-e inexistente", byChave))
         ElseIf Not lId.StartsWith("PRE" & byChave & lTipo) Then
             lErros.Add(Erro("E1803", "Identificador do pedido de registro de evento invalido", lId))
@@ -240,7 +238,7 @@ Public Class ServicosNFSe
             End If
         End If
         If lErros.Count > 0 Then
-            byResposta = New JObject From {{"tipoAmbiente", CInt(Val(Valor(lInf, "tpAmb")))}, {"versaoAplicativo", VerAplic}, {"dataHoraProcessamento", Agora()}, {"erro", lErros}}
+            byResposta = New JObject From {{"tipoAmbiente", CInt(Val(Campo(lInf, "tpAmb", NsNFSe)))}, {"versaoAplicativo", VerAplic}, {"dataHoraProcessamento", Agora()}, {"erro", lErros}}
             Return 400
         End If
 
@@ -334,18 +332,8 @@ Public Class ServicosNFSe
         Return byMunicipio
     End Function
 
-    Private Shared Function Filho(byPai As XmlElement, byNome As String) As XmlElement
-        If byPai Is Nothing Then Return Nothing
-        Return byPai.GetElementsByTagName(byNome, NsNFSe).OfType(Of XmlElement).FirstOrDefault()
-    End Function
-
-    Private Shared Function Valor(byPai As XmlElement, byNome As String) As String
-        Dim lNo = Filho(byPai, byNome)
-        Return If(lNo Is Nothing, "", lNo.InnerText.Trim())
-    End Function
-
     Private Shared Function Numero(byPai As XmlElement, byNome As String) As Decimal
-        Dim lTexto = Valor(byPai, byNome)
+        Dim lTexto = Campo(byPai, byNome, NsNFSe)
         Return If(lTexto = "", 0D, Decimal.Parse(lTexto, CultureInfo.InvariantCulture))
     End Function
 
@@ -355,25 +343,7 @@ Public Class ServicosNFSe
 
     ''' <summary>CNPJ or CPF of a party element, or "".</summary>
     Private Shared Function Documento(byParte As XmlElement) As String
-        Return Valor(byParte, "CNPJ") & Valor(byParte, "CPF")
-    End Function
-
-    Private Shared Function Compactar(byTexto As String) As String
-        Dim lBytes = Encoding.UTF8.GetBytes(byTexto)
-        Using lMemoria As New MemoryStream
-            Using lZip As New Compression.GZipStream(lMemoria, Compression.CompressionMode.Compress, True)
-                lZip.Write(lBytes, 0, lBytes.Length)
-            End Using
-            Return Convert.ToBase64String(lMemoria.ToArray())
-        End Using
-    End Function
-
-    Private Shared Function Descompactar(byBase64 As String) As String
-        Using lZip As New Compression.GZipStream(New MemoryStream(Convert.FromBase64String(byBase64)), Compression.CompressionMode.Decompress)
-            Using lLeitor As New StreamReader(lZip, Encoding.UTF8)
-                Return lLeitor.ReadToEnd()
-            End Using
-        End Using
+        Return Campo(byParte, "CNPJ", NsNFSe) & Campo(byParte, "CPF", NsNFSe)
     End Function
 
 End Class

@@ -61,15 +61,15 @@ Friend Module Registro
         Return Now.ToString("yyyy-MM-ddTHH:mm:sszzz", CultureInfo.InvariantCulture)
     End Function
 
-    ''' <summary>Text of the first descendant named byNome in the NF-e namespace, or "".</summary>
-    Public Function Campo(byPai As XmlElement, byNome As String) As String
-        Dim lNo = Filho(byPai, byNome)
+    ''' <summary>Text of the first descendant named byNome in byNs (the NF-e namespace unless told), or "".</summary>
+    Public Function Campo(byPai As XmlElement, byNome As String, Optional byNs As String = NsNFe) As String
+        Dim lNo = Filho(byPai, byNome, byNs)
         Return If(lNo Is Nothing, "", lNo.InnerText.Trim())
     End Function
 
-    Public Function Filho(byPai As XmlElement, byNome As String) As XmlElement
+    Public Function Filho(byPai As XmlElement, byNome As String, Optional byNs As String = NsNFe) As XmlElement
         If byPai Is Nothing Then Return Nothing
-        Return byPai.GetElementsByTagName(byNome, NsNFe).OfType(Of XmlElement).FirstOrDefault()
+        Return byPai.GetElementsByTagName(byNome, byNs).OfType(Of XmlElement).FirstOrDefault()
     End Function
 
     ''' <summary>CNPJ or CPF under byPai, padded to 14 digits as in the access key.</summary>
@@ -77,6 +77,28 @@ Friend Module Registro
         Dim lDoc = Campo(byPai, "CNPJ")
         If lDoc = "" Then lDoc = Campo(byPai, "CPF")
         Return If(lDoc = "", "", lDoc.PadLeft(14, "0"c))
+    End Function
+
+    ''' <summary>byTexto as UTF-8, gzipped, in Base64 (docZip, NFCom reception, NFS-e JSON).</summary>
+    Public Function Compactar(byTexto As String) As String
+        Dim lBytes = Encoding.UTF8.GetBytes(byTexto)
+        Using lMemoria As New MemoryStream
+            Using lZip As New Compression.GZipStream(lMemoria, Compression.CompressionMode.Compress, True)
+                lZip.Write(lBytes, 0, lBytes.Length)
+            End Using
+            Return Convert.ToBase64String(lMemoria.ToArray())
+        End Using
+    End Function
+
+    ''' <summary>The XML document gzipped in byBase64, its whitespace kept for the signature.</summary>
+    Public Function Descompactar(byBase64 As String) As XmlDocument
+        Using lZip As New Compression.GZipStream(New MemoryStream(Convert.FromBase64String(byBase64)), Compression.CompressionMode.Decompress)
+            Using lLeitor As New StreamReader(lZip, Encoding.UTF8)
+                Dim lDoc As New XmlDocument With {.PreserveWhitespace = True}
+                lDoc.LoadXml(lLeitor.ReadToEnd())
+                Return lDoc
+            End Using
+        End Using
     End Function
 
     ''' <summary>Modulo 11 over the 43 digits, weights 2 to 9 from the right; 10 and 11 become 0.</summary>

@@ -18,7 +18,7 @@ Public Class ServicosNFCom
     ''' </summary>
     Public Shared Function Processar(byParametro As XmlElement, ByRef byMensagem As XmlElement) As XElement
         If byParametro Is Nothing OrElse byParametro.LocalName <> "nfcomDadosMsg" Then Return Nothing
-        If byMensagem Is Nothing Then byMensagem = Descompactar(byParametro.InnerText)
+        If byMensagem Is Nothing Then byMensagem = Descompactar(byParametro.InnerText).DocumentElement
         If byMensagem.NamespaceURI <> NsNFCom Then Return Nothing
         SyncLock Trava
             Select Case byMensagem.LocalName
@@ -31,37 +31,29 @@ Public Class ServicosNFCom
         Return Nothing
     End Function
 
-    Private Shared Function Descompactar(byTexto As String) As XmlElement
-        Using lEntrada As New IO.Compression.GZipStream(New MemoryStream(Convert.FromBase64String(byTexto.Trim())), IO.Compression.CompressionMode.Decompress), lLeitor As New StreamReader(lEntrada, Encoding.UTF8)
-            Dim lDoc As New XmlDocument With {.PreserveWhitespace = True}
-            lDoc.LoadXml(lLeitor.ReadToEnd())
-            Return lDoc.DocumentElement
-        End Using
-    End Function
-
     ''' <summary>NFCom: checked in the manual's order; 100 with protNFCom, or the rejection in retNFCom.</summary>
     Private Shared Function Recepcao(byNFCom As XmlElement) As XElement
-        Dim lInf = Filho(byNFCom, "infNFCom")
+        Dim lInf = Filho(byNFCom, "infNFCom", NsNFCom)
         Dim lId = If(lInf Is Nothing, "", lInf.GetAttribute("Id"))
         Dim lChave = If(lId.StartsWith("NFCom"), lId.Substring(5), lId)
-        Dim lIde = Filho(lInf, "ide"), lEmit = Filho(lInf, "emit")
-        Dim lTpAmb = Campo(lIde, "tpAmb"), lCUF = Campo(lIde, "cUF")
+        Dim lIde = Filho(lInf, "ide", NsNFCom), lEmit = Filho(lInf, "emit", NsNFCom)
+        Dim lTpAmb = Campo(lIde, "tpAmb", NsNFCom), lCUF = Campo(lIde, "cUF", NsNFCom)
         Dim lDigest As String = ""
         Dim lStat = ConferirAssinatura(byNFCom, lId, lDigest)
-        If lStat = 0 AndAlso (Not ChaveValida(lChave) OrElse Campo(lIde, "cDV") <> lChave.Substring(43)) Then lStat = 253
+        If lStat = 0 AndAlso (Not ChaveValida(lChave) OrElse Campo(lIde, "cDV", NsNFCom) <> lChave.Substring(43)) Then lStat = 253
         If lStat = 0 Then
             ' The key is cUF, AAMM of dhEmi, CNPJ, mod, serie, nNF, tpEmis, nSiteAutoriz and cNF.
-            Dim lEmissao = Campo(lIde, "dhEmi")
+            Dim lEmissao = Campo(lIde, "dhEmi", NsNFCom)
             Dim lMontada = lCUF.PadLeft(2, "0"c) & If(lEmissao.Length >= 7, lEmissao.Substring(2, 2) & lEmissao.Substring(5, 2), "") &
-                           Emitente(lEmit) & Campo(lIde, "mod") & Campo(lIde, "serie").PadLeft(3, "0"c) & Campo(lIde, "nNF").PadLeft(9, "0"c) &
-                           Campo(lIde, "tpEmis") & Campo(lIde, "nSiteAutoriz") & Campo(lIde, "cNF").PadLeft(7, "0"c)
+                           Emitente(lEmit) & Campo(lIde, "mod", NsNFCom) & Campo(lIde, "serie", NsNFCom).PadLeft(3, "0"c) & Campo(lIde, "nNF", NsNFCom).PadLeft(9, "0"c) &
+                           Campo(lIde, "tpEmis", NsNFCom) & Campo(lIde, "nSiteAutoriz", NsNFCom) & Campo(lIde, "cNF", NsNFCom).PadLeft(7, "0"c)
             If lMontada <> lChave.Substring(0, 43) Then lStat = 502
         End If
         Dim lNota As NotaRegistrada = Nothing
         If lStat = 0 AndAlso Notas.TryGetValue(lChave, lNota) Then lStat = 204
         If lStat = 0 Then
-            lNota = New NotaRegistrada With {.Chave = lChave, .TpAmb = lTpAmb, .Emitente = Emitente(lEmit), .Modelo = Campo(lIde, "mod"),
-                .Serie = Campo(lIde, "serie"), .Numero = Campo(lIde, "nNF"), .NProt = NovoProtocolo(lCUF), .DhRecbto = Agora(), .DigVal = lDigest,
+            lNota = New NotaRegistrada With {.Chave = lChave, .TpAmb = lTpAmb, .Emitente = Emitente(lEmit), .Modelo = Campo(lIde, "mod", NsNFCom),
+                .Serie = Campo(lIde, "serie", NsNFCom), .Numero = Campo(lIde, "nNF", NsNFCom), .NProt = NovoProtocolo(lCUF), .DhRecbto = Agora(), .DigVal = lDigest,
                 .Autorizacao = Now, .XmlNFe = byNFCom.OuterXml}
             lNota.ProtNFe = <protNFCom versao="1.00">
                                 <infProt>
@@ -90,11 +82,11 @@ Public Class ServicosNFCom
 
     ''' <summary>consSitNFCom: 100 with protNFCom, 101 when cancelled (with every procEventoNFCom), 217 when unknown.</summary>
     Private Shared Function Consulta(byPedido As XmlElement) As XElement
-        Dim lChave = Campo(byPedido, "chNFCom")
+        Dim lChave = Campo(byPedido, "chNFCom", NsNFCom)
         Dim lNota As NotaRegistrada = Nothing
         Dim lStat = If(Not ChaveValida(lChave), 236, If(Not Notas.TryGetValue(lChave, lNota), 217, If(lNota.Cancelamento = 0, 100, 101)))
         Return <retConsSitNFCom versao="1.00">
-                   <tpAmb><%= Campo(byPedido, "tpAmb") %></tpAmb>
+                   <tpAmb><%= Campo(byPedido, "tpAmb", NsNFCom) %></tpAmb>
                    <verAplic><%= VerAplic %></verAplic>
                    <cStat><%= lStat %></cStat>
                    <xMotivo><%= MotivoNFCom(lStat) %></xMotivo>
@@ -106,9 +98,9 @@ Public Class ServicosNFCom
 
     ''' <summary>eventoNFCom: the cancellation (110111) of an authorised note by its issuer, with its protocol.</summary>
     Private Shared Function Evento(byEvento As XmlElement) As XElement
-        Dim lInf = Filho(byEvento, "infEvento")
+        Dim lInf = Filho(byEvento, "infEvento", NsNFCom)
         Dim lId = If(lInf Is Nothing, "", lInf.GetAttribute("Id"))
-        Dim lChave = Campo(lInf, "chNFCom"), lTipo = Campo(lInf, "tpEvento"), lSeq = Campo(lInf, "nSeqEvento")
+        Dim lChave = Campo(lInf, "chNFCom", NsNFCom), lTipo = Campo(lInf, "tpEvento", NsNFCom), lSeq = Campo(lInf, "nSeqEvento", NsNFCom)
         Dim lNota As NotaRegistrada = Nothing
         Dim lDigest As String = ""
 
@@ -119,22 +111,22 @@ Public Class ServicosNFCom
         If lStat = 0 AndAlso Not Notas.TryGetValue(lChave, lNota) Then lStat = 494
         If lStat = 0 AndAlso lNota.Cancelamento <> 0 Then lStat = 573
         If lStat = 0 AndAlso Emitente(lInf) <> lNota.Emitente Then lStat = 574
-        If lStat = 0 AndAlso Campo(lInf, "nProt") <> lNota.NProt Then lStat = 222
+        If lStat = 0 AndAlso Campo(lInf, "nProt", NsNFCom) <> lNota.NProt Then lStat = 222
         If lStat = 0 Then lStat = 135
 
         Dim lRetorno = <retEventoNFCom versao="1.00">
                            <infEvento>
-                               <tpAmb><%= Campo(lInf, "tpAmb") %></tpAmb>
+                               <tpAmb><%= Campo(lInf, "tpAmb", NsNFCom) %></tpAmb>
                                <verAplic><%= VerAplic %></verAplic>
-                               <cOrgao><%= Campo(lInf, "cOrgao") %></cOrgao>
+                               <cOrgao><%= Campo(lInf, "cOrgao", NsNFCom) %></cOrgao>
                                <cStat><%= lStat %></cStat>
                                <xMotivo><%= MotivoNFCom(lStat) %></xMotivo>
                                <chNFCom><%= lChave %></chNFCom>
                                <tpEvento><%= lTipo %></tpEvento>
-                               <xEvento><%= Campo(lInf, "descEvento") %></xEvento>
+                               <xEvento><%= Campo(lInf, "descEvento", NsNFCom) %></xEvento>
                                <nSeqEvento><%= lSeq %></nSeqEvento>
                                <dhRegEvento><%= Agora() %></dhRegEvento>
-                               <%= If(lStat = 135, <nProt><%= NovoProtocolo(Campo(lInf, "cOrgao")) %></nProt>, Nothing) %>
+                               <%= If(lStat = 135, <nProt><%= NovoProtocolo(Campo(lInf, "cOrgao", NsNFCom)) %></nProt>, Nothing) %>
                            </infEvento>
                        </retEventoNFCom>
         If lStat = 135 Then
@@ -146,7 +138,7 @@ Public Class ServicosNFCom
 
     Private Shared Function StatusServico(byPedido As XmlElement) As XElement
         Return <retConsStatServNFCom versao="1.00">
-                   <tpAmb><%= Campo(byPedido, "tpAmb") %></tpAmb>
+                   <tpAmb><%= Campo(byPedido, "tpAmb", NsNFCom) %></tpAmb>
                    <verAplic><%= VerAplic %></verAplic>
                    <cStat>107</cStat>
                    <xMotivo><%= MotivoNFCom(107) %></xMotivo>
@@ -165,21 +157,10 @@ Public Class ServicosNFCom
         Return Motivo(byCStat).Replace("NF-e", "NFCom").Replace("chNFe", "chNFCom")
     End Function
 
-    ' The NFCom namespace's counterparts of Registro.Campo and Registro.Filho.
-    Private Shared Function Campo(byPai As XmlElement, byNome As String) As String
-        Dim lNo = Filho(byPai, byNome)
-        Return If(lNo Is Nothing, "", lNo.InnerText.Trim())
-    End Function
-
-    Private Shared Function Filho(byPai As XmlElement, byNome As String) As XmlElement
-        If byPai Is Nothing Then Return Nothing
-        Return byPai.GetElementsByTagName(byNome, NsNFCom).OfType(Of XmlElement).FirstOrDefault()
-    End Function
-
     ' CNPJ (or CPF) of the first party under byPai, padded to 14 as in the key.
     Private Shared Function Emitente(byPai As XmlElement) As String
-        Dim lDoc = Campo(byPai, "CNPJ")
-        If lDoc = "" Then lDoc = Campo(byPai, "CPF")
+        Dim lDoc = Campo(byPai, "CNPJ", NsNFCom)
+        If lDoc = "" Then lDoc = Campo(byPai, "CPF", NsNFCom)
         Return lDoc.PadLeft(14, "0"c)
     End Function
 
