@@ -77,14 +77,7 @@ Public Class ServicosNFSe
             End Try
         End SyncLock
         Console.WriteLine("SefazLocal: {0} {1} -> {2}", lPedido.HttpMethod, byCaminho, lStatus)
-        Dim lBytes = New UTF8Encoding(False).GetBytes(lResposta.ToString(Newtonsoft.Json.Formatting.None))
-        With byContexto.Response
-            .StatusCode = lStatus
-            .ContentType = "application/json; charset=utf-8"
-            .ContentLength64 = lBytes.Length
-            .OutputStream.Write(lBytes, 0, lBytes.Length)
-            .OutputStream.Close()
-        End With
+        Servidor.Responder(byContexto, lStatus, "application/json; charset=utf-8", lResposta.ToString(Newtonsoft.Json.Formatting.None))
         Return True
     End Function
 

@@ -156,7 +156,7 @@ Public Class Servidor
         Responder(byContexto, 500, TipoConteudo(bySoap12), Envelope(bySoap12, lFalha))
     End Sub
 
-    Private Shared Sub Responder(byContexto As HttpListenerContext, byStatus As Integer, byTipo As String, byTexto As String)
+    Friend Shared Sub Responder(byContexto As HttpListenerContext, byStatus As Integer, byTipo As String, byTexto As String)
         Dim lBytes = New UTF8Encoding(False).GetBytes(byTexto)
         With byContexto.Response
             .StatusCode = byStatus
