@@ -222,7 +222,7 @@ Partial Public Class NFE
                     vgEmail_Mensagem = Replace(vgEmail_Mensagem, "{nfeNumero}", Format(RsMovimento.Fields("Nota"), "###,###,##0"))
                     vgEmail_Mensagem = Replace(vgEmail_Mensagem, "{nfeSerie}", RsMovimento.Fields("Serie"))
                     vgEmail_Mensagem = Replace(vgEmail_Mensagem, "{nfeChaveIdentificacao}", RsMovimento.Fields("Chave"))
-                    vgEmail_Mensagem = Replace(vgEmail_Mensagem, "{nfeProtocolo}", RsMovimento.Fields("Protocolo"))
+                    vgEmail_Mensagem = Replace(vgEmail_Mensagem, "{nfeProtocolo}", RsMovimento.Fields("Protocolo") & "")
 
 
                     ' Attachments are a single string of paths separated by CRLF. The XML and PDF

@@ -114,31 +114,31 @@ Public Class EmailTests
         End Using
     End Sub
 
-    ' NFS-e issuing is J17's; the row and the repository files are what it leaves.
+    ' The NFS-e as J17's pass leaves its row (key and number, no protocol) and its repository files.
     <Fact>
     Public Sub NFSeEnviadaAoTomador()
+        Sefaz.Ativa()
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
-            Cenario.Filial(lDb)
+            NFSeNacionalTests.Prestador(lDb)
             Contas(lDb)
-            Cenario.Insere(lDb, "Forcli", "Codigo", 8, "Nome", "TOMADOR", "RazaoSocial", "TOMADOR DE SERVICO LTDA", "Documento", "11.222.333/0001-81", "EmailNFE", "tomador@teste.local")
-            Cenario.Insere(lDb, "Movimento", "Controle", 300, "Filial", 1, "Data", Today, "Nota", 45, "Forcli", 8)
-            Dim lChave = "35503082212345678000195000000000004526120000000451"
-            Cenario.Insere(lDb, "MovimentoNFE", "Controle", 300, "Servico", 1, "Status", 3, "FilialNFE", 1, "Ambiente", 1, "NotaNFE", 45, "SerieNFE", "900",
-                           "Chave", lChave, "Protocolo", "1234567890", "DataNFE", Today)
-            Dim lPasta = Path.Combine(lAmbiente.Caminho, "Repositorio", "12345678000195", Format(Today, "yyyy-MM"), "NFS-e")
-            Directory.CreateDirectory(lPasta)
-            File.WriteAllText(Path.Combine(lPasta, lChave & ".xml"), "<NFSe xmlns=""http://www.sped.fazenda.gov.br/nfse""><infNFSe Id=""NFS" & lChave & """/></NFSe>")
-            File.WriteAllBytes(Path.Combine(lPasta, lChave & ".pdf"), System.Text.Encoding.ASCII.GetBytes("%PDF-1.4 DANFSE"))
+            Cenario.Altera(lDb, "Forcli", "Codigo = 7", "EmailNFE", "tomador@teste.local")
+            NFSeNacionalTests.Servico(lDb, 100, Cenario.ProximaNota())
+            Cenario.Altera(lDb, "MovimentoNFE", "Controle = 100", "Ambiente", 1)
+            Call New NFSeNacional(lDb, New Commander).Processa()
+            Dim lNota = Cenario.Nota(lDb, 100)
+            Dim lChave As String = lNota("Chave")
+            Dim lArquivo = Path.Combine(lAmbiente.Caminho, "Repositorio", "12345678000195", Format(lNota("DataNFE"), "yyyy-MM"), "NFS-e", lChave)
 
-            Call New NFSeNacional(lDb, New Commander).EnviarEmail(300, Path.Combine(lPasta, lChave))
+            Call New NFSeNacional(lDb, New Commander).EnviarEmail(100, lArquivo)
 
             Dim lMensagem = fCorreio.Mensagens("tomador@teste.local").Single()
-            Assert.Equal("Arquivo XML e PDF, referente a NFS-e 45, Série 900", lMensagem.Subject)
+            Assert.Equal("Arquivo XML e PDF, referente a NFS-e " & lNota("NotaNFE") & ", Série 1", lMensagem.Subject)
             Assert.Contains("Nota Fiscal de Serviço Eletrônica", lMensagem.HtmlBody)
-            Assert.Contains("TOMADOR DE SERVICO LTDA", lMensagem.HtmlBody)
-            Assert.Equal(File.ReadAllBytes(Path.Combine(lPasta, lChave & ".xml")), Anexo(lMensagem, lChave & ".xml"))
-            Assert.Equal(File.ReadAllBytes(Path.Combine(lPasta, lChave & ".pdf")), Anexo(lMensagem, lChave & ".pdf"))
+            Assert.Contains("TOMADOR DE SERVICOS LTDA", lMensagem.HtmlBody)
+            Assert.Equal(File.ReadAllBytes(lArquivo & ".xml"), Anexo(lMensagem, lChave & ".xml"))
+            Assert.Equal(File.ReadAllBytes(lArquivo & ".pdf"), Anexo(lMensagem, lChave & ".pdf"))
+            Assert.Contains("Email: tomador@teste.local", Cenario.Nota(lDb, 100)("EmailHistorico"))
         End Using
     End Sub
 

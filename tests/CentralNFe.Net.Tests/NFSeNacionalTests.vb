@@ -9,7 +9,7 @@ Public Class NFSeNacionalTests
     Private Shared fTomador As Long = 55000000
 
     ''' <summary>Branch 1 on the national NFS-e and a new taker; returns the taker's CNPJ.</summary>
-    Private Shared Function Prestador(byDb As Connection) As String
+    Friend Shared Function Prestador(byDb As Connection) As String
         Cenario.Filial(byDb, Cenario.CertificadoValido)
         Cenario.Altera(byDb, "CRP0001..Filial", "Codigo = 1", "UsarNFSe", 1, "NFSeLayout", 8, "VersaoNFSe", "1.00", "AmbienteNFSe", 2, "IM", "1234567",
                "NFSECodigoTributacaoNacional", "010701", "CodigoServico", "001", "Email", "nfse@empresateste.com.br")
@@ -23,7 +23,7 @@ Public Class NFSeNacionalTests
     End Function
 
     ''' <summary>A pending NFS-e of one service of 150.00 with ISSQN at 5%, DPS number byRPS.</summary>
-    Private Shared Sub Servico(byDb As Connection, byControle As Long, byRPS As Long)
+    Friend Shared Sub Servico(byDb As Connection, byControle As Long, byRPS As Long)
         Cenario.Insere(byDb, "Movimento", "Controle", byControle, "Filial", 1, "Data", Today, "Nota", byRPS, "Serie", "1", "Forcli", 7, "Origem", 1, "Nivel", 1, "ValorNota", 150)
         Cenario.Insere(byDb, "MovimentoItem", "ItemControle", byControle, "Item", 1, "Descricao", "MANUTENCAO DE SISTEMAS DE INFORMATICA", "Quantidade", 1, "ValorUnitario", 150,
                        "TotalItem", 150, "AliqISSQN", 5, "CSTpis", "01", "basepis", 150, "PercPIS", 0.65, "ValorPIS", 0.98, "BaseCofins", 150, "PercCOFINS", 3, "ValorCOFINS", 4.5)
