@@ -279,6 +279,8 @@ Public Class ClassTrib
                         Catch ex As Exception
                             Dim msg As String = "Falha ao popular a tabela com JSON: " & ex.Message
                             Imprime(msg)
+                            If vRS.State = 1 Then vRS.Close()
+                            If vRS2.State = 1 Then vRS2.Close()
 
                             popularTabelasSucess = False
                         End Try
@@ -441,9 +443,9 @@ Public Class ClassTrib
             Throw New Exception("Certificado Digital A1 não encontrado ou inválido")
         End If
 
-        ' MachineKeySet keeps the private key in the machine store. PersistKeySet keeps it after
+        ' MachineKeySet keeps the private key in the machine store. The key is removed when
         ' the object is released.
-        Dim chavePrivada As X509KeyStorageFlags = X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet
+        Dim chavePrivada As X509KeyStorageFlags = X509KeyStorageFlags.MachineKeySet
         certA1 = New X509Certificate2(CertBytes, bySenha, chavePrivada)
         ' A vantagem em usar o UserKeySet é que você pode manipular chaves sem pedir permissão
         ' assim como pode manipular Certificados. A desvantagem é que todos os aplicativos
