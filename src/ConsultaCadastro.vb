@@ -578,11 +578,12 @@ Public Class ConsultaCadastro
                 ' The proxy is found by name in this assembly. For example SP builds
                 ' "CentralNFe.Net.consultaCadastroSP.CadConsultaCadastro4". A generated
                 ' proxy's namespace must follow this pattern, or creation fails, is logged,
-                ' and execution continues.
+                ' and the error is passed on to the caller.
                 o_NFeRecepcao = Activator.CreateInstance(Type.GetType("CentralNFe.Net." & byClasse & fServidorSefaz & ".CadConsultaCadastro4"))
             End If
         Catch ex As Exception
             ImprimeConsultaCadastro(fControle, "Erro carregando CLASSE: " & byClasse & " UF: " & byUF & " URL: " & fURL & " Erro: " & ex.Message, 2)
+            Throw
         End Try
 
         o_NFeRecepcao.url = fURL
