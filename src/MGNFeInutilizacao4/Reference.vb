@@ -72,10 +72,10 @@ Namespace MGNFeInutilizacao4
         Public Event nfeInutilizacaoNFCompleted As nfeInutilizacaoNFCompletedEventHandler
         
         ''' <summary>
-        ''' Wrapped style means nfeDadosMsg is sent inside an element named after the operation, not
-        ''' directly in the SOAP body.
+        ''' Bare style means nfeDadosMsg is sent directly in the SOAP body, not inside an element
+        ''' named after the operation.
         ''' </summary>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NFeInutilizacao4/nfeInutilizacaoNF", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.portalfiscal.inf.br/nfe/wsdl/NFeInutilizacao4/nfeInutilizacaoNF", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Bare)>  _
         Public Function nfeInutilizacaoNF(<System.Xml.Serialization.XmlElementAttribute([Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeInutilizacao4")> ByVal nfeDadosMsg As nfeDadosMsg) As <System.Xml.Serialization.XmlElementAttribute("nfeResultMsg", [Namespace]:="http://www.portalfiscal.inf.br/nfe/wsdl/NFeInutilizacao4")> nfeResultMsg
             ' A SOAP fault is thrown from Invoke as a SoapException. results(0) holds the single
             ' return value.
