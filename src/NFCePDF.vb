@@ -463,7 +463,9 @@ Public Class NFCePDF
     Public Function BytesToBitmap(byteArray As Byte()) As Bitmap
         Dim bmp As Bitmap
         Using ms As MemoryStream = New MemoryStream(byteArray)
-            bmp = CType(Image.FromStream(ms), Bitmap)
+            Using img As Image = Image.FromStream(ms)
+                bmp = New Bitmap(img)
+            End Using
         End Using
         Return bmp
     End Function
@@ -680,7 +682,7 @@ Public Class NFCePDF
             fITEM = Replace(fITEM, Chr(&H1B) & "!" & Chr(8), "")
             fITEM = Replace(fITEM, Chr(&H1B) & "!" & Chr(9), "")
 
-            QuebraLinha(fITEM, lNegritoNovo, lCompactado, lCentraliza)
+            QuebraLinha(fITEM, lCompactado, lNegritoNovo, lCentraliza)
 
         Next
     End Sub
