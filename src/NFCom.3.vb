@@ -145,9 +145,7 @@ Partial Public Class NFCom
 
             byXML = byXML & "<descEvento>Cancelamento</descEvento>"
             byXML += "<nProt>" & byTblNFE.Fields("Protocolo") & "</nProt>"
-            ' MotivoCancelar goes in without escaping. A reason containing & or < makes LoadXml
-            ' throw, and the Catch below logs it before anything is sent.
-            byXML += "<xJust>" & byTblNFE.Fields("MotivoCancelar") & "</xJust>"
+            byXML += "<xJust>" & System.Security.SecurityElement.Escape(byTblNFE.Fields("MotivoCancelar") & "") & "</xJust>"
 
             byXML = byXML & "</evCancNFCom>"
             byXML = byXML & "</detEvento>"
@@ -320,7 +318,7 @@ Partial Public Class NFCom
 
         Catch ex As Exception
 
-            Call Imprime("Erro processando cancelamento no sistema. " & CancelarNota & " - " & ex.Message, MovimentoNFE.Fields("controle"))
+            Call Imprime("Erro processando cancelamento no sistema. " & CancelarNota & " - " & ex.Message, byControle)
 
         End Try
 
