@@ -449,11 +449,11 @@ Partial Public Class NFCom
                 tblMovimentoTexto.MoveNext()
             End While
             ' Drops the trailing " ** ", which is 4 characters.
-            If Len(infAdFisco) >= 4 Then
+            If Len(infAdFisco) >= 4 AndAlso infAdFisco.EndsWith(" ** ", StringComparison.Ordinal) Then
                 infAdFisco = Microsoft.VisualBasic.Left(infAdFisco, Len(infAdFisco) - 4)
             End If
 
-            If Len(infCpl) >= 4 Then
+            If Len(infCpl) >= 4 AndAlso infCpl.EndsWith(" ** ", StringComparison.Ordinal) Then
                 infCpl = Microsoft.VisualBasic.Left(infCpl, Len(infCpl) - 4)
             End If
         End If
