@@ -421,8 +421,9 @@ Public Class ClassTrib
         If Trim(byCertificadoA3) <> "" Then
             'se tem um certificado em A3 cadastrado deve dar prioridade a ele, ele que vai usar para assinar
             certA1 = obterCertificadoRepositorio(byCertificadoA3)       'string exata com espaços do local onde está o certificado no repositório do Windows
-            ' If no store certificate matches, certA1 is Nothing and this line throws. The caller
-            ' logs that and tries the next branch.
+            ' If no store certificate matches, this throws. The caller logs that and tries the
+            ' next branch.
+            If certA1 Is Nothing Then Throw New Exception("Certificado Digital A3 não encontrado ou inválido")
             Call fCommander.GravaEntradaPadrao("DATA VALIDADE CERTIFICADO", certA1.NotAfter.ToString, fDB)
 
             Return certA1

@@ -427,9 +427,9 @@ Public Class ConsultaCadastro
                 Return xReturn
             End If
         Else
-            ' If no certificate matches, this returns Nothing and reading NotAfter throws. The
-            ' caller catches that and logs it.
+            ' If no certificate matches, this throws. The caller catches that and logs it.
             xReturn = obterCertificadoRepositorio(byCertificadoA3)
+            If xReturn Is Nothing Then Throw New Exception("Certificado Digital A3 não encontrado ou inválido")
             fCommander.GravaEntradaPadrao("DATA VALIDADE CERTIFICADO", xReturn.NotAfter.ToString, dbNFE, 0)
             Return xReturn
         End If

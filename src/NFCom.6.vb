@@ -261,6 +261,9 @@ Partial Public Class NFCom
             ObterCertificado = tCertificado
         Else
             tCertificado = obterCertificadoRepositorio(byCertificadoA3)
+            If IsNothing(tCertificado) Then
+                Throw New System.Exception("Certificado Digital A3 não encontrado ou inválido")
+            End If
             fCommander.GravaEntradaPadrao("DATA VALIDADE CERTIFICADO", tCertificado.NotAfter.ToString(), dbNFCom, 0)
             ObterCertificado = tCertificado
         End If
