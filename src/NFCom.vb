@@ -256,7 +256,7 @@ Partial Public Class NFCom
                 If tblMovimento.Fields("ImprimeBoleto") = 3 Then
                     ' PIX reads the QR code from the first row of the boleto query above, the one
                     ' with the PDF join.
-                    If fCommander.ValNull(tblDupli.Fields("QrCode"), "") <> "" Then
+                    If Not tblDupli.EOF AndAlso fCommander.ValNull(tblDupli.Fields("QrCode"), "") <> "" Then
                         NFComPrePaga = False
                     Else
                         EtapaXML = "Não foi possível localizar QrCode do PIX para NFCom."
@@ -316,6 +316,8 @@ Partial Public Class NFCom
             If tblAux.EOF = False Then
                 TextoAdicional = tblAux.Fields("TextoAdicional")
                 IgnorarComplItemNaNota = tblAux.Fields("IgnorarComplItemNaNota")
+                IgnorarObservacao1NaNota = fCommander.ValNull(tblAux.Fields("IgnorarOBS1NaNota"), 1)
+                IgnorarObservacao2NaNota = fCommander.ValNull(tblAux.Fields("IgnorarOBS2NaNota"), 1)
             End If
 
             Dim zona As TimeZoneInfo
@@ -739,7 +741,9 @@ Partial Public Class NFCom
             ' Service type 1 also sends the main terminal number and the IBGE code of the
             ' destination state on the subscriber row.
             If fCommander.ValNull(tblMovimento.Fields("TipoServicoNFCom"), 0) = 1 Then
-                rowXML("NroTermPrinc") = fCommander.SoNumeros(tblTelefone.Fields("DDD") & tblTelefone.Fields("Fone"), "")
+                If Not tblTelefone.EOF Then
+                    rowXML("NroTermPrinc") = fCommander.SoNumeros(tblTelefone.Fields("DDD") & tblTelefone.Fields("Fone"), "")
+                End If
 
                 tblAux.Open("SELECT CodigoIBGE FROM UFRegiao WHERE Estado = '" & Replace(Trim(estado), "'", "''") & "'", dbNFCom, True, , 10)
 
@@ -884,9 +888,9 @@ Partial Public Class NFCom
                     ExportacaoIndiretaNCMInternacional = False
                 End If
 
-                ' A CST of 0 or -1, or a null CST, means the item carries no CST. It then gets no
+                ' A CST of -1, or a null CST, means the item carries no CST. It then gets no
                 ' CFOP, and its imposto only holds indSemCST = 1.
-                If fCommander.ValNull(tblItens.Fields("TributacaoICMS"), 0) <> 0 And fCommander.ValNull(tblItens.Fields("TributacaoICMS"), 0) <> -1 Then
+                If Not IsDBNull(tblItens.Fields("TributacaoICMS")) AndAlso tblItens.Fields("TributacaoICMS") <> -1 Then
                     ComCST = True
                     rowXML("CFOP") = tblItens.Fields("NaturezaItem")
                 Else
@@ -1157,7 +1161,7 @@ Partial Public Class NFCom
                                 rowXML("vBCUFDest") = CPonto(Format(0, "0.00"))
                                 rowXML("pFCPUFDest") = CPonto(Format(0, "0.00"))
                                 rowXML("pICMSUFDest") = CPonto(Format(0, "0.00"))
-                                rowXML("vFCPUFDest") = CPonto(Format(100, "0.00"))
+                                rowXML("vFCPUFDest") = CPonto(Format(0, "0.00"))
                                 rowXML("vICMSUFDest") = CPonto(Format(0, "0.00"))
                                 rowXML("vICMSUFEmi") = CPonto(Format(0, "0.00"))
                                 rowXML("cBenefUFDest") = Trim(tblItens.Fields("CodigoBeneficioFiscal"))
