@@ -336,7 +336,7 @@ Partial Public Class NFE
                             dbNFE.Execute("UPDATE MovimentoNFe " & tblMovNFEGravacao.Update & " WHERE Controle = " & bytblNFE.Fields("Controle"))
 
                             If blnSetaStatusPedidoErro Then SetaStatusPedidoErro(bytblNFE.Fields("Controle"))
-                            If blnSetStatusPedidoCancelamento Then SetaStatusPedidoAnteriorAoErro(tblMovNFE.Fields("controle"))
+                            If blnSetStatusPedidoCancelamento Then SetaStatusPedidoAnteriorAoErro(bytblNFE.Fields("Controle"))
 
                         ElseIf tblMovNFE.Fields("tentativa") <= -30 Then
                             tblMovNFEGravacao.Add("", Nothing)
