@@ -106,6 +106,8 @@ Partial Public Class NFE
             Dim rpt = New rptNFCe2(fCommander, dbNFE, fBaseCupom, "", byTblNFe.Fields("controle"))
             Try
                 rpt.GerarPDF($"{strNome}.pdf", byTblNFe.Fields("controle"))
+                'grava na base de dados
+                fCommander.SalvaDOCEPDF(byTblNFe.Fields("Controle"), "NFC-e", $"{strNome}.pdf", dbNFE, fCommander)
 
                 'grava DANFENumero na base de dados
                 tbl.Add("", Nothing, Recordset.TP.Nenhum)
@@ -121,8 +123,6 @@ Partial Public Class NFE
                 strSql = "Não foi possível gerar DANFE referente chave [" & byTblNFe.Fields("Chave") & "]. Erro: " & ex.Message
                 Imprime(strSql, byTblNFe.Fields("Controle"), 0, False, True, False, 0)
             End Try
-            'grava na base de dados
-            fCommander.SalvaDOCEPDF(byTblNFe.Fields("Controle"), "NFC-e", $"{strNome}.pdf", dbNFE, fCommander)
             Try
                 ' Dispose errors are ignored so they cannot undo the recorded DANFE state.
                 If rpt IsNot Nothing Then rpt.Dispose()
