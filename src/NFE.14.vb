@@ -350,9 +350,9 @@ Partial Public Class NFE
 
         Try
             If InStr(byDados, "Enviar: ", CompareMethod.Text) = 0 Then Exit Sub
-            ' Splits on every hyphen. Element 0 is the branch code and element 1 is the recipient,
-            ' so any text after a second hyphen is dropped.
-            myArray = Split(Replace(byDados, "Enviar: ", "", , , CompareMethod.Text), "-")
+            ' Splits on the first hyphen only. Element 0 is the branch code and element 1 is the
+            ' recipient, which keeps any further hyphens.
+            myArray = Split(Replace(byDados, "Enviar: ", "", , , CompareMethod.Text), "-", 2)
 
             byTexto = "SELECT EmailConta.*, Filial.Nome AS FilialNome, ISNULL(Operador.Nome,'(NF-e) Não Responder') AS NomeOperador"
             byTexto = byTexto & " FROM CRP0001..Filial Filial"
