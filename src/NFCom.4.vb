@@ -415,6 +415,7 @@ Partial Public Class NFCom
         End If
 
         'Tenta carregar o schema da versão cadastrada, não ficar carregando todos a todo instante !!! Deixa estático para evitar BUG em nossa aplicação
+        CarregaXSDeSchema = True
         If fVersaoCarregada <> byVersaoNFE Then
             CarregaXSDeSchema = False
 

@@ -70,6 +70,7 @@ Partial Public Class NFE
         If byCaminho <> "" Then k = byCaminho
 
         'Se ja foi Carregado então sai fora...
+        CarregaXSDeSchema = True
         If fVersaoCarregada <> byVersaoNFE Then
 
             Dim aMSG As String
@@ -166,7 +167,7 @@ Partial Public Class NFE
             Call BuscarURL4(bytblFilial.Fields("UF"), "NfeAutorizacao", byVersao, byModelo, byAmbiente, False, tpEmis)
         Catch ex As Exception
             aMSG = "Erro carregando URL UF: " & bytblFilial.Fields("UF") & ". Lote: [" & byLote & "]"
-            Call Imprime(aMSG, 0, byLote)
+            Call Imprime(aMSG, byControle, byLote)
             Exit Sub
         End Try
 
@@ -176,12 +177,12 @@ Partial Public Class NFE
             ' NotAfter is compared with local time, and an expired certificate stops the send.
             If k509Cert2.NotAfter < Now() Then
                 aMSG = "CERTIFICADO VENCEU EM [" & k509Cert2.NotAfter.ToString & "]."
-                Call Imprime(aMSG, 0, byLote)
+                Call Imprime(aMSG, byControle, byLote)
                 Exit Sub
             End If
         Catch ex As Exception
             aMSG = "Erro ao ler Certificado. Lote: [" & byLote & "]"
-            Call Imprime(aMSG, 0, byLote)
+            Call Imprime(aMSG, byControle, byLote)
             Exit Sub
         End Try
 
@@ -259,15 +260,15 @@ Partial Public Class NFE
             Else
                 If dsSalvarOK.Tables("retEnviNFe").Rows(0)("cStat") = 402 Then
                     aMSG = "Erro Lote: [" & byLote & "]. NECESSÁRIO REMOVER ACENTUAÇÃO - " & dsSalvarOK.Tables("retEnviNFe").Rows(0)("cStat") & " - " & dsSalvarOK.Tables("retEnviNFe").Rows(0)("xMotivo")
-                    Call Imprime(aMSG, 0, byLote)
+                    Call Imprime(aMSG, byControle, byLote)
                 Else
                     aMSG = "Erro Lote: [" & byLote & "]. Erro: " & dsSalvarOK.Tables("retEnviNFe").Rows(0)("cStat") & " - " & dsSalvarOK.Tables("retEnviNFe").Rows(0)("xMotivo")
-                    Call Imprime(aMSG, 0, byLote)
+                    Call Imprime(aMSG, byControle, byLote)
                 End If
             End If
         Catch ex As Exception
             aMSG = "Erro ao tentar receber retorno do envio do lote. Lote: [" & byLote & "]. Erro: " & ex.Message
-            Call Imprime(aMSG, 0, byLote, True, True, False, 5)
+            Call Imprime(aMSG, byControle, byLote, True, True, False, 5)
         End Try
     End Sub
 
