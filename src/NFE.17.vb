@@ -219,6 +219,8 @@ Partial Public Class NFE
         Dim bytblTexto As New Recordset
         Dim bySQL As String
         Dim iImprimirRomaneioEmbarque As Byte
+        Dim iLenAdFisco As Integer = Len(infAdFisco)
+        Dim iLenCpl As Integer = Len(infCpl)
 
         iImprimirRomaneioEmbarque = fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFEImpressaochkImprimirRomaneioEmbarque", dbNFE), "**")
         bySQL = "select *"
@@ -251,10 +253,10 @@ Partial Public Class NFE
                 End If
                 bytblTexto.MoveNext()
             Loop
-            ' Removes the last four characters, which are meant to be the trailing " ** "
-            ' separator.
-            If Len(infAdFisco) >= 4 Then infAdFisco = Left(infAdFisco, Len(infAdFisco) - 4)
-            If Len(infCpl) >= 4 Then infCpl = Left(infCpl, Len(infCpl) - 4)
+            ' Removes the trailing " ** " separator from each value that this record added
+            ' text to.
+            If Len(infAdFisco) > iLenAdFisco Then infAdFisco = Left(infAdFisco, Len(infAdFisco) - 4)
+            If Len(infCpl) > iLenCpl Then infCpl = Left(infCpl, Len(infCpl) - 4)
         End If
 
     End Sub
@@ -388,7 +390,7 @@ Partial Public Class NFE
             Do While Not tblNFEStatus.EOF
                 tblFilial.Open("select Filial.Codigo, CertificadoSenha, Certificado, CertificadoBase64, CertificadoA3Senha, certificadoA3, ambientenfe,versaonfe,usarnfe,Filial.nome,Filial.razaosocial, filial.endereco,NUMEROENDERECO,filial.bairro,filial.cep, documento,filial.uf, cidade.codigomunicipiofol as CidadeIBGE, cidade.nome as nomecidade, filial.uf, codpais,fone,filial.ie, Filial.TpEmissao from " & fBaseCRP & ".Filial as Filial left join cidade on filial.codigocidade = cidade.codigo where filial.codigo = " & tblNFEStatus.Fields("Filial"), dbNFE)
                 If tblFilial.EOF Then
-                    ImprimeStatusServico(tblNFEStatus.Fields("Controle"), "Filial [" & ftblEmpresa.Fields("codigo") & "] não encontrada...", 2)
+                    ImprimeStatusServico(tblNFEStatus.Fields("Controle"), "Filial [" & tblNFEStatus.Fields("Filial") & "] não encontrada...", 2)
                     ' Leaves the whole routine, so the remaining requests are not handled and
                     ' RodandoNFe is not written.
                     Exit Sub
