@@ -77,9 +77,10 @@ Partial Public Class NFE
                     xNota = New MGNFCeAutorizacao4.nfeDadosMsg
                 End If
 
-                ' Only this exact single-quoted declaration is removed. The document is then
+                ' The declaration is removed, whichever quotes it uses. The document is then
                 ' wrapped as a node inside nfeDadosMsg, and a declaration cannot appear there.
                 docXML.LoadXml(docXML.OuterXml.Replace("<?xml version='1.0' encoding='UTF-8'?>", ""))
+                If TypeOf docXML.FirstChild Is XmlDeclaration Then docXML.RemoveChild(docXML.FirstChild)
                 xNota.Any = New XmlNode() {docXML}
                 ' The reply is read from the first node of the wrapper's Any array, not from the
                 ' call's return value.
@@ -261,10 +262,10 @@ Partial Public Class NFE
 
     Sub BuscarURL(ByVal byUF As String, ByVal byClasse As String, ByVal byVersao As String, ByVal byModelo As String, ByVal byAmbiente As String, Optional ByVal byNacional As Boolean = False, Optional ByVal tpEmis As Integer = 1)
 
-        ' Only the exact text "4.00" uses BuscarURL4, which always receives tpEmis 1. Other
+        ' Only the exact text "4.00" uses BuscarURL4, which receives the given tpEmis. Other
         ' versions go to BuscarURL3, which receives no tpEmis.
         If byVersao = "4.00" Then
-            BuscarURL4(byUF, byClasse, byVersao, byModelo, byAmbiente, byNacional, 1)
+            BuscarURL4(byUF, byClasse, byVersao, byModelo, byAmbiente, byNacional, tpEmis)
         Else
             BuscarURL3(byUF, byClasse, byVersao, byModelo, byAmbiente, byNacional)
         End If
