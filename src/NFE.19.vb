@@ -41,7 +41,7 @@ Partial Public Class NFE
         ' "SP", "NfeStatusServico", "3.10", "55", "2" gives "NfeStatusServico,3.10,55,2,", which
         ' is the start of the row that points at
         ' homologacao.nfe.fazenda.sp.gov.br/ws/nfestatusservico2.asmx.
-        Dim fServicoVersao As String = byClasse & "," & byVersao & "," & byModelo & "," & byAmbiente & ","
+        Dim fServicoVersao As String = If(byClasse = "nfeDistDFeInteresse", "NFeDistribuicaoDFe", byClasse) & "," & byVersao & "," & byModelo & "," & byAmbiente & ","
 
         fAMvar_txtSefaz = fAMvar_txtSefaz & "RecepcaoEvento,1.00,55,2,https://homnfe.sefaz.am.gov.br/services2/services/RecepcaoEvento?wsdl" & vbCrLf
         fAMvar_txtSefaz = fAMvar_txtSefaz & "NfeInutilizacao,3.10,55,2,https://homnfe.sefaz.am.gov.br/services2/services/NfeInutilizacao2?wsdl" & vbCrLf
@@ -435,15 +435,16 @@ Partial Public Class NFE
             End Select
         Catch ex As Exception
             ' A missing type makes Type.GetType return Nothing, and CreateInstance then throws.
-            ' That exception is only logged here. Execution goes on to header creation and the URL
-            ' assignment, with o_NFeRecepcao still holding its earlier value.
+            ' That exception is logged here and then passed on to the caller, so header creation
+            ' and the URL assignment are not reached.
             Imprime("Erro carregando CLASSE: " & byClasse & " UF: " & byUF & " URL: " & fURL & " Erro: " & ex.Message, fControle, 0, False, True, False, 0)
+            Throw
         End Try
 
         ' Header creation sits outside the Try, so a header type that cannot be resolved throws
-        ' out of the method before the URL is set. The three classes listed get no nfeCabecMsg
+        ' out of the method before the URL is set. The classes listed get no nfeCabecMsg
         ' here, and o_NFeCabecMsg keeps whatever it held before.
-        If byClasse <> "NFeDistribuicaoDFe" And byClasse <> "nfeIntegracaoContab" And byClasse <> "cteIntegracaoContab" Then
+        If byClasse <> "NFeDistribuicaoDFe" And byClasse <> "nfeDistDFeInteresse" And byClasse <> "nfeIntegracaoContab" And byClasse <> "cteIntegracaoContab" Then
             If byUF = "PR" Then
                 If byNacional = False Then
                     ' Same PR prefix rule as for the proxies: "PR" and "RecepcaoEvento" give
@@ -460,8 +461,7 @@ Partial Public Class NFE
         End If
 
         ' The URL is assigned last, onto whatever object the Try left in o_NFeRecepcao. That is
-        ' either the client just created, or its earlier value when creation failed or was
-        ' skipped.
+        ' either the client just created, or its earlier value when creation was skipped.
         o_NFeRecepcao.url = fURL
     End Sub
 
