@@ -100,7 +100,7 @@ Partial Public Class NFE
             Select Case byTipo
                 ' CDbl throws on non-numeric text. With byCasasDecimal = 3 the pattern is "0.000".
                 Case TagTipo.Decimal_0 : byXML = byXML & CPonto(Format(CDbl(byValor), "0." & StrDup(byCasasDecimal, "0")))
-                Case TagTipo.Data_Hora_3 : byXML = byXML & Format(byValor, "yyyy-MM-ddTHH:mm:ss")
+                Case TagTipo.Data_Hora_3 : byXML = byXML & Format(CDate(byValor), "yyyy-MM-ddTHH:mm:ss")
                 Case Else : byXML = byXML & Trim(byValor)
             End Select
             byXML = byXML & "</" & byTag & ">"

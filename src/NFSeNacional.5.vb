@@ -272,7 +272,7 @@ Partial Public Class NFSeNacional
                     ' With byCasasDecimal 3 the format is "0.000".
                     byXML = byXML & CPonto(Format(CDbl(byValor), "0." & StrDup(byCasasDecimal, "0")))
                 Case Is = TagTipo.Data_Hora_3
-                    byXML = byXML & Format(byValor, "yyyy-MM-ddTHH:mm:ss")
+                    byXML = byXML & Format(CDate(byValor), "yyyy-MM-ddTHH:mm:ss")
                 Case Else
                     byXML = byXML & Trim(byValor)
             End Select
