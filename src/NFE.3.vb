@@ -58,9 +58,13 @@ Partial Public Class NFE
                         Imprime("Erro processando cancelamento no sistema. Erro: " & ex.Message, byRs.Fields("controle"), 0, True, True, True, 0)
                     End Try
                 Else
-                    ' Unlike the model 55 branch, an exception from CancelarNFCe is not caught
-                    ' here and leaves this method.
-                    CancelarNFCe(byRs.Fields("controle"), byRs.Fields("Status"))
+                    ' As in the model 55 branch, an exception from CancelarNFCe is logged
+                    ' against this document and the loop moves on to the next row.
+                    Try
+                        CancelarNFCe(byRs.Fields("controle"), byRs.Fields("Status"))
+                    Catch ex As Exception
+                        Imprime("Erro processando cancelamento NFC-e no sistema. Erro: " & ex.Message, byRs.Fields("controle"), 0, True, True, True, 0)
+                    End Try
                 End If
                 byRs.MoveNext()
             End While
