@@ -53,7 +53,7 @@ Partial Public Class NFE
                         "<serie>" & CLng(bytblNFE("SerieNFE")) & "</serie>" &
                         "<nNFIni>" & bytblNFE("NotaNFE") & "</nNFIni>" &
                         "<nNFFin>" & bytblNFE("NotaNFE") & "</nNFFin>" &
-                        "<xJust>" & bytblNFE("MotivoCancelar") & "</xJust>" &
+                        "<xJust>" & System.Security.SecurityElement.Escape(bytblNFE("MotivoCancelar") & "") & "</xJust>" &
                         "</infInut>" &
                         "</inutNFe>")
 
@@ -71,7 +71,7 @@ Partial Public Class NFE
                         "<serie>" & CLng(bytblNFE("SerieNFE")) & "</serie>" &
                         "<nNFIni>" & bytblNFE("NotaNFE") & "</nNFIni>" &
                         "<nNFFin>" & bytblNFE("NotaNFE") & "</nNFFin>" &
-                        "<xJust>" & bytblNFE("MotivoCancelar") & "</xJust>" &
+                        "<xJust>" & System.Security.SecurityElement.Escape(bytblNFE("MotivoCancelar") & "") & "</xJust>" &
                         "</infInut>" &
                         "</inutNFe>")
 

@@ -88,11 +88,13 @@ Public Class EventosTests
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
             NotaAutorizada(lDb)
-            Dim lNumeros = {Cenario.ProximaNota(), CLng(Cenario.Nota(lDb, 100)("NotaNFE"))}
-            For i = 0 To 1
+            ' The third number's reason holds an ampersand, which goes into the request escaped.
+            Dim lNumeros = {Cenario.ProximaNota(), CLng(Cenario.Nota(lDb, 100)("NotaNFE")), Cenario.ProximaNota()}
+            Dim lMotivos = {"Numeracao pulada por falha no sistema", "Numeracao pulada por falha no sistema", "Numeracao pulada por falha de rede & energia"}
+            For i = 0 To 2
                 Dim lNumero = lNumeros(i)
                 Cenario.Insere(lDb, "MovimentoNFE", "Controle", 1000 + i, "Servico", 0, "Status", 7, "StatusCancelar", 0, "FilialNFE", 1, "ModeloNFe", 55, "Versao", "4.00",
-                               "Ambiente", 2, "tpEmis", 1, "NotaNFE", lNumero, "SerieNFE", "1", "DataNFE", Today, "MotivoCancelar", "Numeracao pulada por falha no sistema")
+                               "Ambiente", 2, "tpEmis", 1, "NotaNFE", lNumero, "SerieNFE", "1", "DataNFE", Today, "MotivoCancelar", lMotivos(i))
             Next
 
             Call New NFE(New Commander, lDb).Processa()
@@ -100,10 +102,12 @@ Public Class EventosTests
             Dim lLivre = Cenario.Nota(lDb, 1000)
             Assert.Equal(7L, lLivre("StatusCancelar"))
             Assert.Equal(15, CStr(lLivre("ProtocoloInutilizar")).Length)
-            Assert.Single(Directory.GetFiles(lAmbiente.Caminho, "*-Inut.xml", SearchOption.AllDirectories))
             Dim lUsado = Cenario.Nota(lDb, 1001)
             Assert.Equal(2L, lUsado("StatusCancelar"))
             Assert.Contains("241", lUsado("MensagemErro"))
+            Dim lComEComercial = Cenario.Nota(lDb, 1002)
+            Assert.True(7L.Equals(lComEComercial("StatusCancelar")), CStr(lComEComercial("MensagemErro")))
+            Assert.Equal(2, Directory.GetFiles(lAmbiente.Caminho, "*-Inut.xml", SearchOption.AllDirectories).Length)
         End Using
     End Sub
 
