@@ -39,6 +39,9 @@ Partial Public Class NFE
 
             Do While tbDownload.EOF = False
 
+                sFuncionou = False
+                Mensagem = ""
+
                 Try
 
                     ' A 50-character key goes through the service-invoice path. Other keys are
@@ -68,6 +71,7 @@ Partial Public Class NFE
                     ' An exception from transmission counts as a failure, and the row is still
                     ' updated below.
                     BuscaAmbiente = 2
+                    Mensagem = ex.Message
 
                 End Try
 
@@ -89,11 +93,11 @@ Partial Public Class NFE
                     ' Waits 2 seconds before queuing the download for an accepted event.
                     Threading.Thread.Sleep(2000)
 
-                    Dim pConsulta = True
+                    Dim pConsulta = False
 
                     tbNotaExiste.Open("SELECT Status FROM DownloadNFE WHERE Chave = '" & Replace(tbDownload.Fields("Chave") & "", "'", "''") & "' AND Filial = " & tbDownload.Fields("Filial"), dbNFE)
 
-                    If tbNotaSalva.EOF = False Then
+                    If tbNotaExiste.EOF = False Then
 
                         If ValNull(tbNotaExiste.Fields("Status"), "**") <> 1 Then
 
@@ -142,7 +146,7 @@ Partial Public Class NFE
 
                         End If
 
-                        tbNotaSalva.Add("tpAmb", tbDownload.Fields("FilialAmbienteNFE"), Recordset.TP.Numerico)
+                        tbNotaSalva.Add("tpAmb", IIf(Len(tbDownload.Fields("Chave")) = 50, tbDownload.Fields("FilialAmbienteNFSe"), tbDownload.Fields("FilialAmbienteNFE")), Recordset.TP.Numerico)
 
                         If Len(tbDownload.Fields("Chave")) = 50 Then
 

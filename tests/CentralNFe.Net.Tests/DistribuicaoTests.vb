@@ -59,6 +59,13 @@ Public Class DistribuicaoTests
             Dim lConsulta = Linha(lDb, "SELECT * FROM ConsultaNFE WHERE chNFe = '" & lChave & "'")
             Assert.Equal("CONSULTAR NFE DEST", lConsulta("xServ"))
             Assert.Equal(0L, lConsulta("Status"))
+
+            ' A key already downloaded is not queued again by a later manifestation.
+            Cenario.Altera(lDb, "DownloadNFE", "Chave = '" & lChave & "'", "Status", 1)
+            Cenario.Insere(lDb, "ManifestoNFE", "Chave", lChave, "tpEvento", 210200, "Sequencial", 1, "Filial", 2, "dhEvento", Now, "descEvento", "Confirmacao da Operacao", "Status", 0)
+            Call New NFE(New Commander, lDb).Processa()
+            Assert.Equal(1L, Linha(lDb, "SELECT Status FROM ManifestoNFE WHERE Sequencial = 1")("Status"))
+            Assert.Equal(1L, Linha(lDb, "SELECT Status FROM DownloadNFE WHERE Chave = '" & lChave & "'")("Status"))
         End Using
     End Sub
 
