@@ -80,7 +80,7 @@ Partial Public Class NFE
             byStrXML = byStrXML & "<verAplic>1.00</verAplic>"
             ' The timestamp comes from the clock at send time with a fixed offset appended. The
             ' stored dhEvento field is not used here.
-            byStrXML = byStrXML & String.Format("<dhEvento>{0}-03:00</dhEvento>", Format(Now, "yyyy-MM-ddThh:mm:ss"))
+            byStrXML = byStrXML & String.Format("<dhEvento>{0}-03:00</dhEvento>", Format(Now, "yyyy-MM-ddTHH:mm:ss"))
             byStrXML = byStrXML & String.Format("<CNPJAutor>{0}</CNPJAutor>", fCNPJ)
             byStrXML = byStrXML & String.Format("<chNFSe>{0}</chNFSe>", bytblManifesto.Fields("Chave"))
             byStrXML = byStrXML & String.Format("<e{0}>", byEvento)
@@ -93,7 +93,7 @@ Partial Public Class NFE
                     byStrXML = byStrXML & "<xDesc>Manifestação de NFS-e - Rejeição do Tomador</xDesc>"
                     ' Every rejection event sends cMotivo 9, with the row's xJust text as xMotivo.
                     byStrXML = byStrXML & "<cMotivo>9</cMotivo>"
-                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", bytblManifesto.Fields("xJust"))
+                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", System.Security.SecurityElement.Escape(Convert.ToString(bytblManifesto.Fields("xJust"))))
 
                 Case "202201"
                     byStrXML = byStrXML & "<xDesc>Manifestação de NFS-e - Confirmação do Prestador</xDesc>"
@@ -101,7 +101,7 @@ Partial Public Class NFE
                 Case "202205"
                     byStrXML = byStrXML & "<xDesc>Manifestação de NFS-e - Rejeição do Prestador</xDesc>"
                     byStrXML = byStrXML & "<cMotivo>9</cMotivo>"
-                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", bytblManifesto.Fields("xJust"))
+                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", System.Security.SecurityElement.Escape(Convert.ToString(bytblManifesto.Fields("xJust"))))
 
                 Case "204203"
                     byStrXML = byStrXML & "<xDesc>Manifestação de NFS-e - Confirmação do Intermediário</xDesc>"
@@ -109,7 +109,7 @@ Partial Public Class NFE
                 Case "204207"
                     byStrXML = byStrXML & "<xDesc>Manifestação de NFS-e - Rejeição do Intermediário</xDesc>"
                     byStrXML = byStrXML & "<cMotivo>9</cMotivo>"
-                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", bytblManifesto.Fields("xJust"))
+                    byStrXML = byStrXML & String.Format("<xMotivo>{0}</xMotivo>", System.Security.SecurityElement.Escape(Convert.ToString(bytblManifesto.Fields("xJust"))))
 
                 Case Else
                     byStrXML = byStrXML & "<xDesc>???</xDesc>"
