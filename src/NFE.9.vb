@@ -175,7 +175,7 @@ Partial Public Class NFE
                             tblNfe2.Add("STATUS", 5)
                             tblNfe2.Add("STATUSCancelar", 0)
                             fCommander.AtribuirDataOperador(tblNfe2)
-                            Call dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE " & tblNfe2.Update & " where Controle = " & tblRetorno.Fields("Controle"))
+                            If Not tblRetorno.EOF Then Call dbNFE.Execute("update " & fBaseCupom & ".MovimentoNFE " & tblNfe2.Update & " where Controle = " & tblRetorno.Fields("Controle"))
                         Else
                             If Not tblRetorno.EOF Then
                                 ' Each matching row gets its own log entry.
