@@ -342,9 +342,9 @@ Partial Public Class NFE
                                         "<nSeqEvento>" & tblPedidoCCE.Fields("Sequenciaevento") & "</nSeqEvento>" & _
                                         "<verEvento>" & tblPedidoCCE.Fields("versaoevento") & "</verEvento>" & _
                                         "<detEvento versao=""" & tblPedidoCCE.Fields("versaoevento") & """>" & _
-                                        "<descEvento>" & tblPedidoCCE.Fields("DescricaoEvento") & "</descEvento>" & _
-                                        "<xCorrecao>" & tblPedidoCCE.Fields("xCorrecao") & "</xCorrecao>" & _
-                                        "<xCondUso>" & tblPedidoCCE.Fields("xCondUso") & "</xCondUso>" & _
+                                        "<descEvento>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("DescricaoEvento"))) & "</descEvento>" & _
+                                        "<xCorrecao>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("xCorrecao"))) & "</xCorrecao>" & _
+                                        "<xCondUso>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("xCondUso"))) & "</xCondUso>" & _
                                         "</detEvento>" & _
                                         "</infEvento>" & _
                                         "</evento>"
@@ -362,8 +362,8 @@ Partial Public Class NFE
                                         "<nSeqEvento>" & tblPedidoCCE.Fields("Sequenciaevento") & "</nSeqEvento>" & _
                                         "<verEvento>" & tblPedidoCCE.Fields("versaoevento") & "</verEvento>" & _
                                         "<detEvento versao=""" & tblPedidoCCE.Fields("versaoevento") & """>" & _
-                                        "<descEvento>" & tblPedidoCCE.Fields("DescricaoEvento") & "</descEvento>" & _
-                                        "<xCorrecao>" & tblPedidoCCE.Fields("xCorrecao") & "</xCorrecao>" & _
+                                        "<descEvento>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("DescricaoEvento"))) & "</descEvento>" & _
+                                        "<xCorrecao>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("xCorrecao"))) & "</xCorrecao>" & _
                                         "<xCondUso>" & tblPedidoCCE.Fields("xCondUso") & "</xCondUso>" & _
                                         "</detEvento>" & _
                                         "</infEvento>" & _
