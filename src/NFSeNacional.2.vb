@@ -92,14 +92,15 @@ Partial Public Class NFSeNacional
                 Dim bymsgDiferenca As String
                 Using ms2 As New IO.MemoryStream(Convert.FromBase64String(byRetorno.nfseXmlGZipB64))
                     Using gzip2 As IO.Compression.GZipStream = New IO.Compression.GZipStream(ms2, IO.Compression.CompressionMode.Decompress)
-                        ReDim bytesxmldescompactado(512000)
-                        Dim readed As Long = gzip2.Read(bytesxmldescompactado, 0, 512000)
+                        Using ms3 As New IO.MemoryStream
+                            gzip2.CopyTo(ms3)
+                            bytesxmldescompactado = ms3.ToArray()
+                        End Using
                     End Using
                     byXMLComValores = Encoding.UTF8.GetString(bytesxmldescompactado)
                 End Using
-                ' The buffer is larger than the XML, and its unused tail holds zero bytes that
-                ' decode to null characters; LoadXml fails on those, so they are trimmed
-                ' first.
+                ' Any trailing zero bytes decode to null characters; LoadXml fails on those,
+                ' so they are trimmed first.
                 byXMLRetorno.LoadXml(byXMLComValores.TrimEnd(ControlChars.NullChar))
                 'Salvando XML com valores e impostos
                 TransmiteNFSe = "Salvando XML SQL"
