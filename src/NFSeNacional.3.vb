@@ -68,7 +68,6 @@ Partial Public Class NFSeNacional
 
             'Tratamento do Retorno 200 - Sucesso ou 500 - Algum erro -->
             Dim Retorno As New RetornoConsulta
-            Retorno = JsonConvert.DeserializeObject(Of RetornoConsulta)(lRetorno.Content)
             If IsNothing(lRetorno) = True Then
                 Dim xMsg As String
                 xMsg = "Não foi possível se conectar ao servidor. Retorno vazio."
@@ -77,6 +76,7 @@ Partial Public Class NFSeNacional
             Else
                 If lRetorno.StatusCode = 200 Then
                     RetornoWEBNFSeEvento = "Tratando retorno"
+                    Retorno = JsonConvert.DeserializeObject(Of RetornoConsulta)(lRetorno.Content)
 
                     'Convertendo XML Vindo em Base64
                     Dim byteData As Byte() = Convert.FromBase64String(Retorno.eventos(0).arquivoXml)
@@ -88,17 +88,22 @@ Partial Public Class NFSeNacional
                     Dim xRetornoXML As String
                     Using lMemoryStreamResponse = New MemoryStream(byteData)
                         Using lGZipStreamResponse As GZipStream = New GZipStream(lMemoryStreamResponse, CompressionMode.Decompress)
-                            ' VB array bounds are inclusive, so this holds 512001 bytes. Bytes not
-                            ' filled by the Read stay zero and decode as Chr(0) characters.
+                            ' VB array bounds are inclusive, so this holds 512001 bytes. The stream
+                            ' is read in chunks and only the bytes actually read are kept.
                             Dim buffer As Byte() = New Byte(512000) {}
                             Dim nRead As Long
-                            nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                            xRetornoXML = Encoding.UTF8.GetString(buffer)
+                            Using lMemoryStreamXml As New MemoryStream()
+                                nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
+                                Do While nRead > 0
+                                    lMemoryStreamXml.Write(buffer, 0, CInt(nRead))
+                                    nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
+                                Loop
+                                xRetornoXML = Encoding.UTF8.GetString(lMemoryStreamXml.ToArray())
+                            End Using
                         End Using
                     End Using
 
-                    ' GetString decoded the whole buffer, trailing zeros included. Those NUL
-                    ' characters must be trimmed or LoadXml rejects the text.
+                    ' Any trailing NUL characters must be trimmed or LoadXml rejects the text.
                     lXML.LoadXml(xRetornoXML.TrimEnd(Chr(0)))
 
                     lDataSet.ReadXml(XmlReader.Create(New StringReader(lXML.OuterXml))) 'Criando estrutura do Dataset com o XML
@@ -211,8 +216,14 @@ Partial Public Class NFSeNacional
                         Using lGZipStreamResponse As GZipStream = New GZipStream(lMemoryStreamResponse, CompressionMode.Decompress)
                             Dim buffer As Byte() = New Byte(512000) {}
                             Dim nRead As Long
-                            nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                            xRetornoXML = Encoding.UTF8.GetString(buffer)
+                            Using lMemoryStreamXml As New MemoryStream()
+                                nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
+                                Do While nRead > 0
+                                    lMemoryStreamXml.Write(buffer, 0, CInt(nRead))
+                                    nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
+                                Loop
+                                xRetornoXML = Encoding.UTF8.GetString(lMemoryStreamXml.ToArray())
+                            End Using
                         End Using
                     End Using
 
