@@ -161,6 +161,12 @@ Partial Public Class NFSeNacional
 
         While Not xTBL.EOF
 
+            xDir = fRepositorio & System.Text.RegularExpressions.Regex.Replace(byTblFilial.Fields("Documento").ToString, "[^a-zA-Z0-9]", "") & "\" & Format(xTBL.Fields("DataNFE"), "yyyy-MM") & "\NFS-e\"
+            Try
+                If Not Directory.Exists(xDir) Then Directory.CreateDirectory(xDir)
+            Catch ex As Exception
+
+            End Try
 
             ' Only statuses 3, 4 and 6 get files. A queued row in any other status has DANFE reset
             ' to 0, which takes it out of the queue without writing anything.
