@@ -292,6 +292,7 @@ Partial Public Class NFSeNacional
         ' precedence over the raw text field.
         If Trim(byCertificadoA3) <> "" Then
             xCertificado = obterCertificadoRepositorio(byCertificadoA3)
+            If xCertificado Is Nothing Then Throw New Exception("Certificado Digital A3 não encontrado ou inválido")
             ' The validity date is stored on every load, so it always reflects the certificate
             ' used last.
             fCommander.GravaEntradaPadrao("DATA VALIDADE CERTIFICADO", xCertificado.NotAfter.ToString, fDB)
