@@ -93,15 +93,17 @@ Partial Public Class NFSeNacional
 
             ' Each branch goes through generate and transmit, then returns, then cancellations,
             ' then saving, in that order.
-            Do Until tblFilial.EOF
-                LeNFS(tblFilial)
-                RetornoNFSe(tblFilial)
-                CancelarNFSe(tblFilial)
-                SalvarNFSe(tblFilial, 0, False)
-                tblFilial.MoveNext()
-            Loop
-
-            If tblFilial.State = 1 Then tblFilial.Close()
+            Try
+                Do Until tblFilial.EOF
+                    LeNFS(tblFilial)
+                    RetornoNFSe(tblFilial)
+                    CancelarNFSe(tblFilial)
+                    SalvarNFSe(tblFilial, 0, False)
+                    tblFilial.MoveNext()
+                Loop
+            Finally
+                If tblFilial.State = 1 Then tblFilial.Close()
+            End Try
 
             fRodando = False
         End If
@@ -159,10 +161,12 @@ Partial Public Class NFSeNacional
                             TransmiteNFSe(bytblFilial, tblMovimentoNFE, docXml)
                     End Select
                 End If
+                If tblNfe.State = 1 Then tblNfe.Close()
 
                 tblMovimentoNFE.MoveNext()
             Loop
         End If
+        If tblMovimentoNFE.State = 1 Then tblMovimentoNFE.Close()
 
 
     End Sub
