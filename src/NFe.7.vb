@@ -38,7 +38,7 @@ Partial Public Class NFE
         ' can be sent.
         Dim bnsequenciaevento As String = If(bySequencial = 0, "1", "2")
         Dim byCodEv As String = Mid(byEvento, 1, 6)
-        Dim byDescEvento As String = byDescricaoEvento
+        Dim byDescEvento As String = SecurityElement.Escape(byDescricaoEvento)
         Dim byDataEv = byDataEvento
         Dim bycnpj As String = ""
         Dim bySVersaoNFE As String = ""
@@ -116,6 +116,8 @@ Partial Public Class NFE
             ' The Id is the six-character event code, then the key, then the sequence padded to
             ' two digits. With sequence "1", the suffix is "01".
             byID = byCodEv & byChave & Format(CLng(bnsequenciaevento), "00")
+
+            byJustificativa = SecurityElement.Escape(byJustificativa)
 
             ' The xJust element is emitted only when a justification is given.
             If byJustificativa <> "" Then
