@@ -160,7 +160,6 @@ Partial Public Class NFeDistDFe
                                     processoOK = True
                                 Else
                                     ImprimeNFEConsulta("Tipo Documento não mapeado no retorno da consulta NFSe: " + item.TipoDocumento, byTblConsulta("Controle"), False, False, 0, False)
-                                    processoOK = False
                                 End If
                             Next
 
