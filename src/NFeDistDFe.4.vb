@@ -174,7 +174,12 @@ Partial Public Class NFeDistDFe
 
                     ElseIf ds.Tables("docZip").Rows(i)("schema") = "resEvento_v1.00.xsd" Or ds.Tables("docZip").Rows(i)("schema") = "resEvento_v1.01.xsd" Then
                         ' This resEvento branch parses the document but stores nothing from it.
-                        Dim strXmlEvento As String = Unzip(ds.Tables("docZip").Rows(i)(2))
+                        Dim strXmlEvento As String
+                        Try
+                            strXmlEvento = Unzip(ds.Tables("docZip").Rows(i)(2))
+                        Catch ex As Exception
+                            strXmlEvento = Unzip(ds.Tables("docZip").Rows(i)(1))
+                        End Try
 
                         dsB.Reset()
                         dsB.ReadXml(XmlReader.Create(New StringReader(strXmlEvento)))
@@ -306,7 +311,12 @@ Partial Public Class NFeDistDFe
                         End If
 
                     ElseIf ds.Tables("docZip").Rows(i)("schema") = "procEventoNFe_v1.00.xsd" Or ds.Tables("docZip").Rows(i)("schema") = "procEventoNFe_v1.01.xsd" Then
-                        Dim strXmlProcEvento As String = Unzip(ds.Tables("docZip").Rows(i)(2))
+                        Dim strXmlProcEvento As String
+                        Try
+                            strXmlProcEvento = Unzip(ds.Tables("docZip").Rows(i)(2))
+                        Catch ex As Exception
+                            strXmlProcEvento = Unzip(ds.Tables("docZip").Rows(i)(1))
+                        End Try
                         Dim bGravar As Boolean = False
 
                         dsB.Reset()
