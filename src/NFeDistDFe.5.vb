@@ -120,8 +120,8 @@ Partial Public Class NFeDistDFe
     End Sub
 
     ''' <summary>
-    ''' Runs pending accountant queries (Status 0). The branch record is read once, from the first
-    ''' pending row's Filial, and is passed for every row.
+    ''' Runs pending accountant queries (Status 0). The branch record is read for each pending
+    ''' row from that row's Filial, and is passed with it.
     ''' </summary>
     Sub ContabilidadeConsultarNFE()
         Dim tblConsulta As New Recordset
@@ -141,13 +141,10 @@ Partial Public Class NFeDistDFe
             mSQL &= " FROM CRP0001.DBO.Filial AS Filial"
             mSQL &= " LEFT JOIN Cidade ON Filial.CodigoCidade = Cidade.Codigo"
             mSQL &= " LEFT JOIN UFRegiao ON Filial.UF = UFRegiao.Estado"
-
-            mSQL = mSQL & " Where filial.codigo = " & tblConsulta.Fields("Filial")
-
-            tblConsultaFilial.Open(mSQL, dbNFE, True)
         End If
 
         While Not tblConsulta.EOF
+            tblConsultaFilial.Open(mSQL & " Where filial.codigo = " & tblConsulta.Fields("Filial"), dbNFE, True)
             ' Models 55 and 65 go to the NF-e routine and 57 to the CT-e routine; any other model
             ' is skipped here.
             Select Case tblConsulta.Fields("Modelo")
