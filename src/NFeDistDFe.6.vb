@@ -122,14 +122,14 @@ Partial Public Class NFeDistDFe
         Dim fBytesUnziped() As Byte
         Using o_StringBuilder As New System.IO.MemoryStream(bytes)
             Using gzip = New System.IO.Compression.GZipStream(o_StringBuilder, System.IO.Compression.CompressionMode.Decompress)
-                ' The buffer holds 5,120,001 zero bytes and a single Read of up to 5,120,000 bytes
-                ' fills it.
-                ReDim fBytesUnziped(5120001 - 1)
-                Dim fNumBytes As Long = 0
-                fNumBytes = gzip.Read(fBytesUnziped, 0, 5120000)
+                ' The whole decompressed stream is copied into memory, however many reads it takes.
+                Using fSaida As New System.IO.MemoryStream()
+                    gzip.CopyTo(fSaida)
+                    fBytesUnziped = fSaida.ToArray()
+                End Using
             End Using
 
-            ' Unfilled buffer bytes are 0. They decode to NUL characters, which TrimEnd removes.
+            ' Any trailing NUL characters are removed by TrimEnd.
             Return System.Text.Encoding.UTF8.GetString(fBytesUnziped).TrimEnd(vbNullChar)
         End Using
     End Function
@@ -168,6 +168,7 @@ Partial Public Class NFeDistDFe
             Return fCertificado
         Else
             fCertificado = obterCertificadoRepositorio(byCertificadoA3)
+            If fCertificado Is Nothing Then Throw New Exception("Certificado Digital A3 não encontrado ou inválido")
             fCommander.GravaEntradaPadrao("DATA VALIDADE CERTIFICADO", fCertificado.NotAfter.ToString, dbNFE)
             Return fCertificado
         End If
@@ -264,9 +265,9 @@ Partial Public Class NFeDistDFe
             ' That error is only logged, and the method goes on.
             Select Case byClasse
                 Case "nfeDistDFeInteresse"
-                    ' byUF is still used here even when byNacional is set. A national call from PR
+                    ' byNacional is checked here along with byUF. A national call from PR
                     ' takes the national class, while other PR calls take the "PR"-prefixed one.
-                    If byUF = "PR" Then
+                    If byUF = "PR" AndAlso byNacional = False Then
                         o_NFeRecepcao = Activator.CreateInstance(System.Type.GetType("CentralNFe.Net." & byUF & byClasse & ".nfeDistDFeInteresse"))
                     Else
                         o_NFeRecepcao = Activator.CreateInstance(System.Type.GetType("CentralNFe.Net.nfeDistDFeInteresse.NFeDistribuicaoDFe"))
