@@ -98,7 +98,7 @@ Friend Module PDFNComFuncoes
         AdicionarPhrase.Border = byBorder
         AdicionarPhrase.VerticalAlignment = byVerticalAlignment
         If Not IsNothing(byBackgroundColor) Then
-            AdicionarPhrase.BackgroundColor = New BaseColor(230, 230, 230)
+            AdicionarPhrase.BackgroundColor = byBackgroundColor
         End If
     End Function
 
