@@ -102,8 +102,8 @@ Partial Public Class PDFNFSeNacional
         MyCelula.AddElement(MyParagrafo)
         MyParagrafo = New Paragraph(9)
         StrTemp = "-"
-        ' Only the presence of the IM column is checked here, not whether its value is null.
-        If Not Row_infDPSprestPrest Is Nothing AndAlso Row_infDPSprestPrest.Table.Columns.Contains("IM") Then
+        ' Both the presence of the IM column and a non-null value are checked here.
+        If Not Row_infDPSprestPrest Is Nothing AndAlso Row_infDPSprestPrest.Table.Columns.Contains("IM") AndAlso Not IsDBNull(Row_infDPSprestPrest("IM")) Then
             StrTemp = Row_infDPSprestPrest("IM")
         End If
         MyParagrafo.Add(New Chunk(StrTemp, fFontArial7))
