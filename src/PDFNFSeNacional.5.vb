@@ -396,11 +396,12 @@ Partial Public Class PDFNFSeNacional
                 fValorAux = "SELECT UF FROM Cidade WHERE CodigoMunicipioFol = " & CLng(Val(frowLocalPrest.Item("cLocPrestacao").ToString))
                 frs.Open(fValorAux, fdbNFSeNac, True, 0, 10, 0, "")
                 If Not frs.EOF Then sUF = frs.Fields("UF")
+                If frs.State = 1 Then frs.Close()
             End If
         End If
 
         If Not frowinfDPS Is Nothing Then
-            If frowinfDPS.Table.Columns.Contains("cPaisPrestacao") Then
+            If frowinfDPS.Table.Columns.Contains("cPaisPrestacao") AndAlso Not IsDBNull(frowinfDPS.Item("cPaisPrestacao")) Then
                 sPais = frowinfDPS.Item("cPaisPrestacao")
             End If
         End If
