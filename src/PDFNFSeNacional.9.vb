@@ -246,7 +246,7 @@ Partial Public Class PDFNFSeNacional
     End If
     If lRowAtividadeEvento IsNot Nothing AndAlso lRowAtividadeEvento.Table.Columns.Contains("idAtvEvt") Then
       lvTexto = lRowAtividadeEvento("idAtvEvt")
-      lqParagraph.Add(New Chunk("Insc Imob.: ", fFontArial6Bold))
+      lqParagraph.Add(New Chunk("Ativ. Evento: ", fFontArial6Bold))
       lqParagraph.Add(New Chunk(lvTexto & "; ", fFontArial6))
     End If
     If lRowInfoComplServ IsNot Nothing AndAlso lRowInfoComplServ.Table.Columns.Contains("idDocTec") Then
