@@ -188,6 +188,7 @@ Partial Public Class PDFNFSeNacional
       ' The stamper copies every page to the final path even when there is no watermark, so the
       ' final file is always produced from the temporary one.
       Dim reader As New PdfReader(fCaminhoArquivo & ".tmp")
+      Try
       Using lFsFinal = New FileStream(fCaminhoArquivo, FileMode.Create, FileAccess.Write, FileShare.None)
         Using stamper As New PdfStamper(reader, lFsFinal)
           ' fStatusCancelar is an Integer used as a Boolean here. Any nonzero value applies the
@@ -198,8 +199,9 @@ Partial Public Class PDFNFSeNacional
           End If
         End Using
       End Using
-
-      reader.Close()
+      Finally
+        reader.Close()
+      End Try
 
       ' The temporary file is removed only on the success path. When an exception is caught, it
       ' stays on disk.
