@@ -11,7 +11,7 @@ Public Module BuscaEtiquetaConfig
 
         Dim strConfig As String
 
-        strConfig = byCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ImprimirNomeFantasia", byConnection)
+        strConfig = byCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ImprimirNomeFantasia", byConnection)
 
         ' An empty or "0" setting means off; any other stored value turns it on.
         If strConfig <> "" And strConfig <> "0" Then

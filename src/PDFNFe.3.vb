@@ -108,7 +108,7 @@ Partial Public Class PDFNFe
 
         'DESCONTO
         If fCommander.ValNull(fDS.Tables("prod").Rows(byItem)("vDesc"), "**") > 0 Then
-            If fCommander.BuscaEntradaPadrao(Format(fFilial, "###,###,###,###0000000") & "ExibirDescontoTotalLiquido", fDb) = "1" Then
+            If fCommander.BuscaEntradaPadrao(Format(fFilial, "0000000") & "ExibirDescontoTotalLiquido", fDb) = "1" Then
                 ' The two replaced strings are converted implicitly to subtract. Example: vProd
                 ' "100.00" and vDesc "5.50" give "V.Desc: 5,50 Total Líquido: 94,50".
                 xRetorno = xRetorno & " ** " & "V.Desc: " & Format(CDbl(Replace(fDS.Tables("prod").Rows(byItem)("vDesc"), ".", ",")), "###,###,##0.00") & " Total Líquido: " & Format(Replace(fDS.Tables("prod").Rows(byItem)("vProd"), ".", ",") - Replace(fDS.Tables("prod").Rows(byItem)("vDesc"), ".", ","), "###,###,##0.00")

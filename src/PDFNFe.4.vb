@@ -21,9 +21,9 @@ Partial Public Class PDFNFe
         Dim WValor As String
 
         ' Settings are keyed by the formatted branch number followed by the column name. This
-        ' format string differs from the one used in site, so both must produce the same prefix
-        ' for a branch to share keys.
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoCodigoProduto", fDb)
+        ' format string is the same one used in site, so both produce the same prefix and a
+        ' branch shares its keys.
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoCodigoProduto", fDb)
         If WValor = "" Then
             ' A numeric default becomes text here and is converted back by CSng below. For
             ' example, 10 mm comes out as about 28.35 points.
@@ -37,7 +37,7 @@ Partial Public Class PDFNFe
         End If
         fCodigoComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaCodigoProduto", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaCodigoProduto", fDb)
         If WValor = "" Then
             WValor = 0
         Else
@@ -45,7 +45,7 @@ Partial Public Class PDFNFe
         End If
         fCodigoEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoDescricaoProduto", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoDescricaoProduto", fDb)
         If WValor = "" Then
             WValor = 66
         Else
@@ -53,7 +53,7 @@ Partial Public Class PDFNFe
         End If
         fDescricaoComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaDescricaoProduto", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaDescricaoProduto", fDb)
         If WValor = "" Then
             WValor = 10
         Else
@@ -61,7 +61,7 @@ Partial Public Class PDFNFe
         End If
         fDescricaoEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoNCMSH", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoNCMSH", fDb)
         If WValor = "" Then
             WValor = 11
         Else
@@ -69,7 +69,7 @@ Partial Public Class PDFNFe
         End If
         fNCMSHComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaNCMSH", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaNCMSH", fDb)
         If WValor = "" Then
             WValor = 76
         Else
@@ -77,7 +77,7 @@ Partial Public Class PDFNFe
         End If
         fNCMSHEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoCST", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoCST", fDb)
         If WValor = "" Then
             WValor = 5
         Else
@@ -85,7 +85,7 @@ Partial Public Class PDFNFe
         End If
         fCSTComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaCST", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaCST", fDb)
         If WValor = "" Then
             WValor = 87
         Else
@@ -93,7 +93,7 @@ Partial Public Class PDFNFe
         End If
         fCSTEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoCFOP", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoCFOP", fDb)
         If WValor = "" Then
             WValor = 7
         Else
@@ -101,7 +101,7 @@ Partial Public Class PDFNFe
         End If
         fCFOPComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaCFOP", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaCFOP", fDb)
         If WValor = "" Then
             WValor = 92
         Else
@@ -109,7 +109,7 @@ Partial Public Class PDFNFe
         End If
         fCFOPEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoUN", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoUN", fDb)
         If WValor = "" Then
             WValor = 7
         Else
@@ -117,7 +117,7 @@ Partial Public Class PDFNFe
         End If
         fUNComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaUN", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaUN", fDb)
         If WValor = "" Then
             WValor = 99
         Else
@@ -125,7 +125,7 @@ Partial Public Class PDFNFe
         End If
         fUNEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoQuantidade", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoQuantidade", fDb)
         If WValor = "" Then
             WValor = 10
         Else
@@ -133,7 +133,7 @@ Partial Public Class PDFNFe
         End If
         fQuantidadeComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaQuantidade", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaQuantidade", fDb)
         If WValor = "" Then
             WValor = 106
         Else
@@ -141,7 +141,7 @@ Partial Public Class PDFNFe
         End If
         fQuantidadeEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoValorUnitario", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoValorUnitario", fDb)
         If WValor = "" Then
             WValor = 17
         Else
@@ -149,7 +149,7 @@ Partial Public Class PDFNFe
         End If
         fValorUnitComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaValorUnitario", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaValorUnitario", fDb)
         If WValor = "" Then
             WValor = 116
         Else
@@ -157,7 +157,7 @@ Partial Public Class PDFNFe
         End If
         fValorUnitEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoValorTotal", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoValorTotal", fDb)
         If WValor = "" Then
             WValor = 17
         Else
@@ -165,7 +165,7 @@ Partial Public Class PDFNFe
         End If
         fValorTotalComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaValorTotal", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaValorTotal", fDb)
         If WValor = "" Then
             WValor = 133
         Else
@@ -173,7 +173,7 @@ Partial Public Class PDFNFe
         End If
         fValorTotalEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoDesconto", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoDesconto", fDb)
         If WValor = "" Then
             ' The Desconto, ICMS ST and EAN widths default to zero. The left offsets of ICMS ST
             ' and EAN share the same default, 195 mm.
@@ -183,7 +183,7 @@ Partial Public Class PDFNFe
         End If
         fDescontoComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaDesconto", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaDesconto", fDb)
         If WValor = "" Then
             WValor = 0
         Else
@@ -191,7 +191,7 @@ Partial Public Class PDFNFe
         End If
         fDescontoEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoBCICMS", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoBCICMS", fDb)
         If WValor = "" Then
             WValor = 13
         Else
@@ -199,7 +199,7 @@ Partial Public Class PDFNFe
         End If
         fBCICMSComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaBCICMS", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaBCICMS", fDb)
         If WValor = "" Then
             WValor = 150
         Else
@@ -207,7 +207,7 @@ Partial Public Class PDFNFe
         End If
         fBCICMSEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoValorIPI", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoValorIPI", fDb)
         If WValor = "" Then
             WValor = 10
         Else
@@ -215,7 +215,7 @@ Partial Public Class PDFNFe
         End If
         fValorIPIComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaValorIPI", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaValorIPI", fDb)
         If WValor = "" Then
             WValor = 175
         Else
@@ -223,7 +223,7 @@ Partial Public Class PDFNFe
         End If
         fValorIPIEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoAliqICMS", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoAliqICMS", fDb)
         If WValor = "" Then
             WValor = 5
         Else
@@ -231,7 +231,7 @@ Partial Public Class PDFNFe
         End If
         fAliqICMSComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaAliqICMS", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaAliqICMS", fDb)
         If WValor = "" Then
             WValor = 185
         Else
@@ -239,7 +239,7 @@ Partial Public Class PDFNFe
         End If
         fAliqICMSEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoAliqIPI", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoAliqIPI", fDb)
         If WValor = "" Then
             WValor = 5
         Else
@@ -247,7 +247,7 @@ Partial Public Class PDFNFe
         End If
         fAliqIPIComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaAliqIPI", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaAliqIPI", fDb)
         If WValor = "" Then
             WValor = 190
         Else
@@ -255,7 +255,7 @@ Partial Public Class PDFNFe
         End If
         fAliqIPIEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoVIcms", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoVIcms", fDb)
         If WValor = "" Then
             WValor = 12
         Else
@@ -263,7 +263,7 @@ Partial Public Class PDFNFe
         End If
         fValorICMSComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaVIcms", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaVIcms", fDb)
         If WValor = "" Then
             WValor = 163
         Else
@@ -271,7 +271,7 @@ Partial Public Class PDFNFe
         End If
         fValorICMSEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoVIcmsST", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoVIcmsST", fDb)
         If WValor = "" Then
             WValor = 0
         Else
@@ -279,7 +279,7 @@ Partial Public Class PDFNFe
         End If
         fValorICMSSTComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaVIcmsST", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaVIcmsST", fDb)
         If WValor = "" Then
             WValor = 195
         Else
@@ -287,7 +287,7 @@ Partial Public Class PDFNFe
         End If
         fValorICMSSTEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "ComprimentoEAN", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "ComprimentoEAN", fDb)
         If WValor = "" Then
             WValor = 0
         Else
@@ -295,7 +295,7 @@ Partial Public Class PDFNFe
         End If
         fValorEANComprimento = Utilities.MillimetersToPoints(CSng(WValor))
 
-        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "EsquerdaEAN", fDb)
+        WValor = fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "EsquerdaEAN", fDb)
         If WValor = "" Then
             WValor = 195
         Else
@@ -304,7 +304,7 @@ Partial Public Class PDFNFe
         fValorEANEsquerda = Utilities.MillimetersToPoints(CSng(WValor))
 
         ' This is a character count, not a position, so it skips the millimetre conversion.
-        fQuantidadeCaracteres = CInt(ValNull(fCommander.BuscaEntradaPadrao(Format(byFilial, "###,###,###,###0000000") & "TamanhoDescricao", fDb), "**"))
+        fQuantidadeCaracteres = CInt(ValNull(fCommander.BuscaEntradaPadrao(Format(byFilial, "0000000") & "TamanhoDescricao", fDb), "**"))
 
         ' Zero falls back to 45 characters, so zero itself can never be configured as a
         ' description length.

@@ -276,10 +276,10 @@ Public Class PDFNFeEtiqueta
 
         ' An empty setting means 0, which uses the legal name. Any other value must convert
         ' with CByte, otherwise an exception is thrown.
-        If fCommander.BuscaEntradaPadrao(Format(fFilial, "###,###,###,###0000000") & "ImprimirNomeFantasia", fDb) = "" Then
+        If fCommander.BuscaEntradaPadrao(Format(fFilial, "0000000") & "ImprimirNomeFantasia", fDb) = "" Then
             byOpcaoImprimirNomeFantasia = CByte(0)
         Else
-            byOpcaoImprimirNomeFantasia = CByte(fCommander.BuscaEntradaPadrao(Format(fFilial, "###,###,###,###0000000") & "ImprimirNomeFantasia", fDb))
+            byOpcaoImprimirNomeFantasia = CByte(fCommander.BuscaEntradaPadrao(Format(fFilial, "0000000") & "ImprimirNomeFantasia", fDb))
         End If
 
         fNomeFantasia = ""
