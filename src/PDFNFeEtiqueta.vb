@@ -452,6 +452,7 @@ Public Class PDFNFeEtiqueta
             ' PdfStamper to the final name. The final file therefore appears only after the
             ' document is closed.
             fs = New FileStream(fArquivo & ".tmp", FileMode.Create)
+            Try
             fPDF = New Document(New Rectangle(fLargura, fAltura), fMargemEsquerdaDireita, fMargemEsquerdaDireita, fMargemSuperior, fMargemInferior)
             fPDFWriter = PdfWriter.GetInstance(fPDF, fs)
 
@@ -475,7 +476,9 @@ Public Class PDFNFeEtiqueta
             ' The document must be closed before the stream, and both must be closed before
             ' PdfReader opens the ".tmp" file.
             fPDF.Close()
-            fs.Close()
+            Finally
+                fs.Close()
+            End Try
 
             Dim reader As New PdfReader(fArquivo & ".tmp")
 
@@ -686,7 +689,7 @@ Public Class PDFNFeEtiqueta
 
         table1.DefaultCell.Border = 0
 
-        table1.TotalWidth = PageSize.A4.Height - (fMargemSuperior + fMargemInferior)
+        table1.TotalWidth = fWidthMaxTable / 2
         table1.LockedWidth = True
 
         table2 = New PdfPTable(2)
@@ -755,7 +758,6 @@ Public Class PDFNFeEtiqueta
             table.TotalWidth = fWidthMaxTable
         End If
 
-        table.TotalWidth = fWidthMaxTable
         table.LockedWidth = True
         table.SpacingAfter = 5
 
@@ -1177,7 +1179,7 @@ Public Class PDFNFeEtiqueta
                 cell.Border = 12
             End If
         Else
-            cell.Border = 12
+            cell.Border = 14
         End If
 
         cell.AddElement(table2)
@@ -1238,7 +1240,7 @@ Public Class PDFNFeEtiqueta
         cell.AddElement(p2)
         table.AddCell(cell)
 
-        If CDbl(fCommander.BuscaEntradaPadrao("NFEImpressaoAdicionaItens", fDb)) = 0 Then
+        If ValNull(fCommander.BuscaEntradaPadrao("NFEImpressaoAdicionaItens", fDb), "**") = 0 Then
             If CType(fCommander.BuscaEntradaPadrao("NFEImpressaoRemoverValores", fDb), String) <> "1" Then
                 p = New Paragraph
                 p.Add(New Chunk("Valor Total: ", mFontArial8Bold))
