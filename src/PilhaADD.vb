@@ -47,9 +47,9 @@ Class PilhaADD
     ''' </summary>
     Public Function pintaLinha(ByVal Relatorio As System.Drawing.Printing.PrintPageEventArgs) As Boolean
         Dim y As Single = Pilha(posLinha).y - descontaPagina
-        ' Only DrawImage sets Width, so text and line entries overflow only when y itself passes
+        ' Only DrawImage sets Height, so text and line entries overflow only when y itself passes
         ' maxHeight.
-        If (Pilha(posLinha).Width + y > maxHeight) Then
+        If (Pilha(posLinha).Height + y > maxHeight) Then
             pagina = pagina + 1
             Relatorio.HasMorePages = True
             ' The printed path also starts a new page in the PDF document.
@@ -86,7 +86,7 @@ Class PilhaADD
         ' Every coordinate and the image scale are divided by v, so x 135 becomes 100.
         Dim v As Single = 1.35
         Dim y As Single = Pilha(posLinha).y - descontaPagina
-        If (Pilha(posLinha).Width + y > maxHeight) Then
+        If (Pilha(posLinha).Height + y > maxHeight) Then
             pagina = pagina + 1
             fPDF.NewPage()
             descontaPagina = maxHeight * (pagina - 1)
@@ -107,7 +107,7 @@ Class PilhaADD
                 ' PDF y grows upward from the bottom edge, and an image is anchored at its
                 ' lower-left corner, so its scaled height is subtracted.
                 img.SetAbsolutePosition(x1, ph - Pilha(posLinha).Height / v - y1)
-                img.ScalePercent(100 / v)
+                img.ScaleAbsolute(Pilha(posLinha).Width / v, Pilha(posLinha).Height / v)
                 cb.AddImage(img)
             End If
 
