@@ -259,6 +259,7 @@ Public Module XmlNFE
         Try
             Dim ret As New DadosProtocoloNFE
 
+            _dsProtNFE.Reset()
             _dsProtNFE.ReadXml(XmlReader.Create(New StringReader(byXmlProtocolo)))
 
             For i = 0 To _dsProtNFE.Tables("infProt").Rows.Count - 1
