@@ -165,7 +165,7 @@ Partial Public Class NFSeNacional
     Public Sub validaXML(byXML As XmlDocument, byXSD As String, byVersaoNFE As String)
         'adicionar esquema de xsd 
         Dim schemas As New XmlSchemaSet()
-        schemas.Add("http://www.sped.fazenda.gov.br/nfse", "D:\USUARIO-PC\Área de Trabalho\Schema NFSe Nacional\DPS_v1.01.xsd")
+        schemas.Add("http://www.sped.fazenda.gov.br/nfse", byXSD)
         Dim settings1 = New XmlReaderSettings() With {
             .DtdProcessing = DtdProcessing.Parse,
             .XmlResolver = New XmlUrlResolver
@@ -173,7 +173,7 @@ Partial Public Class NFSeNacional
 
         ' The xmldsig schema file declares a DOCTYPE, so its reader has to parse DTDs or loading
         ' fails. The invoice itself is read with DTDs ignored and no resolver.
-        Using reader As XmlReader = XmlReader.Create("D:\USUARIO-PC\Área de Trabalho\Schema NFSe Nacional\xmldsig-core-schema.xsd", settings1)
+        Using reader As XmlReader = XmlReader.Create(Path.Combine(Path.GetDirectoryName(byXSD), "xmldsig-core-schema.xsd"), settings1)
             schemas.Add("http://www.w3.org/2000/09/xmldsig#", reader)
         End Using
 
