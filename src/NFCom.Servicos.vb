@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 
 ' The NFCom processor's start (constructor, Processa) and the pass that generates and sends the
-' pending notes; the rest of the jobs (J21-J24) are the routines of NFCom*.vb.
+' pending notes; the rest are the routines of NFCom*.vb.
 Partial Public Class NFCom
 
     ' 1 holds a note back until its bank movement (boleto, direct debit or PIX) exists; see GerarNFCom.

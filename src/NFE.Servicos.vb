@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 
-' The 4.00 service addresses, the certificate and the service-status job (J8), which the NF-e jobs
-' call and the first commit does not hold.
+' The 4.00 service addresses, the certificate and the service-status query, which the NF-e
+' routines call.
 Partial Public Class NFE
 
     ' The 4.00 services in the order of the path and class lists below.

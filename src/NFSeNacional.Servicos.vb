@@ -8,9 +8,9 @@ Imports CentralDranolix.Net
 Imports Newtonsoft.Json
 Imports RestSharp
 
-' The NFS-e members J17 and J19 call: the DPS of a movement (GerarNFSe) and the cancellation event
-' (CancelarNFSe), built from the tables the NFS-e code reads and sent as TransmiteNFSe and
-' NFE.TransmiteEventoNFSe send theirs.
+' The NFS-e members the issue and cancellation passes call: the DPS of a movement (GerarNFSe)
+' and the cancellation event (CancelarNFSe), built from the tables the NFS-e code reads and
+' sent as TransmiteNFSe and NFE.TransmiteEventoNFSe send theirs.
 Partial Public Class NFSeNacional
 
     ''' <summary>

@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports CentralDranolix.Net
 
-' Members the DF-e jobs (J12-J16) call that the first commit does not hold.
+' Members the DF-e feed, manifestation, accountant and GTIN routines call.
 Partial Public Class NFeDistDFe
 
     ''' <summary>Base64 of a gzip stream back to its text, which is what Unzip does.</summary>

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J25: pending registry queries answered by the state's client and stored with their infCad rows.
+' Pending registry queries answered by the state's client and stored with their infCad rows.
 Public Class ConsultaCadastroTests
 
     Private Shared Function Consulta(byDb As Connection, byControle As Long) As Recordset
@@ -94,7 +94,7 @@ Public Class ConsultaCadastroTests
 
 End Class
 
-' J26: the tax-classification tables filled from the JSON, at most once a day.
+' The tax-classification tables filled from the JSON, at most once a day.
 Public Class ClassTribTests
 
     Private Shared Function Valor(byDb As Connection, bySQL As String) As Object

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J6/J29/J5: a pass of NFE.Processa writes the DANFE, the label and the CC-e PDF of an authorised
+' A pass of NFE.Processa writes the DANFE, the label and the CC-e PDF of an authorised
 ' NF-e with DANFE = 1, through SalvarPDF → SalvarNFE → PDFNFe, as the host's program does.
 Public Class DanfeTests
 

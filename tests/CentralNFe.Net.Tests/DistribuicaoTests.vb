@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J7, J12, J14-J16: recipient manifestation, DF-e feed, automatic manifestation, accountant query
+' Recipient manifestation, DF-e feed, automatic manifestation, accountant query
 ' and GTIN lookup, each from its queue row to what the code records.
 Public Class DistribuicaoTests
 

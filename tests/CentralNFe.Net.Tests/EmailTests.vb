@@ -37,8 +37,8 @@ Public Class ServidorCorreio
 
 End Class
 
-' J9 (a note, the account test and an NFS-e mailed through the branch's account) and J11 (XML
-' attachments imported from a branch's mailbox over IMAP and POP3).
+' Mail sending (a note, the account test and an NFS-e mailed through the branch's account) and XML
+' attachments imported from a branch's mailbox over IMAP and POP3.
 Public Class EmailTests
     Implements IClassFixture(Of ServidorCorreio)
 
@@ -114,7 +114,7 @@ Public Class EmailTests
         End Using
     End Sub
 
-    ' The NFS-e as J17's pass leaves its row (key and number, no protocol) and its repository files.
+    ' The NFS-e as the issuing pass leaves its row (key and number, no protocol) and its repository files.
     <Fact>
     Public Sub NFSeEnviadaAoTomador()
         Sefaz.Ativa()

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J1 with J6 and J10: a pending NF-e and NFC-e are built, signed, sent and authorised by one pass.
+' A pending NF-e and NFC-e are built, signed, sent and authorised by one pass.
 Public Class EmissaoTests
 
     <Fact>

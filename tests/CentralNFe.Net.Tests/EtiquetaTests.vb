@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J30: the label of the builder path (ProcessarNovo), one A6 per sheet or two per A4 landscape.
+' The label of the builder path (ProcessarNovo), one A6 per sheet or two per A4 landscape.
 Public Class EtiquetaTests
 
     Private Shared Function Etiqueta(byAmbiente As Ambiente, byMeiaFolha As Boolean) As String

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J2-J5: lot results, cancellation, number voiding and correction letter, each from the state that
+' Lot results, cancellation, number voiding and correction letter, each from the state that
 ' selects it to the one the code records.
 Public Class EventosTests
 

@@ -1,6 +1,6 @@
 Imports CentralNFe.Net
 
-' J28: NFCePDF.MontarPDF turns a receipt text with Dranolix markers into a PDF or into ESC/POS bytes
+' NFCePDF.MontarPDF turns a receipt text with Dranolix markers into a PDF or into ESC/POS bytes
 ' for the printer (here its spool file, see RAWPOSPrinter).
 Public Class NFCePDFTests
 

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J27: rptNFCe2 — the NFC-e DANFE as PDF, a text slip, and a carnê printed through the print-page
+' rptNFCe2 — the NFC-e DANFE as PDF, a text slip, and a carnê printed through the print-page
 ' handler.
 Public Class NFCeTests
 

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J21-J24: an NFCom (model 62) issued, re-queried and cancelled through NFCom.Processa, with its
+' An NFCom (model 62) issued, re-queried and cancelled through NFCom.Processa, with its
 ' XML and DANFE-COM in the repository; a note the service rejects keeps the service's message.
 Public Class NFComTests
 

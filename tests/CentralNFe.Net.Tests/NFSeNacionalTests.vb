@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J17-J20, J31, J13 and J7 for the national NFS-e: issue, re-query, cancellation, DANFSE, the ADN
+' The national NFS-e: issue, re-query, cancellation, DANFSE, the ADN
 ' distribution and a recipient's event, each from the rows that select it.
 Public Class NFSeNacionalTests
 

@@ -1,7 +1,7 @@
 Imports CentralDranolix.Net
 Imports CentralNFe.Net
 
-' J8: the constructor queues a status query per branch; a pass sends it and records the answer.
+' The constructor queues a status query per branch; a pass sends it and records the answer.
 Public Class StatusServicoTests
 
     Private Shared Function Consulta(byDb As Connection) As Recordset

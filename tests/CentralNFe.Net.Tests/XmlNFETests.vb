@@ -1,4 +1,4 @@
-' J32: a caller reads an NF-e XML into DadosNota through the XmlNFE module.
+' A caller reads an NF-e XML into DadosNota through the XmlNFE module.
 Public Class XmlNFETests
 
     <Fact>
