@@ -51,7 +51,7 @@ Partial Public Class NFE
         Dim lLista As New List(Of NFeServer)
         Dim lGeral As String() = {"NFe4Autorizacao.NFeAutorizacao4", "NFe4RetAutorizacao.NFeRetAutorizacao4", "NFe4ConsultaProtocolo.NFeConsultaProtocolo4", "GONF4Inutilizacao.NFeInutilizacao4", "NFe4RecepcaoEvento.NFeRecepcaoEvento4", "SPnfestatusservico4.NFeStatusServico4"}
         ' MG takes its messages wrapped in its own nfeDadosMsg types; its lot result goes as a plain
-        ' document (NFE.9), so that one uses the common client.
+        ' document (NFE.RetAutorizacao.vb), so that one uses the common client.
         Dim lMGNFe As String() = {"MGNFeAutorizacao4.NFeAutorizacao4", "NFe4RetAutorizacao.NFeRetAutorizacao4", "MGNFeConsultaProtocolo4.NFeConsultaProtocolo4", "MGNFeInutilizacao4.NFeInutilizacao4", "MGNFeRecepcaoEvento4.NFeRecepcaoEvento4", "MGNFeStatusServico4.NFeStatusServico4"}
         Dim lMGNFCe As String() = {"MGNFCeAutorizacao4.NFeAutorizacao4", "NFe4RetAutorizacao.NFeRetAutorizacao4", "MGNFCeConsultaProtocolo4.NFeConsultaProtocolo4", "MGNFCeInutilizacao4.NFeInutilizacao4", "MGNFCeRecepcaoEvento4.NFeRecepcaoEvento4", "MGNFCeStatusServico4.NFeStatusServico4"}
         Dim lRS As String() = {"/ws/NfeAutorizacao/NFeAutorizacao4.asmx", "/ws/NfeRetAutorizacao/NFeRetAutorizacao4.asmx", "/ws/NfeConsulta/NfeConsulta4.asmx", "/ws/nfeinutilizacao/nfeinutilizacao4.asmx", "/ws/recepcaoevento/recepcaoevento4.asmx", "/ws/NfeStatusServico/NfeStatusServico4.asmx"}

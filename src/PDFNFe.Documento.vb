@@ -5,9 +5,9 @@ Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports MessagingToolkit.Barcode
 
-' The entry points of the DANFE that NFE.13 and NFE.2 call (New, Processar, ProcessarCCe, Dispose) and
-' the sections the drawers of the other parts leave out: stub, header, recipient, delivery, invoices,
-' items, additional data and the correction letter page.
+' The entry points of the DANFE that NFE.Distribuicao.vb and NFE.CartaCorrecao.vb call (New,
+' Processar, ProcessarCCe, Dispose) and the sections the drawers of the other parts leave out: stub,
+' header, recipient, delivery, invoices, items, additional data and the correction letter page.
 Partial Public Class PDFNFe
 
     Private fPDF As Document
