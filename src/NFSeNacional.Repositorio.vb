@@ -142,25 +142,13 @@ Partial Public Class NFSeNacional
 
         xTBL.Open(xSQL, fDB, , , 10)
 
-        If Not xTBL.EOF Then
-            ' The folder comes from the branch document with everything but letters and digits
-            ' removed, for example "12.345.678/0001-90" becomes "12345678000190". The path then
-            ' continues with "\yyyy-MM\NFS-e\".
-            xDir = fRepositorio & System.Text.RegularExpressions.Regex.Replace(byTblFilial.Fields("Documento").ToString, "[^a-zA-Z0-9]", "") & "\" & Format(xTBL.Fields("DataNFE"), "yyyy-MM") & "\NFS-e\"
-
-            ' A failure to create the folder is ignored here. It surfaces later as an exception
-            ' when a file is written into that folder.
-            Try
-                If Not Directory.Exists(xDir) Then Directory.CreateDirectory(xDir)
-            Catch ex As Exception
-
-            End Try
-
-
-        End If
-
         While Not xTBL.EOF
 
+            ' The folder comes from the branch document with everything but letters and digits
+            ' removed, for example "12.345.678/0001-90" becomes "12345678000190". The path then
+            ' continues with "\yyyy-MM\NFS-e\" of the row's own date. A failure to create the
+            ' folder is ignored here. It surfaces later as an exception when a file is written
+            ' into that folder.
             xDir = fRepositorio & System.Text.RegularExpressions.Regex.Replace(byTblFilial.Fields("Documento").ToString, "[^a-zA-Z0-9]", "") & "\" & Format(xTBL.Fields("DataNFE"), "yyyy-MM") & "\NFS-e\"
             Try
                 If Not Directory.Exists(xDir) Then Directory.CreateDirectory(xDir)
