@@ -88,16 +88,9 @@ Partial Public Class NFSeNacional
                     Dim xRetornoXML As String
                     Using lMemoryStreamResponse = New MemoryStream(byteData)
                         Using lGZipStreamResponse As GZipStream = New GZipStream(lMemoryStreamResponse, CompressionMode.Decompress)
-                            ' VB array bounds are inclusive, so this holds 512001 bytes. The stream
-                            ' is read in chunks and only the bytes actually read are kept.
-                            Dim buffer As Byte() = New Byte(512000) {}
-                            Dim nRead As Long
+                            ' The whole stream is copied, however many reads it takes.
                             Using lMemoryStreamXml As New MemoryStream()
-                                nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                                Do While nRead > 0
-                                    lMemoryStreamXml.Write(buffer, 0, CInt(nRead))
-                                    nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                                Loop
+                                lGZipStreamResponse.CopyTo(lMemoryStreamXml)
                                 xRetornoXML = Encoding.UTF8.GetString(lMemoryStreamXml.ToArray())
                             End Using
                         End Using
@@ -214,14 +207,8 @@ Partial Public Class NFSeNacional
                     Dim xRetornoXML As String
                     Using lMemoryStreamResponse = New MemoryStream(byteData)
                         Using lGZipStreamResponse As GZipStream = New GZipStream(lMemoryStreamResponse, CompressionMode.Decompress)
-                            Dim buffer As Byte() = New Byte(512000) {}
-                            Dim nRead As Long
                             Using lMemoryStreamXml As New MemoryStream()
-                                nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                                Do While nRead > 0
-                                    lMemoryStreamXml.Write(buffer, 0, CInt(nRead))
-                                    nRead = lGZipStreamResponse.Read(buffer, 0, 512000)
-                                Loop
+                                lGZipStreamResponse.CopyTo(lMemoryStreamXml)
                                 xRetornoXML = Encoding.UTF8.GetString(lMemoryStreamXml.ToArray())
                             End Using
                         End Using
