@@ -418,6 +418,8 @@ Partial Public Class NFCom
         Dim SQL As String
 
         Dim byImprimirRomaneioEmbarque As Byte = fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFEImpressaochkImprimirRomaneioEmbarque", dbNFCom), "**")
+        Dim iLenAdFisco As Integer = Len(infAdFisco)
+        Dim iLenCpl As Integer = Len(infCpl)
 
         SQL = "select *"
         SQL = SQL & " from " & fBaseCupom & ".MovimentoTexto as MovimentoTexto"
@@ -448,12 +450,13 @@ Partial Public Class NFCom
                 End If
                 tblMovimentoTexto.MoveNext()
             End While
-            ' Drops the trailing " ** ", which is 4 characters.
-            If Len(infAdFisco) >= 4 AndAlso infAdFisco.EndsWith(" ** ", StringComparison.Ordinal) Then
+            ' Drops the trailing " ** ", which is 4 characters, from each value this order added
+            ' text to.
+            If Len(infAdFisco) > iLenAdFisco Then
                 infAdFisco = Microsoft.VisualBasic.Left(infAdFisco, Len(infAdFisco) - 4)
             End If
 
-            If Len(infCpl) >= 4 AndAlso infCpl.EndsWith(" ** ", StringComparison.Ordinal) Then
+            If Len(infCpl) > iLenCpl Then
                 infCpl = Microsoft.VisualBasic.Left(infCpl, Len(infCpl) - 4)
             End If
         End If
