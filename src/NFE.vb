@@ -364,7 +364,7 @@ Partial Public Class NFE
                                         "<detEvento versao=""" & tblPedidoCCE.Fields("versaoevento") & """>" & _
                                         "<descEvento>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("DescricaoEvento"))) & "</descEvento>" & _
                                         "<xCorrecao>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("xCorrecao"))) & "</xCorrecao>" & _
-                                        "<xCondUso>" & tblPedidoCCE.Fields("xCondUso") & "</xCondUso>" & _
+                                        "<xCondUso>" & System.Security.SecurityElement.Escape(Convert.ToString(tblPedidoCCE.Fields("xCondUso"))) & "</xCondUso>" & _
                                         "</detEvento>" & _
                                         "</infEvento>" & _
                                         "</evento>"
