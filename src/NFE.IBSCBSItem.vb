@@ -97,9 +97,8 @@ Partial Public Class NFE
 
         rsGetData.Open(l_Sql, dbNFE, True, 0, 10, 0, "")
 
-        ' IS takes precedence over everything else. When the item has an IS CST, only the <IS>
-        ' group is produced, and the whole <IBSCBS> block, including transfer and reversal of
-        ' credit, is skipped for that item.
+        ' The selective tax is added to IBS/CBS: an item with an IS CST gets the <IS> group, and
+        ' then the <IBSCBS> block as any other item.
         If fCommander.ValNull(rsGetData.Fields("ISCST"), "") <> "" Then 'CST de IS preenchido, monta o TAG <IS>
             l_xmlTexto = l_xmlTexto & "<IS>"
             TagAdiciona(l_xmlTexto, "CSTIS", rsGetData.Fields("ISCST"), TagTipo.Texto_2, "", 2)
@@ -111,7 +110,8 @@ Partial Public Class NFE
             TagAdiciona(l_xmlTexto, "qTrib", byQtrib, TagTipo.Decimal_0, "", 4)
             TagAdiciona(l_xmlTexto, "vIS", rsGetData.Fields("ISvTributo"), TagTipo.Decimal_0, "", 2)
             l_xmlTexto = l_xmlTexto & "</IS>"
-        ElseIf (DranolixHelpers.ValNull(rsGetData.Fields("ind_gIBSCBS"), "-1") <> "-1") Or (DranolixHelpers.ValNull(rsGetData.Fields("CSTDevolind_gIBSCBS"), "-1") <> "-1") Then 'CSTs de IBS e CSTDevol diferentes de -1, montam TAG <IBSCBS>
+        End If
+        If (DranolixHelpers.ValNull(rsGetData.Fields("ind_gIBSCBS"), "-1") <> "-1") Or (DranolixHelpers.ValNull(rsGetData.Fields("CSTDevolind_gIBSCBS"), "-1") <> "-1") Then 'CSTs de IBS e CSTDevol diferentes de -1, montam TAG <IBSCBS>
             l_xmlTexto = l_xmlTexto & "<IBSCBS>"
 
             'as tags CST e CP

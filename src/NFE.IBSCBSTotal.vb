@@ -15,8 +15,8 @@ Partial Public Class NFE
 
 
     ''' <summary>
-    ''' Builds the totals fragment for one Movimento row. It holds either ISTot or IBSCBSTot,
-    ''' never both, followed by vNFTot when that total is positive.
+    ''' Builds the totals fragment for one Movimento row: ISTot when the selective tax is
+    ''' positive, then IBSCBSTot, followed by vNFTot when that total is positive.
     ''' </summary>
     Function IS_IBS_CBS_Total(ByVal byControle As Double) As String
         Dim Cmd = ""
@@ -39,13 +39,13 @@ Partial Public Class NFE
         rs.Open(sql, dbNFE, True, 0, 10, 0, "")
 
 
-        ' A positive vIS selects the selective-tax branch and skips every IBS/CBS amount. A
-        ' zero or NULL vIS falls through to IBSCBSTot.
+        ' The selective tax is added to IBS/CBS, so a positive vIS writes ISTot before the
+        ' IBSCBSTot group, not instead of it.
         If DranolixHelpers.ValNull(rs.Fields("vIS"), "**") > 0 Then
             Cmd &= "<ISTot>"
             TagAdiciona(Cmd, "vIS", DranolixHelpers.ValNull(rs.Fields("vIS"), "**"), TagTipo.Decimal_0, "", 2)
             Cmd &= "</ISTot>"
-        Else
+        End If
             Cmd &= "<IBSCBSTot>"
             TagAdiciona(Cmd, "vBCIBSCBS", DranolixHelpers.ValNull(rs.Fields("IBSCBS_vBC"), "**"), TagTipo.Decimal_0, "", 2)
 
@@ -95,8 +95,7 @@ Partial Public Class NFE
                 Cmd &= "</gMono>"
             End If
             Cmd &= "</IBSCBSTot>"
-        End If
-        ' A zero or NULL vNFTot leaves the tag out entirely, in both branches.
+        ' A zero or NULL vNFTot leaves the tag out entirely.
         If DranolixHelpers.ValNull(rs.Fields("vNFTot"), "**") > 0 Then
             TagAdiciona(Cmd, "vNFTot", DranolixHelpers.ValNull(rs.Fields("vNFTot"), "**"), TagTipo.Decimal_0, "", 2)
         End If

@@ -15,6 +15,16 @@ Public Class EmissaoTests
             lCommander.GravaEntradaPadrao("NFEImpressaoVerNotasST", "1", lDb)
             Cenario.Venda(lDb, 100, 55, Cenario.ProximaNota())
             Cenario.Venda(lDb, 200, 65, Cenario.ProximaNota(), False)
+            ' The NF-e's first item also pays the selective tax (IS) beside IBS/CBS.
+            Dim lItem As New Recordset
+            lItem.Open("SELECT Controle FROM MovimentoItem WHERE ItemControle = 100 AND Item = 1", lDb)
+            Cenario.Insere(lDb, "TabelaCST_IBS_CBS", "Codigo", "000", "ind_gIBSCBS", 1)
+            Cenario.Insere(lDb, "TabelaClassTribImposto", "Codigo", "000001", "CST", "000", "ind_gTribRegular", 0)
+            For Each lTributo In {New Object() {"IS", 2.5, 0.5}, New Object() {"CBS", 0.9, 0.18}}
+                Cenario.Insere(lDb, "MovimentoItemTributo", "ControleDoItem", lItem("Controle"), "Tributo", lTributo(0), "CST", "000", "cClassTrib", "000001",
+                               "vBC", 20, "pAliq", lTributo(1), "pAliqUnidade", 0, "vTributo", lTributo(2))
+            Next
+            Cenario.Insere(lDb, "MovimentoTributo", "ItemControle", 100, "GrupoTributo", "IBSCBS", "vBC", 20, "vIBS", 0, "vCBS", 0.18, "vIS", 0.5)
 
             Dim lNFe As New NFE(lCommander, lDb)
             lNFe.Processa()
@@ -28,6 +38,10 @@ Public Class EmissaoTests
                 Dim lXML = File.ReadAllText(Path.Combine(lPasta, lNota("Chave") & ".xml"))
                 Assert.Contains("<nfeProc", lXML)
                 Assert.Contains("<nProt>" & lNota("Protocolo") & "</nProt>", lXML)
+                If lControle = 100 Then
+                    Assert.Contains("<vIS>0.50</vIS></IS><IBSCBS>", lXML)
+                    Assert.Contains("<ISTot><vIS>0.50</vIS></ISTot><IBSCBSTot><vBCIBSCBS>20.00</vBCIBSCBS>", lXML)
+                End If
             Next
 
             Dim lGNRE As New Recordset
