@@ -831,6 +831,8 @@ Partial Public Class NFCom
             End If
             Do While Not tblItens.EOF
                 nItem += 1
+                ' The item's FCP, desonerated ICMS and DIFAL amounts, read by the ICMS groups below.
+                tblImpostoItem.Open("SELECT * FROM MovimentoItemAux WHERE ControleDoItem = " & CLng(tblItens.Fields("Controle")), dbNFCom, True, , 10)
 
                 ' The stage text names the item, so an exception message shows which product
                 ' failed.

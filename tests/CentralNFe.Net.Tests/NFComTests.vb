@@ -52,6 +52,10 @@ Public Class NFComTests
             NFComPendente(lDb)
             ' CST 00 is stored as TributacaoICMS 0, and the item keeps its CFOP and ICMS.
             Cenario.Altera(lDb, "MovimentoItem", "ItemControle = 400 AND Item = 2", "TributacaoICMS", 0)
+            ' Its FCP is kept beside the item, in MovimentoItemAux.
+            Dim lItem As New Recordset
+            lItem.Open("SELECT Controle FROM MovimentoItem WHERE ItemControle = 400 AND Item = 2", lDb)
+            Cenario.Insere(lDb, "MovimentoItemAux", "ControleDoItem", lItem("Controle"), "pFCP", 2, "vFCP", 1)
 
             Call New NFCom(New Commander, lDb).Processa()
 
@@ -60,7 +64,7 @@ Public Class NFComTests
             Assert.Equal(15, CStr(lNota("Protocolo")).Length)
             Assert.Equal(3L, lNota("DANFE"))
             Dim lXML = File.ReadAllText(Arquivo(lAmbiente, lNota, ".xml"))
-            Assert.Contains("<ICMS00><CST>00</CST><vBC>50.00</vBC><pICMS>18.00</pICMS><vICMS>9.00</vICMS></ICMS00>", lXML)
+            Assert.Contains("<ICMS00><CST>00</CST><vBC>50.00</vBC><pICMS>18.00</pICMS><vICMS>9.00</vICMS><pFCP>2.00</pFCP><vFCP>1.00</vFCP></ICMS00>", lXML)
             Assert.Contains("<NFComProc versao=""1.00"" xmlns=""http://www.portalfiscal.inf.br/nfcom"">", lXML)
             Assert.Contains("<nProt>" & lNota("Protocolo") & "</nProt>", lXML)
             Dim lPDF = Pdf.Texto(Arquivo(lAmbiente, lNota, ".pdf"))
