@@ -372,7 +372,7 @@ Public Class rptNFCe2
             If fCommander.ValNull(Rst.Fields("retConsSitNFe"), "") <> "" And
                (InStr(fCommander.ValNull(Rst.Fields("retConsSitNFe"), ""), "<cStat>100</cStat>") > 0) Then
                 FDadosRetorno.ReadXml(System.Xml.XmlReader.Create(New System.IO.StringReader(Rst.Fields("retConsSitNFe"))))
-            ElseIf Rst.Fields("retConsReciNFe") <> "" Then
+            ElseIf fCommander.ValNull(Rst.Fields("retConsReciNFe"), "") <> "" Then
                 FDadosRetorno.ReadXml(System.Xml.XmlReader.Create(New System.IO.StringReader(Rst.Fields("retConsReciNFe"))))
             End If
 
@@ -814,8 +814,8 @@ Public Class rptNFCe2
 
             TmpPosY_TMP = TmpPosY_TMP + fEspacamentoEntreLinhas9
 
-            If fCommander.ValNull(Rst.Fields("retConsSitNFe"), "") <> "" Or
-               fCommander.ValNull(Rst.Fields("retConsReciNFe"), "") <> "" Then
+            ' Only a return read above with a protocol has infProt; otherwise no protocol is printed.
+            If FDadosRetorno.Tables.Contains("infProt") Then
                 For R = 0 To FDadosRetorno.Tables("infProt").Rows.Count - 1
                     ' Id carries a letter prefix before the 44-digit key, so only its digits are
                     ' compared with chNFe. Only the protocol of this note is printed, even when

@@ -34,6 +34,22 @@ Public Class NFCeTests
     End Sub
 
     <Fact>
+    Public Sub GerarPDFDeNFCeConsultadaSemAutorizacaoNoPrazo()
+        Using lAmbiente As New Ambiente
+            Dim lDb As New Connection
+            NFCeAutorizada(lDb)
+            ' The situation return says 150 (authorised late) and there is no lot return.
+            Dim lRetorno As New Recordset
+            lRetorno.Open("SELECT retConsSitNFe FROM NFE..NFE WHERE Controle = 55", lDb)
+            Cenario.Altera(lDb, "NFE..NFE", "Controle = 55", "retConsSitNFe", Replace(lRetorno("retConsSitNFe"), "<cStat>100</cStat>", "<cStat>150</cStat>"))
+            Dim lArquivo = Path.Combine(lAmbiente.Pasta, "nfce.pdf")
+
+            Assert.True(New rptNFCe2(New Commander, lDb, "GERAL.DBO", "", 55).GerarPDF(lArquivo, 55))
+            Assert.Contains("CAFE TORRADO E MOIDO 500G", Pdf.Texto(lArquivo))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GerarPDFSemXmlDaNotaFalha()
         Using lAmbiente As New Ambiente
             Dim lDb As New Connection
