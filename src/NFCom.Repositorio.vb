@@ -287,10 +287,11 @@ Partial Public Class NFCom
 
         Try
             Using zip As New GZipStream(ms, CompressionMode.Decompress)
-                ' New Byte(5120000) allocates 5,120,001 bytes. The unused tail stays zero and is
-                ' trimmed after decoding.
-                buffer = New Byte(5120000) {}
-                Dim len As Long = zip.Read(buffer, 0, 5120000)
+                ' The whole decompressed stream is copied, however many reads it takes.
+                Using saida As New System.IO.MemoryStream()
+                    zip.CopyTo(saida)
+                    buffer = saida.ToArray()
+                End Using
             End Using
 
             Return Encoding.UTF8.GetString(buffer).TrimEnd(ControlChars.NullChar)
@@ -394,12 +395,16 @@ Partial Public Class NFCom
                        CStr(oProtenviNFe.GetElementsByTagName("chNFe").Item(0).InnerText) = byChave Then
                     Exit For
                 End If
+                ' A reply for another key or with another status is not this cancellation's.
+                oProtenviNFe = Nothing
             Next
 
             'Adicionando no XMLDistribuicao de cancelamento
-            oDocNode = oDocNFE.CreateDocumentFragment
-            oDocNode.InnerXml = oProtenviNFe.OuterXml
-            oNFeProc.AppendChild(oDocNode)
+            If oProtenviNFe IsNot Nothing Then
+                oDocNode = oDocNFE.CreateDocumentFragment
+                oDocNode.InnerXml = oProtenviNFe.OuterXml
+                oNFeProc.AppendChild(oDocNode)
+            End If
         End If
 
         'XML OK, grava no HD
