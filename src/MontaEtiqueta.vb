@@ -443,6 +443,9 @@ Friend Module MontaEtiqueta
         celula.AddElement(paragrafo)
         tabelaItens.AddCell(celula)
 
+        ' No quantity reaches this block, so the box below its heading stays blank; the
+        ' recipient details are already in the cell above.
+        paragrafoValor = New Paragraph(" ")
         paragrafoValor.Alignment = 1
 
         celula = New PdfPCell

@@ -9,6 +9,7 @@ Public Class EtiquetaTests
         Dim lCommander As New Commander
         Cenario.Filial(lDb)
         If byMeiaFolha Then lCommander.GravaEntradaPadrao("NFEImpressaoModoMeiaFolha", "1", lDb)
+        If byMeiaFolha Then lCommander.GravaEntradaPadrao("NFEImpressaoAdicionaItens", "1", lDb)
         Dim lNota = Pdf.NotaEProtocolo("nfe55-autorizada.xml")
 
         Call New PDFNFeEtiqueta(lCommander, lDb).ProcessarNovo(Path.Combine(byAmbiente.Pasta, "nota.pdf"), Path.Combine(byAmbiente.Caminho, "nfe"),
@@ -37,6 +38,9 @@ Public Class EtiquetaTests
             Assert.Contains("Page size:       842 x 595 pts (A4)", Pdf.Info(lArquivo))
             Dim lTexto = Pdf.Texto(lArquivo)
             Assert.Equal(2, lTexto.Split({"CLIENTE DESTINO COMERCIO LTDA"}, StringSplitOptions.None).Length - 1)
+            ' With the items box, each label shows the recipient's details once, then the total.
+            Assert.Equal(2, lTexto.Split({"CNPJ/CPF:"}, StringSplitOptions.None).Length - 1)
+            Assert.Contains("Valor Total", lTexto)
             Assert.Contains("35261212345678000195550010000001241000001244", lTexto)
         End Using
     End Sub
